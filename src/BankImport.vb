@@ -42,7 +42,7 @@ Public Class BankImport
 
     Private ReadOnly Property ISAFImportExportNET_ImportFileMask() As String Implements ISAFImportExportNET.ImportFileMask
         Get
-            ISAFImportExportNET_ImportFileMask = SStr(safStrings.str_ImportFileMask2, "", "")
+            ISAFImportExportNET_ImportFileMask = SStr(safStrings.strFileMaskXML, "", "")
         End Get
     End Property
 

@@ -59,7 +59,7 @@ Public Class SEBImport
     Private bNoUI As Boolean
 
     Public WriteOnly Property Callback() As ISAFCallback Implements ISAFImportExportNET.Callback
-        Set(ByVal Value)
+        Set(ByVal Value As ISAFCallback)
             mCallback = Value
         End Set
     End Property

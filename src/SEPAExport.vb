@@ -204,7 +204,7 @@ Public Class SEPAExport
         On Error Resume Next
         If File.Exists(FileName) Then
 
-            msAFMsgResult = mCallback.MsgBox(1, SStr(safStrings.str_FileOverwrite, FileName), SAFMsgBoxStyle.ebQuestion + SAFMsgBoxStyle.ebYesNo, "", "", 0)
+            msAFMsgResult = mCallback.MsgBox(1, SStr(safStrings.msg_OverwriteFile, FileName), SAFMsgBoxStyle.ebQuestion + SAFMsgBoxStyle.ebYesNo, "", "", 0)
             ' Answering No skips the whole export. FinishExport then finds no log text, and sEnd
             ' is still set.
             If msAFMsgResult = SAFMsgBoxResult.ebNo Then GoTo FinishExport
@@ -499,7 +499,7 @@ Public Class SEPAExport
 
             ' An account passes only when CheckIBAN returns it unchanged.
             If CheckIBAN(sOwnerAcc) <> sOwnerAcc Then
-                errDescr = SStr(safStrings.str_Error) & sOwnerBraCode & " - " & SStr(safStrings.msg_NotIBANAcc, sOwnerAcc)
+                errDescr = SStr(safStrings.str_Error) & sOwnerBraCode & " - " & SStr(safStrings.str_ErrWrongOwnerIBAN, sOwnerAcc)
                 AddError(errDescr)
                 GoTo NextRec
             End If
@@ -510,7 +510,7 @@ Public Class SEPAExport
             End If
             If mMode <> "F" Then
                 If CheckIBAN(sPartnerAcc) <> sPartnerAcc Then
-                    errDescr = SStr(safStrings.str_Error) & sDocNo & " " & sDocDate & " - " & SStr(safStrings.msg_NotIBANPartnerAcc, sPartnerAcc)
+                    errDescr = SStr(safStrings.str_Error) & sDocNo & " " & sDocDate & " - " & SStr(safStrings.str_ErrWrongIBAN, sPartnerAcc)
                     AddError(errDescr)
                     GoTo NextRec
                 End If
@@ -551,20 +551,20 @@ Public Class SEPAExport
 
 
             If sOwnerIBANCharge <> "" Then
-                errDescr = SStr(safStrings.str_Warning) & sOwnerBraCode & " - " & SStr(safStrings.msg_InvalidOwnerIBAN, sOwnerIBANCharge)
+                errDescr = SStr(safStrings.str_Warning) & sOwnerBraCode & " - " & SStr(safStrings.str_OwnerBankAccountNoSpaces, sOwnerIBANCharge)
                 AddError(errDescr)
             End If
             If sPartnerIBANCharge <> "" Then
-                errDescr = SStr(safStrings.str_Warning) & sPartner & " - " & SStr(safStrings.msg_InvalidPartnerIBAN, sPartnerIBANCharge)
+                errDescr = SStr(safStrings.str_Warning) & sPartner & " - " & SStr(safStrings.str_BankAccountNoSpaces, sPartnerIBANCharge)
                 AddError(errDescr)
             End If
             If sOwnerBICCharge <> "" Then
-                errDescr = SStr(safStrings.str_Warning) & sOwnerBICCode & " - " & SStr(safStrings.msg_InvalidOwnerBIC, sOwnerBICCharge)
+                errDescr = SStr(safStrings.str_Warning) & sOwnerBICCode & " - " & SStr(safStrings.str_BicNoSpaces, sOwnerBICCharge)
                 AddError(errDescr)
                 sOwnerBIC = Replace(sOwnerBIC, " ", "")
             End If
             If sPartnerBICCharge <> "" Then
-                errDescr = SStr(safStrings.str_Warning) & sBIC & " - " & SStr(safStrings.msg_InvalidOwnerBIC, sPartnerBICCharge)
+                errDescr = SStr(safStrings.str_Warning) & sBIC & " - " & SStr(safStrings.str_BicNoSpaces, sPartnerBICCharge)
                 AddError(errDescr)
                 sBankSwift = Replace(sBankSwift, " ", "")
             End If
@@ -608,7 +608,7 @@ Public Class SEPAExport
             If Len(sCurrency) > 3 Then
                 sCurrency = FieldToFile(sCurrency, 3, " ")
 
-                errDescr = SStr(safStrings.str_Warning) & CStr(oTmpRs.Field("GRCurrency.Code")) & " - " & SStr(safStrings.msg_CurrencyLen, oTmpRs.Field("GRCurrency.Code"), sCurrency)
+                errDescr = SStr(safStrings.str_Warning) & CStr(oTmpRs.Field("GRCurrency.Code")) & " - " & SStr(safStrings.str_CurrencyTruncated, oTmpRs.Field("GRCurrency.Code"), sCurrency)
                 AddError(errDescr)
             End If
 
@@ -743,7 +743,7 @@ Public Class SEPAExport
                     If Len(sCountry) > 2 Then
                         sCountry = FieldToFile(sCountry, 2, " ")
 
-                        errDescr = SStr(safStrings.str_Warning) & sDocNo & " " & sDocDate & " - " & SStr(safStrings.msg_CountryLen, oTmpRs.Field("Country"), sCountry)
+                        errDescr = SStr(safStrings.str_Warning) & sDocNo & " " & sDocDate & " - " & SStr(safStrings.str_CountryTruncated, oTmpRs.Field("Country"), sCountry)
                         AddError(errDescr)
 
                     End If
@@ -977,7 +977,7 @@ Done:
         If dicErr.Count = 0 Or sDocs <> "" And sLogFile = "" Then
             If I - 1 > 0 Then
 
-                mCallback.MsgBox(1, SStr(safStrings.str_ExportOK) & vbCrLf & SStr(safStrings.msg_InvoicesExported, CStr(I - 1)), SAFMsgBoxStyle.ebInformation, "", "", 0)
+                mCallback.MsgBox(1, SStr(safStrings.str_ExportOK) & vbCrLf & SStr(safStrings.str_Exported, CStr(I - 1)), SAFMsgBoxStyle.ebInformation, "", "", 0)
             Else
                 mCallback.MsgBox(1, SStr(safStrings.msg_DontExist) & vbCrLf, SAFMsgBoxStyle.ebExclamation, "", "", 0)
             End If
@@ -997,10 +997,10 @@ FinishExport:
         dicErr = Nothing
         If Trim(sLogFile) <> "" Then
             sStreamWriter = New StreamWriter(FileName & ".err", True)
-            sStreamWriter.WriteLine("****** Errors " & Today & " " & TimeOfDay & " ******" & vbCrLf & SStr(safStrings.msg_InvoicesExported, CStr(I - 1)) & vbCrLf & sLogFile)
+            sStreamWriter.WriteLine("****** Errors " & Today & " " & TimeOfDay & " ******" & vbCrLf & SStr(safStrings.str_Exported, CStr(I - 1)) & vbCrLf & sLogFile)
             sStreamWriter.Close()
 
-            sLogFile = SStr(safStrings.msg_InvoicesExported, CStr(I - 1)) & vbCrLf & SStr(safStrings.str_ErrorsFile, FileName & ".err") & vbCrLf & vbCrLf & sLogFile
+            sLogFile = SStr(safStrings.str_Exported, CStr(I - 1)) & vbCrLf & SStr(safStrings.str_ErrorsWritten, FileName & ".err") & vbCrLf & vbCrLf & sLogFile
 
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.ebStart, " ", Nothing)

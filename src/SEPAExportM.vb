@@ -247,7 +247,7 @@ Public Class SEPAExportM
         ' An existing file is overwritten only after the user confirms. Answering No exits without
         ' exporting.
         If File.Exists(FileName) Then
-            Result = mCallback.MsgBox(msgDisplay:=1, prompt:=UIStrings.SStr(UIStrings.safStrings.msg_FileExists, FileName), _
+            Result = mCallback.MsgBox(msgDisplay:=1, prompt:=UIStrings.SStr(UIStrings.safStrings.msg_OverwriteFile, FileName), _
                                       msgButton:=SAFMsgBoxStyle.vbQuestion + SAFMsgBoxStyle.vbYesNo)
             If Result = SAFMsgBoxResult.vbNo Then GoTo Export_Exit
         End If
@@ -513,23 +513,23 @@ Public Class SEPAExportM
         ' CheckIBAN's result is compared with its input. Any difference, whether an invalid
         ' account or one that is not in normalized form, stops the export.
         If SAFServFunctions.CheckIBAN(strAccOwner) <> strAccOwner Then
-            mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_Error) & strBnkAccOwner & " - " & SStr(UIStrings.safStrings.str_ErrOwnerIBAN, strAccOwner), _
+            mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_Error) & strBnkAccOwner & " - " & SStr(UIStrings.safStrings.str_ErrWrongOwnerIBAN, strAccOwner), _
                                  SAFMsgBoxStyle.vbOKOnly)
             GoTo Export_Exit
         End If
 
         If SAFServFunctions.CheckBIC(strBIC) = False Then
-            mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_Error) & strBankOwner & " - " & SStr(UIStrings.safStrings.str_ErrOwnerSWIFT, strBIC), _
+            mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_Error) & strBankOwner & " - " & SStr(UIStrings.safStrings.msg_NotBIC, strBIC), _
                                      SAFMsgBoxStyle.vbOKOnly)
             GoTo Export_Exit
         End If
 
         If strAccOwnerOrig <> "" Then
-            AddError(SStr(UIStrings.safStrings.str_Warning) & strBnkAccOwner & " - " & SStr(UIStrings.safStrings.str_OwnerSpaceRemoved, strAccOwnerOrig))
+            AddError(SStr(UIStrings.safStrings.str_Warning) & strBnkAccOwner & " - " & SStr(UIStrings.safStrings.str_OwnerBankAccountNoSpaces, strAccOwnerOrig))
         End If
 
         If strBICOrig <> "" Then
-            AddError(SStr(UIStrings.safStrings.str_Warning) & strBankOwner & " - " & SStr(UIStrings.safStrings.str_BICSpaceRemoved, strBICOrig))
+            AddError(SStr(UIStrings.safStrings.str_Warning) & strBankOwner & " - " & SStr(UIStrings.safStrings.str_BicNoSpaces, strBICOrig))
             strBIC = Replace(strBIC, " ", "")
         End If
 
@@ -538,7 +538,7 @@ Public Class SEPAExportM
         If Len(strCurrencyCode) > 3 Then
             strBasrCurrency = strCurrencyCode
             strCurrencyCode = FieldToFile(strCurrencyCode, 3, " ")
-            AddError(SStr(UIStrings.safStrings.str_Warning) & strBasrCurrency & " - " & SStr(UIStrings.safStrings.str_CurrencyCodeTruncated, strBasrCurrency, strCurrencyCode))
+            AddError(SStr(UIStrings.safStrings.str_Warning) & strBasrCurrency & " - " & SStr(UIStrings.safStrings.str_CurrencyTruncated, strBasrCurrency, strCurrencyCode))
         End If
 
 
@@ -694,7 +694,7 @@ Public Class SEPAExportM
                 End If
 
                 If SAFServFunctions.CheckIBAN(strPartnerBankAcc) <> strPartnerBankAcc Then
-                    AddError(SStr(UIStrings.safStrings.str_Error) & strPartnerName & " - " & SStr(UIStrings.safStrings.str_ErrPartnerIBAN, strPartnerBankAcc))
+                    AddError(SStr(UIStrings.safStrings.str_Error) & strPartnerName & " - " & SStr(UIStrings.safStrings.str_ErrWrongIBAN, strPartnerBankAcc))
                     GoTo Next_NoSave
                 End If
 
@@ -729,7 +729,7 @@ Public Class SEPAExportM
                     ' A BIC is optional for the creditor bank, but one that is present must be
                     ' valid.
                     If SAFServFunctions.CheckBIC(strCorrespAccount) = False Then
-                        AddError(SStr(UIStrings.safStrings.str_Error) & strBankOwner & " - " & SStr(UIStrings.safStrings.str_ErrOwnerSWIFT, strCorrespAccount))
+                        AddError(SStr(UIStrings.safStrings.str_Error) & strBankOwner & " - " & SStr(UIStrings.safStrings.msg_NotBIC, strCorrespAccount))
                         GoTo Next_NoSave
                     End If
                 End If
@@ -750,12 +750,12 @@ Public Class SEPAExportM
 
 
                 If tPBank <> "" Then
-                    AddError(SStr(UIStrings.safStrings.str_Warning) & strPartnerName & " - " & SStr(UIStrings.safStrings.str_PartnerAccSpaceRemoved, tPBank))
+                    AddError(SStr(UIStrings.safStrings.str_Warning) & strPartnerName & " - " & SStr(UIStrings.safStrings.str_BankAccountNoSpaces, tPBank))
                 End If
 
 
                 If tPAcc <> "" Then
-                    AddError(SStr(UIStrings.safStrings.str_Warning) & strBankOwner & " - " & SStr(UIStrings.safStrings.str_BICSpaceRemoved, tPAcc))
+                    AddError(SStr(UIStrings.safStrings.str_Warning) & strBankOwner & " - " & SStr(UIStrings.safStrings.str_BicNoSpaces, tPAcc))
                     strCorrespAccount = Replace(strCorrespAccount, " ", "")
                 End If
 
@@ -763,7 +763,7 @@ Public Class SEPAExportM
                     strPartnerCountry = UCase(strPartnerCountry)
                     ' Countries longer than two letters are cut to two and a warning is logged.
                     If Len(strPartnerCountry) > 2 Then
-                        AddError(SStr(UIStrings.safStrings.str_Warning) & strPartnerName & " - " & SStr(UIStrings.safStrings.str_PartnerCountryLenError, strPartnerCountry, FieldToFile(strPartnerCountry, 2, " ")))
+                        AddError(SStr(UIStrings.safStrings.str_Warning) & strPartnerName & " - " & SStr(UIStrings.safStrings.str_CountryTruncatedM, strPartnerCountry, FieldToFile(strPartnerCountry, 2, " ")))
                         strPartnerCountry = FieldToFile(strPartnerCountry, 2, " ")
                     End If
                 End If
@@ -962,7 +962,7 @@ Next_NoSave:
         ' the messages dialog below reports the result.
         If dicErr.Count = 0 Then
             If i2 - 1 > 0 Then
-                mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_ExportOK) & vbCrLf & SStr(UIStrings.safStrings.msg_Rows, CStr(i2 - 1)), SAFMsgBoxStyle.vbInformation)
+                mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_ExportOK) & vbCrLf & SStr(UIStrings.safStrings.str_Exported, CStr(i2 - 1)), SAFMsgBoxStyle.vbInformation)
             Else
                 mCallback.MsgBox(msgDisplay:=1, prompt:=SStr(UIStrings.safStrings.msg_DontExist) & vbNewLine, msgButton:=SAFMsgBoxStyle.vbExclamation)
             End If
@@ -983,10 +983,10 @@ Export_Exit:
         If Trim(strErrAll) <> "" Then
             ' The .err file sits next to the export file and is appended to, never overwritten.
             streamOB = New StreamWriter(FileName & ".err", True)
-            streamOB.WriteLine("****** Errors " & Today() & " " & TimeOfDay() & " ******" & vbNewLine & SStr(UIStrings.safStrings.msg_Rows, CStr(i2 - 1)) & vbNewLine & strErrAll)
+            streamOB.WriteLine("****** Errors " & Today() & " " & TimeOfDay() & " ******" & vbNewLine & SStr(UIStrings.safStrings.str_Exported, CStr(i2 - 1)) & vbNewLine & strErrAll)
             streamOB.Close()
-            strErrAll = SStr(UIStrings.safStrings.msg_Rows, CStr(i2 - 1)) & vbNewLine & _
-                SStr(UIStrings.safStrings.str_MoreInfo, FileName & ".err") & vbNewLine & vbNewLine & _
+            strErrAll = SStr(UIStrings.safStrings.str_Exported, CStr(i2 - 1)) & vbNewLine & _
+                SStr(UIStrings.safStrings.str_ErrorsWritten, FileName & ".err") & vbNewLine & vbNewLine & _
                 strErrAll
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.notStatus, " ")
@@ -1045,12 +1045,12 @@ Err_Exit:
     '* Parameters: SAFConnect - ühendus
     '*             FileName - String, mis sisaldab importimise faili täispika nime
     '******************* Code Start ***********************************
-    Public Function ImportData(ByVal SAFConnect As SAFTypeLibNET.ISAFConnect, ByVal FileName As String) As Object
+    Public Function ImportData(ByVal SAFConnect As SAFTypeLibNET.ISAFConnect, ByVal FileName As String) As Object Implements SAFPluginNET.ISAFImportExportNET.ImportData
         Return Nothing
     End Function
     '******************* Code End ***********************************
 
-    Public ReadOnly Property ImportFileMask() As String
+    Public ReadOnly Property ImportFileMask() As String Implements SAFPluginNET.ISAFImportExportNET.ImportFileMask
         Get
             Return ""
         End Get

@@ -41,7 +41,7 @@ Public Class TelehansaExport
 	Private Sub Class_Initialize_Renamed()
 		mProperties = VB6Helper.VB6Helper.CreateParams
 		With mProperties
-			SAFServFunctions.ParamsValue(mProperties, New String() {"FileMask"}) = SStr(safStrings.str_FileMask, "", "")
+			SAFServFunctions.ParamsValue(mProperties, New String() {"FileMask"}) = SStr(safStrings.strFileMask, "", "")
 		End With
 	End Sub
 	
@@ -417,7 +417,7 @@ Done_Renamed:
 	
 	Public Property IsNETPlugin As Boolean Implements ISAFImportExportNET.IsNETPlugin
 	
-	Public Property Mode() As String
+	Public Property Mode() As String Implements ISAFImportExportNET.Mode
 		Get
 			
 			Mode = _Mode1

@@ -94,6 +94,10 @@ Module UIStrings
         str_ErrTerminalMissing
         str_ExplanationEmpty
         str_OutGoOnly
+        msg_NotBIC
+        str_ImportMask_TextFiles_MASK
+        str_DataFiles
+        msg_WildCardAll
         str_Last
     End Enum
 
@@ -565,6 +569,30 @@ Module UIStrings
         sID = safStrings.str_OutGoOnly
         s_Rus = "Only outgo documents can be exported"
         s_Est = "Saab eksportida ainult väljamineku dokumente"
+        s_Eng = ""
+        Call Map_Str(sID, s_Rus, s_Est, s_Eng)
+
+        sID = safStrings.msg_NotBIC
+        s_Rus = "BIC:'%s' is not correct"
+        s_Est = "BIC:'%s' ei ole õige"
+        s_Eng = ""
+        Call Map_Str(sID, s_Rus, s_Est, s_Eng)
+
+        sID = safStrings.str_ImportMask_TextFiles_MASK
+        s_Rus = "Bank statement file (*%s.imp;*%s.txt)|*%s.imp;*%s.txt;*.*"
+        s_Est = "Panga väljavõtte fail (*%s.imp;*%s.txt)|*%s.imp;*%s.txt;*.*"
+        s_Eng = ""
+        Call Map_Str(sID, s_Rus, s_Est, s_Eng)
+
+        sID = safStrings.str_DataFiles
+        s_Rus = "XML file (*%s.xml)|*%s.xml;*.*"
+        s_Est = "XML fail (*%s.xml)|*%s.xml;*.*"
+        s_Eng = ""
+        Call Map_Str(sID, s_Rus, s_Est, s_Eng)
+
+        sID = safStrings.msg_WildCardAll
+        s_Rus = "All files (*%s.*)|*%s.*"
+        s_Est = "Kõik failid (*%s.*)|*%s.*"
         s_Eng = ""
         Call Map_Str(sID, s_Rus, s_Est, s_Eng)
 

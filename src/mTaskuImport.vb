@@ -42,7 +42,7 @@ Public Class mTaskuImport : Implements Mellaria.SAF.SAFPluginNET.ISAFImportExpor
 
    Private ReadOnly Property ImportFileMask() As String Implements SAFPluginNET.ISAFImportExportNET.ImportFileMask
       Get
-         ImportFileMask = UIStrings.SStr(UIStrings.safStrings.str_FilePattern, "", "")
+         ImportFileMask = UIStrings.SStr(UIStrings.safStrings.strFileMaskXML, "", "")
       End Get
    End Property
 
