@@ -1,0 +1,34 @@
+-- Sample data of the example host: the owner company with its bank accounts, base currency,
+-- options, partners with open invoices and outgoing payments.
+INSERT INTO EREmployee (ID, Code, Name) VALUES (1, 'MARI', 'Mari Maasikas');
+INSERT INTO SAFUser (ID, Name, IDEREmployee) VALUES (1, 'mari', 1);
+INSERT INTO GRCurrency (ID, Code, Name) VALUES (1, 'EUR', 'Euro'), (2, 'USD', 'US dollar');
+INSERT INTO GRCurValue (IDGRCurrency, ChangeDate, ConversionRate) VALUES (2, '2026-12-01', 0.9);
+
+INSERT INTO GRCompany (ID, Code, Name, RegNo, Country, LocationAddr) VALUES
+  (1, 'OWNER', 'Mellaria Demo OU', '10000001', 'EE', 'Tartu mnt 1, Tallinn'),
+  (2, 'KASK', 'Kask ja Poeg AS', '10000002', 'EE', 'Puiestee 5, Tartu'),
+  (3, 'NORD', 'Nordic Supplies AB', '556000-0003', 'SE', 'Storgatan 7, Stockholm'),
+  (4, 'TAMM', 'Tamm OU', '10000004', 'EE', 'Pikk 9, Parnu');
+INSERT INTO GRBank (ID, Code, Name, LocationAddr, CorrespAccount) VALUES
+  (1, 'HAB', 'Swedbank', 'Tallinn', 'HABAEE2X'),
+  (2, 'SEB', 'SEB Pank', 'Tallinn', 'EEUHEE2X'),
+  (3, 'NDEA', 'Nordea Bank', 'Stockholm', 'NDEASESS');
+INSERT INTO GRBankAccount (ID, Code, Name, BankAccNo, IBAN, IDGRBank, IDGRCompany, IDGRCurrency, ForeignAccount, IsDefault) VALUES
+  (1, 'SWED-EUR', 'SWED-EUR', 'EE382200221020145685', 'EE382200221020145685', 1, 1, 1, 0, 1),
+  (2, 'KASK-SEB', 'KASK-SEB', 'EE471000001020145685', 'EE471000001020145685', 2, 2, 1, 0, 1),
+  (3, 'NORD-NDEA', 'NORD-NDEA', '3300-1234567', '', 3, 3, 1, 1, 1);
+
+INSERT INTO SAFOption (Category, Name, OptValue) VALUES
+  ('GRCurrency', 'BaseCurrency', '1'),
+  ('Owner', 'GRCompany', '1'),
+  ('StoredProcs', 'ExportSEPAXML', '0');
+
+-- Outgoing payments: 1 domestic with a reference number, 2 foreign with payment cost and country,
+-- 3 with no partner account, 4 with neither reference nor explanation.
+INSERT INTO gdocument (ID, RefType, DocState, SourceDocNo, DocDate, IDPartner, PartnerName, IDOwnerBAcc, IDPartnerBAcc,
+  IDGRCurrency, TotalAmount, ReferenceNo, Explanation, IsOutGo, PaymentCost, Country) VALUES
+  (101, 'VDBank', 'H', 'P-101', '2026-12-10', 2, 'Kask ja Poeg AS', 1, 2, 1, 1250.5, '1234561', 'Invoice 55', 1, NULL, NULL),
+  (102, 'VDBank', 'H', 'P-102', '2026-12-11', 3, 'Nordic Supplies AB', 1, 3, 1, 310, '', 'Order 7781', 1, 'SHR', 'SE'),
+  (103, 'VDBank', 'H', 'P-103', '2026-12-11', 4, 'Tamm OU', 1, NULL, 1, 99.9, '', 'Rent', 1, NULL, NULL),
+  (104, 'VDBank', 'H', 'P-104', '2026-12-12', 2, 'Kask ja Poeg AS', 1, 2, 1, 40, '', '', 1, NULL, NULL);
