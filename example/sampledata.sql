@@ -3,7 +3,7 @@
 INSERT INTO EREmployee (ID, Code, Name) VALUES (1, 'MARI', 'Mari Maasikas');
 INSERT INTO SAFUser (ID, Name, IDEREmployee) VALUES (1, 'mari', 1);
 INSERT INTO GRCurrency (ID, Code, Name) VALUES (1, 'EUR', 'Euro'), (2, 'USD', 'US dollar');
-INSERT INTO GRCurValue (IDGRCurrency, ChangeDate, ConversionRate) VALUES (2, '2026-12-01', 0.9);
+INSERT INTO GRCurValue (IDGRCurrency, ChangeDate, ConversionRate) VALUES (2, '2026-12-01', 0.9), (2, '2026-12-14', 0.95);
 
 INSERT INTO GRCompany (ID, Code, Name, RegNo, Country, LocationAddr) VALUES
   (1, 'OWNER', 'Mellaria Demo OU', '10000001', 'EE', 'Tartu mnt 1, Tallinn'),
@@ -22,7 +22,20 @@ INSERT INTO GRBankAccount (ID, Code, Name, BankAccNo, IBAN, IDGRBank, IDGRCompan
 INSERT INTO SAFOption (Category, Name, OptValue) VALUES
   ('GRCurrency', 'BaseCurrency', '1'),
   ('Owner', 'GRCompany', '1'),
-  ('StoredProcs', 'ExportSEPAXML', '0');
+  ('StoredProcs', 'ExportSEPAXML', '0'),
+  ('DateFixed', 'BANK', '46357');  -- 2026-12-01 as an OLE date: no bank voucher before it
+INSERT INTO SAFUserOption (IDSAFUser, Category, Name, OptValue) VALUES
+  (NULL, 'VDBankIn', 'GRDocType', '1'),
+  (NULL, 'VDBankIn', 'GRDocSeries', '1'),
+  (1, 'VDBankIn', 'GRBankAccount', '1');
+
+-- Open sales invoices with reference numbers: 201 in EUR, 202 in USD, 203 the next invoice of
+-- 201's reference for the same amount.
+INSERT INTO gdocument (ID, RefType, DocState, SourceDocNo, DocDate, IDPartner, PartnerName, PartnerAddr, IDOwner, IDGRCurrency,
+  TotalAmount, ReferenceNo) VALUES
+  (201, 'SDInvoice', 'H', 'A-201', '2026-12-02', 2, 'Kask ja Poeg AS', 'Puiestee 5, Tartu', 1, 1, 1250.5, '1234561'),
+  (202, 'SDInvoice', 'H', 'A-202', '2026-12-03', 3, 'Nordic Supplies AB', 'Storgatan 7, Stockholm', 1, 2, 500, '7777770'),
+  (203, 'SDInvoice', 'H', 'A-203', '2026-12-09', 2, 'Kask ja Poeg AS', 'Puiestee 5, Tartu', 1, 1, 1250.5, '1234561');
 
 -- Outgoing payments: 1 domestic with a reference number, 2 foreign with payment cost and country,
 -- 3 with no partner account, 4 with neither reference nor explanation.

@@ -1,5 +1,6 @@
 ' Stand-in for the host program's SDK (namespace Mellaria.SAF.SAFCompNET): the messages form, a
-' Windows Forms form with one read-only multiline text box that shows Messages.
+' Windows Forms form with one read-only multiline text box that holds Messages. Runs here have no
+' person at the screen (Xvfb), so ShowDialog prints the messages to the console and returns OK.
 Imports System.Windows.Forms
 
 Namespace Mellaria.SAF.SAFCompNET
@@ -15,6 +16,11 @@ Namespace Mellaria.SAF.SAFCompNET
             Height = 400
             Controls.Add(txtMessages)
         End Sub
+
+        Public Shadows Function ShowDialog() As DialogResult
+            Console.WriteLine(Text & ":" & vbCrLf & Messages)
+            Return DialogResult.OK
+        End Function
 
         Public Property Messages As String
             Get

@@ -163,6 +163,7 @@ Namespace Mellaria.SAF.StandInHost
             Try
                 o.Load()
             Catch ex As SqliteException
+                Console.Error.WriteLine("stand-in host: query failed: " & ex.Message.Replace(vbLf, " ") & " in: " & Source)
                 Return Nothing
             End Try
             Return o

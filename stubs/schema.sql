@@ -8,14 +8,19 @@ CREATE TABLE SAFUserOption (IDSAFUser INTEGER, Category TEXT, Name TEXT, OptValu
 CREATE TABLE SAFUser (ID INTEGER PRIMARY KEY, Name TEXT, IDEREmployee INTEGER);
 CREATE TABLE SAFLog (ID INTEGER PRIMARY KEY, Action INTEGER, ObjName TEXT, ObjID INTEGER, LogText TEXT, IDSAFUser INTEGER, TS DATETIME);
 
-CREATE TABLE GRCurrency (ID INTEGER PRIMARY KEY, Code TEXT, Name TEXT, RFixedRate REAL);
+CREATE TABLE GRCurrency (ID INTEGER PRIMARY KEY, Code TEXT, Name TEXT, FixedRate REAL DEFAULT 0, DivThreshold REAL DEFAULT 0,
+  RFixedRate REAL);
 CREATE TABLE GRCurValue (ID INTEGER PRIMARY KEY, IDGRCurrency INTEGER, ChangeDate DATETIME, ConversionRate REAL);
 CREATE TABLE GRCompany (ID INTEGER PRIMARY KEY, Code TEXT, Name TEXT, RegNo TEXT, Country TEXT, LocationAddr TEXT, RECORD_STATE TEXT DEFAULT 'N');
 CREATE TABLE GRBank (ID INTEGER PRIMARY KEY, Code TEXT, Name TEXT, LocationAddr TEXT, CorrespAccount TEXT);
 CREATE TABLE GRBankAccount (ID INTEGER PRIMARY KEY, Code TEXT, Name TEXT, BankAccNo TEXT, IBAN TEXT, IDGRBank INTEGER,
-  IDGRCompany INTEGER, IDGRCurrency INTEGER, IDBRAccount INTEGER, ForeignAccount INTEGER DEFAULT 0, IsDefault INTEGER DEFAULT 0,
+  IDGRCompany INTEGER, IDGRCurrency INTEGER, IDBRAccount INTEGER, ReferenceNo TEXT, ForeignAccount INTEGER DEFAULT 0, IsDefault INTEGER DEFAULT 0,
   ShowInReport INTEGER DEFAULT 0, RECORD_STATE TEXT DEFAULT 'N');
 CREATE TABLE EREmployee (ID INTEGER PRIMARY KEY, Code TEXT, Name TEXT);
+CREATE TABLE GRCommentType (ID INTEGER PRIMARY KEY, Code TEXT);
+CREATE TABLE GRComment (ID INTEGER PRIMARY KEY, IDGRCommentType INTEGER, IDGRCompany INTEGER, Description TEXT);
+CREATE TABLE GRArticle (ID INTEGER PRIMARY KEY, Code TEXT, Name TEXT, IDMasterArticle INTEGER);
+CREATE TABLE GRTax (ID INTEGER PRIMARY KEY, Code TEXT, IDTaxClass INTEGER);
 
 CREATE TABLE gdocument (ID INTEGER PRIMARY KEY, RefType TEXT, DocState TEXT DEFAULT 'H', BookState TEXT DEFAULT '',
   IsCertified INTEGER DEFAULT 0, IDGRDocType INTEGER, IDGRDocSeries INTEGER, SourceDocNo TEXT, DocName TEXT, DocDate DATETIME,
@@ -25,10 +30,32 @@ CREATE TABLE gdocument (ID INTEGER PRIMARY KEY, RefType TEXT, DocState TEXT DEFA
   IDSAFUser INTEGER, IDEREmployee INTEGER, IDWorker INTEGER, IDBRAccount INTEGER, IDGDContract INTEGER, IDSDOrder INTEGER,
   IDDRStore INTEGER, IDGRDepartment INTEGER, IDGRProject INTEGER, IDGARegister1 INTEGER, IDGARegister2 INTEGER,
   IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER, IDGBRegister1 INTEGER, IDGBRegister2 INTEGER,
-  IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, RECORD_STATE TEXT DEFAULT 'N');
+  IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, IDOwner INTEGER, APInvoice INTEGER DEFAULT 0,
+  ApproxDifference REAL DEFAULT 0, PayerName TEXT, RECORD_STATE TEXT DEFAULT 'N');
+CREATE VIEW SDInvoice AS SELECT * FROM gdocument WHERE RefType='SDInvoice';
+CREATE VIEW SDOrder AS SELECT * FROM gdocument WHERE RefType='SDOrder';
+CREATE VIEW GDContract AS SELECT * FROM gdocument WHERE RefType='GDContract';
+CREATE TABLE SDInvoiceRow (ID INTEGER PRIMARY KEY, IDSDInvoice INTEGER, IDDoc INTEGER, IDGRArticle INTEGER, Amount REAL,
+  IDGRProject INTEGER, IDGRDepartment INTEGER, IDDRStore INTEGER, IDGARegister1 INTEGER, IDGARegister2 INTEGER,
+  IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER, IDGBRegister1 INTEGER, IDGBRegister2 INTEGER,
+  IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER);
+CREATE TABLE SDInvoiceRowPenalty (ID INTEGER PRIMARY KEY, IDSDInvoiceRow INTEGER);
+CREATE TABLE GDTax (ID INTEGER PRIMARY KEY, IDGDocument INTEGER, IDGRTax INTEGER, TaxAmount REAL);
+CREATE TABLE VDVoucherRow (ID INTEGER PRIMARY KEY, IDVDVoucher INTEGER, IDSourceDoc INTEGER, IDSDInvoiceRow INTEGER,
+  Explanation TEXT, Amount REAL, DocAmount REAL, ApproxDifference REAL, IDGRCurrency INTEGER, IDGRCompany INTEGER,
+  IDBRAccount INTEGER, IDGRArticle INTEGER, IDGRProject INTEGER, IDGRDepartment INTEGER, IDDRStore INTEGER, IDWorker INTEGER,
+  IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
+  IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER);
 CREATE TABLE bbooking (ID INTEGER PRIMARY KEY, IDDoc INTEGER, Amount REAL);
 
-CREATE VIEW VDBank AS SELECT D.*, D.TotalAmount AS Amount,
+CREATE VIEW VDBank AS SELECT D.ID, D.RefType, D.DocState, D.BookState, D.IsCertified, D.IDGRDocType, D.IDGRDocSeries,
+  D.SourceDocNo, D.DocName, D.DocDate, D.DealDate, D.PromptDate, D.IDPartner, D.PartnerName, D.PartnerAddr, D.Country,
+  D.IDOwnerBAcc, D.IDPartnerBAcc, D.IDGRCurrency, D.ExchangeRate, D.ReferenceNo, D.Explanation, D.IsOutGo, D.PaymentCost,
+  D.PaymentBalanceCode, D.PaymentType, D.IDSAFUser, D.IDEREmployee, D.IDWorker, D.IDBRAccount, D.IDGDContract, D.IDDRStore,
+  D.IDGRDepartment, D.IDGRProject, D.IDGARegister1, D.IDGARegister2, D.IDGARegister3, D.IDGARegister4, D.IDGARegister5,
+  D.IDGBRegister1, D.IDGBRegister2, D.IDGBRegister3, D.IDGBRegister4, D.IDGBRegister5, D.RECORD_STATE,
+  -- a voucher with rows totals its rows, as the host's posting does
+  ifnull((SELECT SUM(R.Amount) FROM VDVoucherRow R WHERE R.IDVDVoucher=D.ID), D.TotalAmount) AS TotalAmount,
   OB.BankAccNo AS "OwnerBAcc.BankAccNo", OB.Code AS "OwnerBAcc.Code", OK.Code AS "OwnerBAcc.GRBank.Code",
   OK.CorrespAccount AS "OwnerBAcc.GRBank.CorrespAccount",
   PB.BankAccNo AS "PartnerBAcc.BankAccNo", PB.Code AS "PartnerBAcc.Code", PB.ForeignAccount AS "PartnerBAcc.ForeignAccount",
