@@ -30,12 +30,15 @@ INSERT INTO SAFUserOption (IDSAFUser, Category, Name, OptValue) VALUES
   (1, 'VDBankIn', 'GRBankAccount', '1');
 
 -- Open sales invoices with reference numbers: 201 in EUR, 202 in USD, 203 the next invoice of
--- 201's reference for the same amount.
+-- 201's reference for the same amount, 204 to 206 paid in the B4B, Alert and Moka samples.
 INSERT INTO gdocument (ID, RefType, DocState, SourceDocNo, DocDate, IDPartner, PartnerName, PartnerAddr, IDOwner, IDGRCurrency,
   TotalAmount, ReferenceNo) VALUES
   (201, 'SDInvoice', 'H', 'A-201', '2026-12-02', 2, 'Kask ja Poeg AS', 'Puiestee 5, Tartu', 1, 1, 1250.5, '1234561'),
   (202, 'SDInvoice', 'H', 'A-202', '2026-12-03', 3, 'Nordic Supplies AB', 'Storgatan 7, Stockholm', 1, 2, 500, '7777770'),
-  (203, 'SDInvoice', 'H', 'A-203', '2026-12-09', 2, 'Kask ja Poeg AS', 'Puiestee 5, Tartu', 1, 1, 1250.5, '1234561');
+  (203, 'SDInvoice', 'H', 'A-203', '2026-12-09', 2, 'Kask ja Poeg AS', 'Puiestee 5, Tartu', 1, 1, 1250.5, '1234561'),
+  (204, 'SDInvoice', 'H', 'A-204', '2026-12-04', 4, 'Tamm OU', 'Pikk 9, Parnu', 1, 1, 75, '1111113'),
+  (205, 'SDInvoice', 'H', 'A-205', '2026-12-05', 2, 'Kask ja Poeg AS', 'Puiestee 5, Tartu', 1, 1, 120, '2222226'),
+  (206, 'SDInvoice', 'H', 'A-206', '2026-12-06', 2, 'Kask ja Poeg AS', 'Puiestee 5, Tartu', 1, 1, 42, '3333339');
 
 -- Outgoing payments: 1 domestic with a reference number, 2 foreign with payment cost and country,
 -- 3 with no partner account, 4 with neither reference nor explanation.

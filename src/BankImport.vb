@@ -132,7 +132,9 @@ Public Class BankImport
             GoTo Cleanup
         End If
 
-        For Each f As String In Directory.GetFiles(mFilePath)
+        ' Listed with the system's separator and handed on with "\", since MONO_IOMAP does not map
+        ' the folder of a directory listing.
+        For Each f As String In Directory.GetFiles(Replace(mFilePath, "\", Path.DirectorySeparatorChar)).Select(Function(n) Replace(n, Path.DirectorySeparatorChar, "\"))
             Buffer = f
             ' Names ending in "sig", in any case, are neither imported nor moved.
             If Right(Buffer, 3) <> "sig" Then

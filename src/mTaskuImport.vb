@@ -152,7 +152,9 @@ Public Class mTaskuImport : Implements Mellaria.SAF.SAFPluginNET.ISAFImportExpor
          GoTo label_exit
       End If
 
-      FileNames = Directory.GetFiles(mFilePath)
+      ' Listed with the system's separator and handed on with "\", since MONO_IOMAP does not map
+      ' the folder of a directory listing.
+      FileNames = Directory.GetFiles(Replace(mFilePath, "\", Path.DirectorySeparatorChar)).Select(Function(n) Replace(n, Path.DirectorySeparatorChar, "\")).ToArray()
 
       For Each OneFileName In FileNames
 
@@ -483,6 +485,7 @@ label_exit:
                      xCD = ""
                      xStatus = ""
                      xBookingDate = Date.FromOADate(0)
+                     xValueDate = Date.FromOADate(0)
                      DomainCode = ""
                      DomainFamilyCode = ""
                      DomainSubFamilyCode = ""

@@ -98,6 +98,6 @@ CREATE TABLE SAFBTransaction (ID INTEGER PRIMARY KEY, MsgId TEXT, StmtId TEXT, O
   DomainCode TEXT, DomainFamilyCode TEXT, DomainSubFamilyCode TEXT, PropCode TEXT, Issuer TEXT, InstructionId TEXT,
   PropRefType TEXT, PropReference TEXT, InstructedAmount REAL, InstructedCurrency TEXT, TranAmount REAL, TranCurrency TEXT,
   PartnerName TEXT, PartnerIdentity TEXT, PartnerAcc TEXT, PartnerBIC TEXT, Explanation TEXT, PartnerAddress TEXT,
-  Reference TEXT, Filename TEXT, TS DATETIME, IDGDocument INTEGER, idvptelebank INTEGER);
+  Reference TEXT, Filename TEXT, TS DATETIME, DocDate DATETIME, IDGDocument INTEGER, idvptelebank INTEGER);
 CREATE VIEW Q_SAFBTransaction AS SELECT T.ID, C.ID AS IDGRCurrency, A.ID AS IDGRBankAccount
   FROM SAFBTransaction T LEFT JOIN GRCurrency C ON C.Code=T.Currency LEFT JOIN GRBankAccount A ON A.BankAccNo=T.OwnerAcc;
