@@ -1,6 +1,8 @@
 -- Sample data of the example host: the owner company with its bank accounts, base currency,
 -- options, partners with open invoices and outgoing payments.
-INSERT INTO EREmployee (ID, Code, Name) VALUES (1, 'MARI', 'Mari Maasikas');
+INSERT INTO EREmployee (ID, Code, Name, FirstName, Surname, Street, Town_County, PostCode, Region) VALUES
+  (1, 'MARI', 'Mari Maasikas', 'Mari', 'Maasikas', 'Lai 3', 'Tallinn', '10133', 'Harjumaa'),
+  (2, 'JAAN', 'Jaan Tamm', 'Jaan', 'Tamm', 'Ringi 12', 'Parnu', '80010', 'Parnumaa');
 INSERT INTO SAFUser (ID, Name, IDEREmployee) VALUES (1, 'mari', 1);
 INSERT INTO GRCurrency (ID, Code, Name) VALUES (1, 'EUR', 'Euro'), (2, 'USD', 'US dollar');
 INSERT INTO GRCurValue (IDGRCurrency, ChangeDate, ConversionRate) VALUES (2, '2026-12-01', 0.9), (2, '2026-12-14', 0.95);
@@ -48,3 +50,20 @@ INSERT INTO gdocument (ID, RefType, DocState, SourceDocNo, DocDate, IDPartner, P
   (102, 'VDBank', 'H', 'P-102', '2026-12-11', 3, 'Nordic Supplies AB', 1, 3, 1, 310, '', 'Order 7781', 1, 'SHR', 'SE'),
   (103, 'VDBank', 'H', 'P-103', '2026-12-11', 4, 'Tamm OU', 1, NULL, 1, 99.9, '', 'Rent', 1, NULL, NULL),
   (104, 'VDBank', 'H', 'P-104', '2026-12-12', 2, 'Kask ja Poeg AS', 1, 2, 1, 40, '', '', 1, NULL, NULL);
+
+-- Payroll: report 301 pays Mari her net pay and Jaan his, less a holdback paid to his second
+-- account. Purchase invoices 401 and 402 repay the two workers' expenses.
+INSERT INTO WRPerson (ID, Code, IDEREmployee, CountryCode, BankAccNo, IDGRBank, AccountOwner, BankAccNo2, IDGRBank2,
+  AccountOwner2, IDWRPayHoldback2) VALUES
+  (1, 'P-MARI', 1, 'EE', 'EE471000001020145685', 2, '', NULL, NULL, NULL, NULL),
+  (2, 'P-JAAN', 2, 'EE', 'EE382200221020145685', 1, '', 'EE471000001020145685', 2, 'Kask ja Poeg AS', 7);
+INSERT INTO WPReport (ID, SourceDocNo, DocDate, CurrencyMode) VALUES (301, 'PAY-12', '2026-12-31', '');
+INSERT INTO WDocumentRow (ID, IDWDocument, IDWRPerson, IDWRPayHoldback, Amount) VALUES
+  (1, 31, 1, NULL, 1500), (2, 31, 2, NULL, 1200), (3, 31, 2, 7, 150);
+INSERT INTO WPReportRow (ID, IDWPReport, IDWRPerson, IDWRPayHoldback, IDWDocumentRow, AmountBase, AmountRef) VALUES
+  (1, 301, 1, NULL, 1, 1500, 1500), (2, 301, 2, NULL, 2, 1200, 1200), (3, 301, 2, 7, 3, 150, 150);
+INSERT INTO gdocument (ID, RefType, DocState, SourceDocNo, DocDate, IDGRCurrency, TotalAmount) VALUES
+  (401, 'PDInvoice', 'H', 'E-401', '2026-12-12', 1, 35.5),
+  (402, 'PDInvoice', 'H', 'E-402', '2026-12-13', 1, 64.2);
+INSERT INTO PDInvoiceRow (IDPDInvoice, IDWorker, AmountBase, AmountRef) VALUES
+  (401, 1, 20.5, 20.5), (401, 1, 15, 15), (402, 2, 64.2, 64.2);

@@ -250,6 +250,8 @@ Line1:
         Else
             If Trim(ErrStr) = "" Then
                 mCallback.MsgBox(123, SStr(safStrings.str_ExportOK), SAFMsgBoxStyle.vbInformation, "", "", 0)
+            Else
+                mCallback.MsgBox(123, Trim(ErrStr), SAFMsgBoxStyle.vbExclamation, "", "", 0)
             End If
         End If
 

@@ -23,6 +23,10 @@ Namespace Mellaria.SAF.StandInHost
             SqliteFunction.RegisterFunction(GetType(LeftFunction))
             Db = New SqliteConnection("Data Source=" & DatabaseFile & ";Version=3")
             Db.Open()
+            ' The host database's column catalogue, as INFORMATION_SCHEMA.COLUMNS
+            Using cmd = New SqliteCommand("ATTACH ':memory:' AS INFORMATION_SCHEMA; CREATE TABLE INFORMATION_SCHEMA.COLUMNS AS SELECT m.name AS TABLE_NAME, c.name AS COLUMN_NAME FROM sqlite_master m, pragma_table_info(m.name) c WHERE m.type IN ('table', 'view')", Db)
+                cmd.ExecuteNonQuery()
+            End Using
             mUserID = UserID
             Me.Callback = If(Callback, New ConsoleCallback)
             mParent = New SqliteApplication(Me)
