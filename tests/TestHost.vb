@@ -1,6 +1,10 @@
 Imports Mellaria.SAF.SAFBankImpExpNET
 Imports Mellaria.SAF.SAFPluginNET
+Imports Mellaria.SAF.ServFunctions
 Imports Mellaria.SAF.StandInHost
+
+' The plug-ins keep their state in shared modules, as in the host: one test at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>A stand-in host over a new database made from the schema and the example's sample data, in a folder of its own.</summary>
 Public Class TestHost
@@ -35,10 +39,44 @@ Public Class TestHost
         Return p
     End Function
 
+    ''' <summary>Runs an import the way the host does, with Properties from key=value pairs (paths split on "/").</summary>
+    Public Function Import(Name As String, FileName As String, ParamArray Properties() As String) As ISAFImportExportNET
+        Dim p = Plugin(Name)
+        SetProperties(p, Properties)
+        p.ImportData(Connect, FileName)
+        Return p
+    End Function
+
+    ''' <summary>Runs an export of the SAFType documents the way the host does.</summary>
+    Public Sub Export(Name As String, SAFType As String, Selection As Object, FileName As String, ParamArray Properties() As String)
+        Dim p = Plugin(Name)
+        SetProperties(p, Properties)
+        p.ExportData(Connect.Parent.InitObject(SAFType), Selection, FileName)
+    End Sub
+
+    Private Sub SetProperties(p As ISAFImportExportNET, Properties() As String)
+        For Each pair In Properties
+            Dim i = pair.IndexOf("="c)
+            ParamsValue(p.Properties, pair.Substring(0, i).Split("/"c)) = pair.Substring(i + 1)
+        Next
+    End Sub
+
+    ''' <summary>Whether the callback was told something containing Text.</summary>
+    Public Function Said(Text As String) As Boolean
+        Return Callback.Messages.Any(Function(m) m.Contains(Text))
+    End Function
+
+    ''' <summary>The test's folder with "\" separators, ending in "\".</summary>
+    Public ReadOnly Property Win As String
+        Get
+            Return Folder.Replace("/", "\") & "\"
+        End Get
+    End Property
+
     ''' <summary>A copy of an example sample file in the test's folder, named with "\" as the library expects.</summary>
     Public Function Sample(Name As String) As String
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "samples", Name), Path.Combine(Folder, Name))
-        Return Folder.Replace("/", "\") & "\" & Name
+        Return Win & Name
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -1,0 +1,56 @@
+Imports Mellaria.SAF.ServFunctions
+
+Public Class MTaskuImportTests
+
+    <Fact>
+    Public Sub CamtRowsStandOnceWithTheirOwnDates()
+        Using host As New TestHost
+            Dim file = host.Sample("mtasku-camt054.xml")
+            Dim plugin = host.Import("mTaskuImport", file)
+            Assert.Equal(2L, host.Scalar("SELECT COUNT(*) FROM SAFBTransaction"))
+            Assert.Equal(2L, host.Scalar("SELECT COUNT(*) FROM vptelebankrow WHERE idvptelebank=" & CStr(ParamsValue(plugin.Properties, "MsgId"))))
+            Assert.Equal(#12/13/2026#, host.Scalar("SELECT BookingDate FROM SAFBTransaction WHERE EntryReference='MT-0001' AND InstructionId='MT-INSTR-1' AND Issuer='mTasku'"))
+            Assert.Equal(#12/14/2026#, host.Scalar("SELECT BookingDate FROM SAFBTransaction WHERE EntryReference='MT-0002'"))
+            Assert.True(host.Said("ImportTransaction on SAFBTransaction"))
+            host.Import("mTaskuImport", file)
+            Assert.Equal(2L, host.Scalar("SELECT COUNT(*) FROM SAFBTransaction"))
+            Assert.True(IO.File.Exists(host.Folder & "/mtasku-camt054.xml"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OtherTableTakesTheBatchOnItsRows()
+        Using host As New TestHost
+            host.Run("CREATE TABLE BankRows AS SELECT * FROM SAFBTransaction WHERE 0")
+            Dim plugin = host.Import("mTaskuImport", host.Sample("mtasku-camt054.xml"), "TableName=BankRows")
+            Assert.Equal(2L, host.Scalar("SELECT COUNT(*) FROM BankRows WHERE idvptelebank=" & CStr(ParamsValue(plugin.Properties, "MsgId"))))
+            Assert.Equal(0L, host.Scalar("SELECT COUNT(*) FROM vptelebankrow"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FolderModeMovesImportedFilesUnlessTransactionsAreDisabled()
+        Using host As New TestHost
+            For Each d In {"in", "done", "err"}
+                Directory.CreateDirectory(host.Folder & "/" & d)
+            Next
+            IO.File.Copy(host.Sample("mtasku-camt054.xml").Replace("\", "/"), host.Folder & "/in/a.xml")
+            Dim folders = {"General/FilePath=" & host.Win & "in", "General/OutPath=" & host.Win & "done", "General/ErrorsPath=" & host.Win & "err"}
+            host.Import("mTaskuImport", "", folders.Concat({"DisableImportTransactions=1"}).ToArray())
+            Assert.True(IO.File.Exists(host.Folder & "/in/a.xml"))
+            host.Import("mTaskuImport", "", folders)
+            Assert.True(IO.File.Exists(host.Folder & "/done/a.xml"))
+            Assert.Equal(2L, host.Scalar("SELECT COUNT(*) FROM SAFBTransaction"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FileThatIsNotCamtGivesErrXml()
+        Using host As New TestHost
+            host.Import("mTaskuImport", host.Sample("b4b-statement.xml"))
+            Assert.True(host.Said("Invalid XML structure"))
+            Assert.Equal(0L, host.Scalar("SELECT COUNT(*) FROM SAFBTransaction"))
+        End Using
+    End Sub
+
+End Class
