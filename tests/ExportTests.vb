@@ -1,21 +1,11 @@
-Imports System.Xml
-
 ''' <summary>SEPAExport and TelehansaExport: outgoing payments to a bank file.</summary>
 Public Class ExportTests
-
-    Private Shared Function Pain(FileName As String) As Func(Of String, String)
-        Dim doc As New XmlDocument
-        doc.Load(FileName)
-        Dim ns As New XmlNamespaceManager(doc.NameTable)
-        ns.AddNamespace("p", "urn:iso:std:iso:20022:tech:xsd:pain.001.001.03")
-        Return Function(xpath) doc.SelectSingleNode(xpath, ns)?.InnerText
-    End Function
 
     <Fact>
     Public Sub ValidPaymentsGoToPain001AndTheOthersToTheErrorFile()
         Using host As New TestHost
             host.Export("SepaExport", "VDBank", Nothing, host.Win & "pay")
-            Dim x = Pain(host.Folder & "/pay.xml")
+            Dim x = TestHost.Pain(host.Folder & "/pay.xml")
             Assert.Equal("2", x("//p:GrpHdr/p:NbOfTxs"))
             Assert.Equal("1560.50", x("//p:GrpHdr/p:CtrlSum"))
             Assert.Equal("1", x("//p:GrpHdr/p:MsgId"))
@@ -46,7 +36,7 @@ Public Class ExportTests
             Assert.Contains("N-106 12.12.2026 - Receiver's IBAN:'EE471000001020145686' is not correct", errors)
             Assert.Contains("BIC:'XX1' is not correct", errors)
             Assert.Contains("Receiver bank account:'EE47 1000 0010 2014 5685', spaces eliminated", errors)
-            Dim x = Pain(host.Folder & "/pay.xml")
+            Dim x = TestHost.Pain(host.Folder & "/pay.xml")
             Assert.Equal("1", x("//p:GrpHdr/p:NbOfTxs"))
             Assert.Equal("EE471000001020145685", x("//p:CdtTrfTxInf[p:PmtId/p:EndToEndId='N-108']/p:CdtrAcct/p:Id/p:IBAN"))
         End Using

@@ -1,21 +1,11 @@
-Imports System.Xml
-
 ''' <summary>SEPAExportM: one SEPA batch for a payroll report or for purchase invoices.</summary>
 Public Class SEPAExportMTests
-
-    Private Shared Function Pain(FileName As String) As Func(Of String, String)
-        Dim doc As New XmlDocument
-        doc.Load(FileName)
-        Dim ns As New XmlNamespaceManager(doc.NameTable)
-        ns.AddNamespace("p", "urn:iso:std:iso:20022:tech:xsd:pain.001.001.03")
-        Return Function(xpath) doc.SelectSingleNode(xpath, ns)?.InnerText
-    End Function
 
     <Fact>
     Public Sub PayrollReportPaysEachPersonAndAccountAndMarksTheRowsSent()
         Using host As New TestHost
             host.Export("SepaExportM", "WPReport", 301, host.Win & "payroll")
-            Dim x = Pain(host.Folder & "/payroll.xml")
+            Dim x = TestHost.Pain(host.Folder & "/payroll.xml")
             Assert.Equal("3", x("//p:GrpHdr/p:NbOfTxs"))
             Assert.Equal("2850.00", x("//p:PmtInf/p:CtrlSum"))
             Assert.Equal("SALA", x("//p:PmtInf/p:PmtTpInf/p:CtgyPurp/p:Cd"))
@@ -29,7 +19,7 @@ Public Class SEPAExportMTests
     Public Sub PurchaseInvoicesAreSummedPerWorker()
         Using host As New TestHost
             host.Export("SepaExportM", "PDInvoice", {401, 402}, host.Win & "expenses")
-            Dim x = Pain(host.Folder & "/expenses.xml")
+            Dim x = TestHost.Pain(host.Folder & "/expenses.xml")
             Assert.Equal("2", x("//p:GrpHdr/p:NbOfTxs"))
             Assert.Equal("99.70", x("//p:GrpHdr/p:CtrlSum"))
             Assert.Equal("35.50", x("//p:CdtTrfTxInf[p:Cdtr/p:Nm='Mari Maasikas']/p:Amt/p:InstdAmt"))
@@ -53,7 +43,7 @@ Public Class SEPAExportMTests
         Using host As New TestHost
             host.Run("UPDATE WRPerson SET BankAccNo='EE471000001020145686' WHERE ID=1")
             host.Export("SepaExportM", "WPReport", 301, host.Win & "payroll")
-            Assert.Equal("2", Pain(host.Folder & "/payroll.xml")("//p:GrpHdr/p:NbOfTxs"))
+            Assert.Equal("2", TestHost.Pain(host.Folder & "/payroll.xml")("//p:GrpHdr/p:NbOfTxs"))
             Assert.Contains("Receiver's IBAN:'EE471000001020145686' is not correct", IO.File.ReadAllText(host.Folder & "/payroll.xml.err"))
         End Using
     End Sub

@@ -73,6 +73,15 @@ Public Class TestHost
         End Get
     End Property
 
+    ''' <summary>A pain.001 file read back: the text at an XPath, with prefix p for its namespace.</summary>
+    Public Shared Function Pain(FileName As String) As Func(Of String, String)
+        Dim doc As New Xml.XmlDocument
+        doc.Load(FileName)
+        Dim ns As New Xml.XmlNamespaceManager(doc.NameTable)
+        ns.AddNamespace("p", "urn:iso:std:iso:20022:tech:xsd:pain.001.001.03")
+        Return Function(xpath) doc.SelectSingleNode(xpath, ns)?.InnerText
+    End Function
+
     ''' <summary>A copy of an example sample file in the test's folder, named with "\" as the library expects.</summary>
     Public Function Sample(Name As String) As String
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "samples", Name), Path.Combine(Folder, Name))
