@@ -110,9 +110,7 @@ Namespace Mellaria.SAF.StandInHost
         Public Function Execute(Command As String, Params As ISAFParams) As Object Implements ISAFConnect.Execute
             Select Case LCase(Command)
                 Case "fieldexists"
-                    Using cmd = Me.Command("SELECT COUNT(*) FROM pragma_table_info(@p0) WHERE name=@p1 COLLATE NOCASE", ParamsValue(Params, "TableName"), ParamsValue(Params, "fieldName"))
-                        Return CLng(cmd.ExecuteScalar()) > 0
-                    End Using
+                    Return CLng(Scalar("SELECT COUNT(*) FROM pragma_table_info(@p0) WHERE name=@p1 COLLATE NOCASE", ParamsValue(Params, "TableName"), ParamsValue(Params, "fieldName"))) > 0
                 Case "executesp"
                     Callback.MsgBox(0, "Stand-in host: the database has no stored procedure " & CStr(ParamsValue(Params, "Name")) & "; called with " & DescribeParams(Params))
                     Return False
