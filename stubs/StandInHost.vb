@@ -395,6 +395,17 @@ Namespace Mellaria.SAF.StandInHost
                 s = s.Substring(0, m2.Index) & "SELECT " & s.Substring(start, e - start) & " LIMIT " & m2.Groups(1).Value & s.Substring(e)
                 m2 = Regex.Match(s, "\bselect\s+top\s+(\d+)\s", RegexOptions.IgnoreCase)
             End While
+            ' UPDATE alias SET ... FROM list [WHERE ...]: the alias's table is the target, joined back to the list on its ID
+            Dim m3 = Regex.Match(s, "^\s*update\s+(\w+)\s+set\s", RegexOptions.IgnoreCase)
+            Dim f = If(m3.Success, TopLevel(s, "from", m3.Index + m3.Length), -1)
+            If f >= 0 Then
+                Dim w = TopLevel(s, "where", f)
+                Dim list = s.Substring(f + 4, If(w < 0, s.Length, w) - f - 4)
+                Dim al = m3.Groups(1).Value
+                Dim t = Regex.Match(list, "(?:^|\bjoin\b|,)\s*(\w+)\s+(?:as\s+)?" & al & "\b(?!\s*\.)", RegexOptions.IgnoreCase)
+                s = "UPDATE " & If(t.Success, t.Groups(1).Value, al) & " AS tsql_target SET " & s.Substring(m3.Index + m3.Length, f - m3.Index - m3.Length) &
+                    " FROM " & list & " WHERE tsql_target.ID=" & al & ".ID" & If(w < 0, "", " AND (" & s.Substring(w + 5) & ")")
+            End If
             Return s
         End Function
 
@@ -414,6 +425,14 @@ Namespace Mellaria.SAF.StandInHost
                 End If
             Next
             Return s.Length
+        End Function
+
+        ''' <summary>Index of the first Keyword after start outside any parentheses, or -1.</summary>
+        Private Function TopLevel(s As String, Keyword As String, start As Integer) As Integer
+            For Each m As Match In New Regex("\b" & Keyword & "\b", RegexOptions.IgnoreCase).Matches(s, start)
+                If EndOfScope(s, m.Index) = s.Length Then Return m.Index
+            Next
+            Return -1
         End Function
 
         ''' <summary>The two arguments after start, and the index after the closing ")".</summary>

@@ -57,7 +57,11 @@ CREATE TABLE WPReport (ID INTEGER PRIMARY KEY, SourceDocNo TEXT, DocDate DATETIM
 CREATE TABLE WPReportRow (ID INTEGER PRIMARY KEY, IDWPReport INTEGER, IDWRPerson INTEGER, IDWRPayHoldback INTEGER,
   IDWDocumentRow INTEGER, AmountBase REAL, AmountRef REAL);
 CREATE TABLE WDocumentRow (ID INTEGER PRIMARY KEY, IDWDocument INTEGER, IDWRPerson INTEGER, IDWRPayHoldback INTEGER,
-  IDVDVoucherRow INTEGER, SentTS DATETIME, Amount REAL);
+  IDVDVoucherRow INTEGER, SentTS DATETIME, Amount REAL, IDWorker INTEGER, IDGRDepartment INTEGER, IDGRProject INTEGER,
+  IDGRArticle INTEGER, IDGRCompany INTEGER, IDDRStore INTEGER, IDBRAccount INTEGER, IDInterimAccount INTEGER,
+  IDExpenseAccount INTEGER, IDWRIncome INTEGER, IDWROECD INTEGER, IDGARegister1 INTEGER, IDGARegister2 INTEGER,
+  IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER, IDGBRegister1 INTEGER, IDGBRegister2 INTEGER,
+  IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER);
 CREATE TABLE GDocRel (ID INTEGER PRIMARY KEY, IDPrevDoc INTEGER, IDNextDoc INTEGER);
 CREATE TABLE bbooking (ID INTEGER PRIMARY KEY, IDDoc INTEGER, Amount REAL);
 
@@ -81,6 +85,11 @@ CREATE VIEW VDBank AS SELECT D.ID, D.RefType, D.DocState, D.BookState, D.IsCerti
   LEFT JOIN GRCompany P ON P.ID=D.IDPartner LEFT JOIN GRCurrency C ON C.ID=D.IDGRCurrency
   WHERE D.RefType='VDBank';
 CREATE VIEW VDVoucher AS SELECT * FROM VDBank;
+-- a voucher's row with its partner's name and address, written back to the voucher
+CREATE VIEW L_VDVoucher AS SELECT ID, ID AS IDRef, PartnerName, PartnerAddr FROM gdocument WHERE RefType='VDBank';
+CREATE TRIGGER L_VDVoucher_Update INSTEAD OF UPDATE ON L_VDVoucher BEGIN
+  UPDATE gdocument SET PartnerName=NEW.PartnerName, PartnerAddr=NEW.PartnerAddr WHERE ID=OLD.ID;
+END;
 
 CREATE TRIGGER VDBank_Insert INSTEAD OF INSERT ON VDBank BEGIN
   INSERT INTO gdocument (ID, RefType, DocState, IDGRDocType, IDGRDocSeries, SourceDocNo, DocName, DocDate, DealDate, IDPartner,

@@ -10,7 +10,7 @@ Public Class BankImportTests
             Dim plugin = host.Import("BankImport", file)
             Assert.Equal(2L, host.Scalar("SELECT COUNT(*) FROM SAFBTransaction"))
             Assert.Equal(1250.5, host.Scalar("SELECT Amount FROM SAFBTransaction WHERE EntryReference='NTRY-0001' AND CD='CRDT' AND Reference='1234561' AND PartnerAcc='EE471000001020145685'"))
-            Assert.Equal(2L, host.Scalar("SELECT COUNT(*) FROM vptelebankrow WHERE idvptelebank=" & CStr(ParamsValue(plugin.Properties, "MsgId"))))
+            Assert.Equal(2L, host.Scalar("SELECT COUNT(*) FROM vptelebankrow WHERE idgrcurrency=1 AND idgrbankaccount=1 AND idvptelebank=" & CStr(ParamsValue(plugin.Properties, "MsgId"))))
             Assert.True(host.Said("ImportTransaction on SAFBTransaction"))
             Assert.Equal(0L, host.Scalar("SELECT COUNT(*) FROM VPTelebank"))
             host.Import("BankImport", file)
