@@ -377,7 +377,7 @@ Public Class TelehansaImport
                         ' after it the length is negative, Mid raises, and the import stops at
                         ' catch_err.
                         l_strReferenceNo = Trim(Mid(l_strExplanation, l_intPos + 6, InStr(l_intPos, l_strExplanation, ";", vbTextCompare) - l_intPos - 6))
-                        l_strReferenceNo = Replace(l_strReferenceNo, ".", Format(0, "."), 1, -1, vbTextCompare)
+                        l_strReferenceNo = Replace(l_strReferenceNo, ".", VB6Helper.VB6Helper.Vb6Format(0, "."), 1, -1, vbTextCompare)
                     End If
                     l_intPos = InStr(1, l_strExplanation, " NR:", vbTextCompare)
                     ' The document number is taken from Sisu only when the fixed
@@ -392,7 +392,7 @@ Public Class TelehansaImport
                     l_intPos = InStr(1, l_strExplanation, "SUMMA:", vbTextCompare)
                     If l_intPos > 0 Then
                         l_strReferenceNo = Trim(Mid(l_strExplanation, l_intPos + 6, InStr(l_intPos, l_strExplanation, " KOM", vbTextCompare) - l_intPos - 6))
-                        l_strReferenceNo = Replace(l_strReferenceNo, ".", Format(0, "."), 1, -1, vbTextCompare)
+                        l_strReferenceNo = Replace(l_strReferenceNo, ".", VB6Helper.VB6Helper.Vb6Format(0, "."), 1, -1, vbTextCompare)
                     End If
                     l_intPos = InStr(1, l_strExplanation, " NR:", vbTextCompare)
                     If l_intPos > 0 And GetTHField(thFields.thDokNr) = "" Then l_strDocNo = Trim(Mid(l_strExplanation, l_intPos + 4, 8))
@@ -418,7 +418,7 @@ Public Class TelehansaImport
                     If Not l_cdbInsert.EOF Then
                         If Trim(l_cdbInsert.Field("Description")) <> "" Then l_strTerminalNo = Trim(l_cdbInsert.Field("Description"))
                         l_strSourceID = l_cdbInsert.Field("IDGRCompany")
-                        l_strInvoiceID = l_cdbInsert.Field("InvoiceID")
+                        If CStr(l_cdbInsert.Field("InvoiceID")) <> "" Then l_strInvoiceID = l_cdbInsert.Field("InvoiceID")
                         l_intInvoiceCount = l_cdbInsert.Field("InvoiceCount")
                     Else
                         l_strTerminalNo = ""
@@ -436,7 +436,7 @@ Public Class TelehansaImport
                 End If
                 l_cdbInsert = mSAFConnect.Parent.InitObject("SELECT C.IDGRCompany" &
                     vbNewLine & "FROM GRComment C INNER JOIN GRCommentType CT ON CT.ID=C.IDGRCommentType" &
-                    vbNewLine & "WHERE CT.Code='Sissemaksekaart' AND CSTR(C.Description)='" & SQLReplace(l_strDocNo) & "'", "", "", "", 1)
+                    vbNewLine & "WHERE CT.Code='Sissemaksekaart' AND cast(C.Description as nvarchar(2000))='" & SQLReplace(l_strDocNo) & "'", "", "", "", 1)
                 If Not l_cdbInsert.EOF Then
                     l_strSourceID = l_cdbInsert.Field("IDGRCompany")
                 End If
@@ -715,6 +715,8 @@ label_1:
             End With
             l_cdbInsert = Nothing
         End If
+        ' True only when the end is reached. Any jump to catch_err leaves the result Nothing.
+        l_varReturn = True
 catch_err:
         mErrDescr = Err.Description
         On Error Resume Next
