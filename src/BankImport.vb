@@ -574,10 +574,10 @@ EndLoop2:
         ' After a completed branch, the source file stays in place in single-file mode.
         If OneFile Then GoTo Cleanup
 ' In folder mode the source file is moved to MoveFileName unless bFileImportError is set,
-' replacing a file of that name there. Jumps to this label bypass the True result, so the caller
-' stops the folder loop.
+' replacing a file of that name there; in single-file mode it stays in place. Jumps to this label
+' bypass the True result, so the caller stops the folder loop.
 loppu:
-        If Not bFileImportError Then
+        If Not bFileImportError And Not OneFile Then
             If File.Exists(MoveFileName) Then File.Delete(MoveFileName)
             File.Move(FileName, MoveFileName)
         End If

@@ -59,6 +59,7 @@ Public Class BankImportTests
             host.Import("BankImport", file)
             Assert.True(host.Said(Message))
             Assert.Equal(0L, host.Scalar("SELECT COUNT(*) FROM VDVoucherRow"))
+            Assert.True(IO.File.Exists(host.Folder & "/alert.xml"))
         End Using
     End Sub
 
