@@ -629,7 +629,7 @@ Public Class SEPAExportM
                     ' Rebuilt for each grouped row. It selects the report rows that were merged
                     ' into this transfer by repeating the same CASE filters with the current row's
                     ' account, bank code, owner name and person. Quotes in these values are
-                    ' doubled. The document row IDs it returns are gathered after Next_NoSave.
+                    ' doubled. The document row IDs it returns are gathered for written transfers.
                     sqlstring = "select r.idwdocumentrow" & vbNewLine & _
                     " from wpreportrow r" & vbNewLine & _
                         vbTab & "inner join wrperson p on r.idwrperson=p.id" & vbNewLine & _
@@ -846,14 +846,6 @@ Public Class SEPAExportM
                 EndDOMElement(domRmtInf)
                 EndDOMElement(domCdtTrfTxInf)
                 i2 += 1
-Next_NoSave:
-                ' Notify returns False when the user cancels. The export then stops without saving
-                ' the file.
-                If Not mCallback.Notify(123, SAFTypeLibNET.enuSAFNotifies.notProgress, SStr(UIStrings.safStrings.str_Exporting) & " (" & i2 & "/" & objBookSet.Count & ")") Then
-                    strErrAll = ""
-                    GoTo Export_Exit
-                End If
-
                 ' Collects the document row IDs for this group so they can be marked as sent after
                 ' the file is saved.
                 If blnIsPayroll Then
@@ -865,6 +857,14 @@ Next_NoSave:
                         Loop
                     End If
                 End If
+Next_NoSave:
+                ' Notify returns False when the user cancels. The export then stops without saving
+                ' the file.
+                If Not mCallback.Notify(123, SAFTypeLibNET.enuSAFNotifies.notProgress, SStr(UIStrings.safStrings.str_Exporting) & " (" & i2 & "/" & objBookSet.Count & ")") Then
+                    strErrAll = ""
+                    GoTo Export_Exit
+                End If
+
                 .NextRec()
             Loop
         End With

@@ -45,6 +45,7 @@ Public Class SEPAExportMTests
             host.Export("SepaExportM", "WPReport", 301, host.Win & "payroll")
             Assert.Equal("2", TestHost.Pain(host.Folder & "/payroll.xml")("//p:GrpHdr/p:NbOfTxs"))
             Assert.Contains("Receiver's IBAN:'EE471000001020145686' is not correct", IO.File.ReadAllText(host.Folder & "/payroll.xml.err"))
+            Assert.Equal("2,3", host.Scalar("SELECT group_concat(ID) FROM (SELECT ID FROM WDocumentRow WHERE SentTS IS NOT NULL ORDER BY ID)"))
         End Using
     End Sub
 
