@@ -39,6 +39,7 @@ Module Program
                 Next
             Case "import"
                 Dim plugin = host.CreatePlugin(rest(1), language)
+                If plugin Is Nothing Then Console.WriteLine("unknown plug-in " & rest(1)) : Return 2
                 SetProperties(plugin, rest.Skip(3))
                 plugin.Callback = callback
                 Dim result = plugin.ImportData(connect, rest(2))
@@ -46,11 +47,14 @@ Module Program
                 Console.WriteLine("MsgId: " & Convert.ToString(ParamsValue(plugin.Properties, "MsgId")))
             Case "export"
                 Dim plugin = host.CreatePlugin(rest(1), language)
+                If plugin Is Nothing Then Console.WriteLine("unknown plug-in " & rest(1)) : Return 2
                 SetProperties(plugin, rest.Skip(5))
                 plugin.Callback = callback
                 Dim documents = connect.Parent.InitObject(rest(2), "", "")
                 Dim selection As Object = Nothing
                 If rest(3) <> "-" Then selection = If(rest(3).Contains(","), rest(3).Split(","c).Select(Function(s) CObj(CInt(s))).ToArray(), CObj(rest(3)))
+                ' As the host does, the object stands on the document chosen when that is one ID
+                If IsNumeric(rest(3)) Then documents.Find("ID='" & rest(3) & "'")
                 Dim result = plugin.ExportData(documents, selection, rest(4))
                 Console.WriteLine("result: " & Convert.ToString(result))
             Case Else
