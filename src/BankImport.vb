@@ -174,7 +174,7 @@ Cleanup:
         Dim XMLDoc As XmlDocument, Path As String, fs As StreamWriter, sImpFileRow As String = ""
         Dim sValDatum As String, sImpFileName As String, sNewFileName As String
         Dim QParams As ISAFParams, safReceivedRecord As ISAFObject, rec2 As ISAFObject
-        Dim sVPID As String = ""
+        Dim sVPID As String = "", sLoggedIDs As String = ""
 
         bSEPA = False : bTransferWise = False
         Path = Left(FileName, InStrRev(FileName, "\", , CompareMethod.Text))
@@ -246,7 +246,7 @@ Cleanup:
         End If
         If bSEPA Then
             bFileHasErrors = ImportSEPAPayments(FileName, sVPID)
-            outVPID = CInt(sVPID)
+            If bFileHasErrors Then outVPID = CInt(sVPID)
 
             ' ImportSEPAPayments returns True on success, so here the file was read and the ledger
             ' import runs on its batch. The vptelebank header is deleted afterwards, whatever
@@ -350,6 +350,7 @@ Cleanup:
                         XMLSubElem = Nothing
                         XMLDoc = Nothing
                         sImpFileRow = sImpFileRow & If(sImpFileRow = "", "", vbCrLf) & GenerateFileString(sTransId, sDocDate, sDocNo, sRefNo, sAmount, sPartnerName, sPartnerAccount, sMessage, Tuup, sSysId, sPartnerBank, sPartnerRegNo, sPayDate)
+                        sLoggedIDs = sLoggedIDs & ",'" & SQLReplace(sTransId) & "'"
 EndLoop:
                     Next
                     If bUpd Then
@@ -366,8 +367,10 @@ EndLoop:
                         bFileHasErrors = CBool(SEB.ImportData(mSAFConnect, Path & sNewFileName))
                         ' Once one account or currency block returns False, bFileImportError stays
                         ' True for the rest of the file, so the source file is left in the input
-                        ' folder.
+                        ' folder. The block's transactions are then taken out of THVVLog, so that
+                        ' the next run imports them again.
                         If Not bFileImportError Then bFileImportError = Not bFileHasErrors
+                        If Not bFileHasErrors Then mSAFConnect.ExecuteSQL("delete from thvvlog where transid in (" & Mid(sLoggedIDs, 2) & ")")
                         If bFileHasErrors = True Then
                             ' File.Move throws when the target exists, so each target is deleted
                             ' first. The .imp file and its .err and .errors.txt companions move
@@ -393,6 +396,7 @@ EndLoop:
                     sPartnerBank = ""
                     sPartnerRegNo = ""
                     sImpFileRow = ""
+                    sLoggedIDs = ""
                 Next
             Next
         ElseIf bAlert Then
@@ -461,6 +465,7 @@ EndLoop:
                 sPartnerAccount = XMLRec.SelectSingleNode("Counterparty").SelectSingleNode("IBAN").InnerText
                 sPartnerName = XMLRec.SelectSingleNode("Counterparty").SelectSingleNode("Name").InnerText
                 sImpFileRow = sImpFileRow & If(sImpFileRow = "", "", vbCrLf) & GenerateFileString(sTransId, sDocDate, sDocNo, sRefNo, sAmount, sPartnerName, sPartnerAccount, sMessage, Tuup, sSysId, sPartnerBank, sPartnerRegNo, sPayDate)
+                        sLoggedIDs = sLoggedIDs & ",'" & SQLReplace(sTransId) & "'"
 EndLoop2:
             Next
             If bUpd Then
@@ -472,6 +477,7 @@ EndLoop2:
                 SEB.Callback = mCallback
                 bFileHasErrors = CBool(SEB.ImportData(mSAFConnect, Path & sNewFileName))
                 If Not bFileImportError Then bFileImportError = Not bFileHasErrors
+                If Not bFileHasErrors Then mSAFConnect.ExecuteSQL("delete from thvvlog where transid in (" & Mid(sLoggedIDs, 2) & ")")
                 If bFileHasErrors = True Then
                     If File.Exists(mOutPath & sNewFileName) Then File.Delete(mOutPath & sNewFileName)
                     File.Move(Path & sNewFileName, mOutPath & sNewFileName)
@@ -555,12 +561,14 @@ EndLoop2:
             sNewFileName = Left(sImpFileName, Len(sImpFileName) - 4) & "_" & FileNamePart(sTransId) & "_" & VB6Helper.VB6Helper.Vb6Format(Now(), "DDMMYYHHNNSS") & ".imp"
             fs = New StreamWriter(Path & sNewFileName, False, System.Text.Encoding.Default)
             sImpFileRow = GenerateFileString(sTransId, sDocDate, sDocNo, sRefNo, sAmount, sPartnerName, sPartnerAccount, sMessage, Tuup, sSysId, sPartnerBank, sPartnerRegNo, sPayDate)
+            sLoggedIDs = ",'" & SQLReplace(sTransId) & "'"
             fs.Write(sImpFileRow)
             fs.Close()
             SEB = New SEBImport(sSysId, sAkaunt, bNoUI)
             SEB.Callback = mCallback
             bFileHasErrors = CBool(SEB.ImportData(mSAFConnect, Path & sNewFileName))
             If Not bFileImportError Then bFileImportError = Not bFileHasErrors
+            If Not bFileHasErrors Then mSAFConnect.ExecuteSQL("delete from thvvlog where transid in (" & Mid(sLoggedIDs, 2) & ")")
             If bFileHasErrors = True Then
                 If File.Exists(mOutPath & sNewFileName) Then File.Delete(mOutPath & sNewFileName)
                 File.Move(Path & sNewFileName, mOutPath & sNewFileName)
@@ -692,18 +700,22 @@ Cleanup:
         XMLElem = XMLDoc.DocumentElement
         nsmgr = New XmlNamespaceManager(XMLDoc.NameTable)
         ' Binding prefix x to the root's namespace lets one set of XPath expressions serve
-        ' camt.052, .053 and .054 in whatever version the file declares.
+        ' camt.052, .053 and .054 in whatever version the file declares. A file that declares
+        ' none is read again with its type's namespace as the default, so the paths match it too.
         If XMLElem.NamespaceURI <> "" Then
             nsmgr.AddNamespace("x", XMLDoc.DocumentElement.NamespaceURI)
         Else
             If XMLElem.FirstChild.Name = "BkToCstmrAcctRpt" Then
-                nsmgr.AddNamespace("x", "xmlns:x='urn:iso:std:iso:20022:tech:xsd:camt.052.001.02'")
+                nsmgr.AddNamespace("x", "urn:iso:std:iso:20022:tech:xsd:camt.052.001.02")
             ElseIf XMLElem.FirstChild.Name = "BkToCstmrStmt" Then
-                nsmgr.AddNamespace("x", "xmlns:x='urn:iso:std:iso:20022:tech:xsd:camt.053.001.02'")
+                nsmgr.AddNamespace("x", "urn:iso:std:iso:20022:tech:xsd:camt.053.001.02")
             ElseIf XMLElem.FirstChild.Name = "BkToCstmrDbtCdtNtfctn" Then
-                nsmgr.AddNamespace("x", "xmlns:x='urn:iso:std:iso:20022:tech:xsd:camt.054.001.02'")
+                nsmgr.AddNamespace("x", "urn:iso:std:iso:20022:tech:xsd:camt.054.001.02")
             End If
+            XMLDoc.LoadXml(Replace(XMLDoc.OuterXml, "<Document", "<Document xmlns=""" & nsmgr.LookupNamespace("x") & """", 1, 1))
+            XMLElem = XMLDoc.DocumentElement
         End If
+
 
         ' msgId comes from a GrpHdr met earlier in this loop; statements before it get an empty
         ' one.
@@ -931,7 +943,7 @@ Cleanup:
 
         ' The insert is skipped while a row with the same entry reference and account-servicer
         ' reference (nulls compared as empty) exists without IDGDocument. Rows already tied to a
-        ' document do not block it, and two entries that both lack both references collide.
+        ' document do not block it, nor does anything block an entry that lacks both references.
         sqlInsert = "insert into " & mTableName & " (MsgId, StmtId, OwnerAcc, OwnerAccCurrency, EntryReference" & vbNewLine &
            "   , Amount, Currency, CD, Reversal, BookingDate" & vbNewLine &
            vbTab & ", AccServicerReference, DomainCode, DomainFamilyCode" & vbNewLine &
@@ -952,18 +964,18 @@ Cleanup:
            "   , N'" & SQLReplace(FileName) & "', getdate() " & referenceVPid & vbNewLine &
            "where not exists (select *" & vbNewLine &
            "       from " & mTableName & vbNewLine &
-           "       where isnull(entryreference,'')=N'" & SQLReplace(EntryReference) & "' and isnull(accservicerreference,'')=N'" & SQLReplace(AccountServicerReference) & "' and IDGDocument is null)"
+           "       where isnull(entryreference,'')=N'" & SQLReplace(EntryReference) & "' and isnull(accservicerreference,'')=N'" & SQLReplace(AccountServicerReference) & "' and IDGDocument is null and N'" & SQLReplace(EntryReference & AccountServicerReference) & "'<>'')"
 
         mSAFConnect.ExecuteSQL(sqlInsert)
-        ' A zero VPId inserts no link. The link goes to the matching row not yet tied to a
-        ' document, whether just inserted or already present, and never twice for one batch.
+        ' A zero VPId inserts no link. The link goes to the newest matching row not yet tied to
+        ' a document, whether just inserted or already present, and never twice for one batch.
         If VPId <> 0 Then
 
             If mTableName = "SAFBTransaction" Then
                 sqlInsert = "insert into vptelebankrow (idvptelebank, idsafbtransaction)" & vbNewLine &
                     "select " & CStr(VPId) & ", b.id" & vbNewLine &
                     "from safbtransaction b" & vbNewLine &
-                    "where b.id=(select top 1 id" & vbNewLine &
+                    "where b.id=(select max(id)" & vbNewLine &
                     "       from safbtransaction" & vbNewLine &
                     "       where isnull(entryreference,'')='" & SQLReplace(EntryReference) & "' and isnull(accservicerreference,'')='" & SQLReplace(AccountServicerReference) & "' and IDGDocument is null)" & vbNewLine &
                     "   and not exists (select * from vptelebankrow where idvptelebank=" & CStr(VPId) & " and idsafbtransaction=b.id)"

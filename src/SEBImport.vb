@@ -455,7 +455,7 @@ Public Class SEBImport
                         Else
                             L2 = mSAFConnect.Parent.InitObject("SELECT D.IDPartner" & " FROM SDInvoice D WHERE D.RefType='SDInvoice' AND D.ReferenceNo='" & SQLReplace(mRefNo) & "' AND D.DocState<>'F' AND NOT EXISTS(SELECT * FROM VDVoucherRow X WHERE D.ID=X.IDSourceDoc) AND D.TotalAmount=" & SQLDouble(mVAmount) & " Group BY D.IDPartner", , , , 1)
                         End If
-                        If L2.Count > 1 Then
+                        If ImportFinished <> "C" AndAlso L2.Count > 1 Then
                             RowErrors = UIStrings.SStr(UIStrings.safStrings.str_ErrManyInvoices)
                         Else
                             L2 = Nothing
@@ -526,7 +526,7 @@ NextRow:
                 ' other answer logs those rows and continues.
                 If sFirstCurrency <> "" Then
                     FileErrors = UIStrings.SStr(UIStrings.safStrings.str_ErrTerminalMissing) & vbCrLf & vbCrLf & sFirstCurrency
-                    If mCallback.MsgBox(1, FileErrors, 49) = 1 Then
+                    If Not mCallback Is Nothing AndAlso mCallback.MsgBox(1, FileErrors, 49) = 1 Then
                         sFirstCurrency = ""
                         FileErrors = ""
                         L = Nothing
@@ -937,7 +937,7 @@ Skip:
                 ", IDGRArticle" & Chr(13) & Chr(10) & _
                 sLine & ")" & Chr(13) & Chr(10) & _
                 "SELECT " & VID & ", D.ID, D.IDGRCurrency, D.IDPartner, D.IDBRAccount, D.ApproxDifference" & Chr(13) & Chr(10) & _
-                If(ApproxProfitAccountID = "NULL" And ApproxLossAccountID = "NULL", ", NULL", ", case when D.ApproxDifference<>0 then " & ApproxProfitAccountID & " else " & ApproxLossAccountID & " end") & Chr(13) & Chr(10) & _
+                If(ApproxProfitAccountID = "NULL" And ApproxLossAccountID = "NULL", ", NULL", ", case when D.ApproxDifference>0 then " & ApproxProfitAccountID & " else " & ApproxLossAccountID & " end") & Chr(13) & Chr(10) & _
                 sPField2 & Chr(13) & Chr(10) & _
                 "FROM SDInvoice D" & Chr(13) & Chr(10) & _
                 "WHERE D.ID=" & CStr(L.Field("ID")) & " AND D.ApproxDifference<>0", 0)
@@ -992,6 +992,7 @@ Skip:
         VBAcc.Execute("AfterUpdate", ParamsPosting)
         CreateVoucher = "OK!"
 Message:
+        If Err.Number <> 0 Then CreateVoucher = Err.Description
         FromCur = Nothing
         L = Nothing
         VBAcc = Nothing
@@ -1117,9 +1118,10 @@ Message:
             With VBAcc
                 While Not r.EOF
 
-                    If bCheckFromOrders Or mNoPrepaymentsInAccount Then
+                    If (bCheckFromOrders Or mNoPrepaymentsInAccount) AndAlso Not (CreateTerminalPayments Or CreateCashPayments) Then
                         ' With prepayments disabled, or switched off for this bank account, a
-                        ' group is skipped when it exceeds what is still unpaid on the reference.
+                        ' reference group is skipped when it exceeds what is still unpaid on the
+                        ' reference; only reference groups select ISum and PSum.
                         ' Example: invoices 300, already paid 100, payment 250 is skipped because
                         ' 250 > 200. No voucher is created for it.
                         If CDec(r.Field("Amount")) > CDec(r.Field("ISum")) - CDec(r.Field("PSum")) Then GoTo NextRegister
@@ -1169,7 +1171,7 @@ Message:
                         L = mSAFConnect.Parent.InitObject("SELECT T.RowID, T.IDSDInvoice, T.DocDate, T.ReferenceNo, T.VDocNo, T.VAmount AS Amount" & _
                             ", T.TerminalAmount, T.Sisu FROM " & mPaymentTable & " T WHERE T.IDGRCompany=" & CStr(r.Field("IDGRCompany")) & _
                             " AND T.Valuuta='" & SQLReplace(CStr(r.Field("Valuuta"))) & "' AND T.VDate=" & SQLDate(r.Field("VDate")) & _
-                            " ORDER BY T.IDSDInvoice DESC, T.DocDate", , , , 1)
+                            " AND T.RowMark=" & If(CreateCashPayments, "'M'", "'K'") & " ORDER BY T.IDSDInvoice DESC, T.DocDate", , , , 1)
                     Else
                         ' Rows already booked (-1) are left out, so a second pass only sees rows
                         ' still open.
@@ -1317,14 +1319,14 @@ Message:
                             End If
                             ' Whatever is not absorbed by invoices becomes a row whose IDSourceDoc
                             ' is the voucher itself. For terminal payments the fee gap goes to
-                            ' ApproxDifference. For other payments this row is written only when
-                            ' prepayments are not disabled.
+                            ' ApproxDifference. A cash deposit always gets this row; a reference
+                            ' payment only when prepayments are not disabled.
                             If InvoiceAmount <> 0 Then
                                 If CreateTerminalPayments Then
                                     mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, Explanation, Amount, ApproxDifference, IDGRCurrency, IDGRCompany) VALUES (" & _
                                         CStr(VID) & ", " & CStr(VID) & ", '" & Replace(Trim(CType(L("Sisu"), String)), "'", "''") & "', " & SQLDouble(InvoiceAmount) & ", " & _
                                         SQLDouble(TerminalAmount - InvoiceAmount) & ", " & CStr(r.Field("IDGRCurrency")) & ", " & CStr(r.Field("IDGRCompany")) & ")", 0)
-                                ElseIf Not bCheckFromOrders Then
+                                ElseIf Not bCheckFromOrders Or CreateCashPayments Then
                                     mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, Explanation, Amount, IDGRCurrency, IDGRCompany) VALUES (" & _
                                         CStr(VID) & ", " & CStr(VID) & ", '" & Replace(Trim(CType(L("Sisu"), String)), "'", "''") & "', " & SQLDouble(TerminalAmount) & ", " & _
                                         CStr(r.Field("IDGRCurrency")) & ", " & CStr(r.Field("IDGRCompany")) & ")", 0)
@@ -1422,6 +1424,7 @@ NextRegister:
         If sOrder <> "" Then mSAFConnect.ExecuteSQL("DROP TABLE " & sLineVTable)
         CreatePayments = "OK!"
 Message:
+        If Err.Number <> 0 Then CreatePayments = Err.Description
         r = Nothing
     End Function
 
@@ -1590,6 +1593,7 @@ Message:
                 End If
                 sTitleStep = 15
             End Try
+            If faf Is Nothing Then GoTo Message
             sTitleStep = 16
             faf.WriteLine(LogEntry)
             sTitleStep = 17

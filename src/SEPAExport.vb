@@ -412,7 +412,7 @@ Public Class SEPAExport
 
                     If sPartnerAcc = "" Then
                         ' 34 is the maximum IBAN length.
-                        sPartnerAcc = FieldToFile(oCmd.Field("BAccNo"), 34, " ")
+                        sPartnerAcc = Trim(FieldToFile(oCmd.Field("BAccNo"), 34, " "))
                         sPartnerBraCode = Trim(CStr(oCmd.Field("AccCode")))
                         bIntBank = CBool(oCmd.Field("ForeignAccount"))
                     End If
@@ -631,7 +631,7 @@ Public Class SEPAExport
             AddDOMElement(nodeSvcLvl, "Cd", strTmp, 0, False, False)
             EndDOMElement(nodeSvcLvl, 0)
             EndDOMElement(nodePmtTpInf, 0)
-            AddDOMElement(nodePmtInf, "ReqdExctnDt", Vb6Format(sDocDate, "YYYY-MM-DD"), 0, False, False)
+            AddDOMElement(nodePmtInf, "ReqdExctnDt", Vb6Format(oTmpRs.Field("DocDate"), "YYYY-MM-DD"), 0, False, False)
 
             ' http://www.iso20022.org/documents/together_paper/ISO20022BBSC_BusinessCase_Version_1_11.pdf
 

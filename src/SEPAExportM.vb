@@ -450,8 +450,8 @@ Public Class SEPAExportM
             blnForeignWP = CBool(objBAccSet("ForeignFileFormat"))
             docdate = CStr(SAFServFunctions.ParamsValue(objParams, "Date"))
             ' For invoices, the currency is taken at the entered date. When it matches the base
-            ' currency option, Amount is used. Otherwise AmountRef is used. Payroll always uses
-            ' Amount, and its currency is chosen by CurrencyMode.
+            ' currency option, Amount is used. Otherwise AmountRef is used. Payroll uses Amount in
+            ' the base currency, or AmountRef when CurrencyMode chose the reference currency.
             If blnIsPayroll = False Then
                 If IsDate(docdate) Then
                     strCurrencyCode = SAFServFunctions.BaseCurrencyCode(mSAFConnect, CDate(docdate))
@@ -467,7 +467,7 @@ Public Class SEPAExportM
                     strAmountField = "AmountRef"
                 End If
             Else
-                strAmountField = "Amount"
+                strAmountField = If(strMode = "", "Amount", "AmountRef")
             End If
             ' The date becomes YYYY-MM-DD, as used for ReqdExctnDt and the SQL updates.
             If Trim(docdate) <> "" Then docdate = VB6Helper.VB6Helper.Vb6Format(docdate, "YYYY-MM-DD")
@@ -921,6 +921,8 @@ Next_NoSave:
         ' The file is written only when at least one transaction passed validation.
         If i2 - 1 > 0 Then
             domOB.Save(FileName)
+            ' A file that can't be saved is reported through Err_Handler; no row is marked sent.
+            If Err.Number <> 0 Then GoTo Err_Handler
         End If
         If blnIsPayroll Then
             If DocIDs <> "" Then

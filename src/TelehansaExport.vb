@@ -65,6 +65,7 @@ Public Class TelehansaExport
         Dim KeepSt As Boolean
 
 		Dim ErrStr As String = ""
+		Dim ErrDescr As String
 
 		Dim Checkt As Boolean
 		Dim WriteOnlyOutGoing As Boolean
@@ -258,27 +259,29 @@ Line1:
 ' Reached both after a normal run and after an error. Resume Next lets cleanup continue even when
 ' oRS or the stream was never created.
 Line7:
+        ErrDescr = Err.Description
         On Error Resume Next
 
         oRS.Filter = ""
 
         oRS = Nothing
+        Filestream.Close()
 
+        ' The result message was shown above; here the progress is only ended.
         If nc = "" Then
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, enuSAFNotifies.nfFinished, "", Nothing)
-                mCallback.MsgBox(124, SStr(safStrings.str_ExportOK), SAFMsgBoxStyle.vbOKOnly, "", "", 0)
             End If
         Else
-            ' The log name is FileName with ".txt" replaced by ".err". It is opened for append, so
-            ' entries from earlier runs stay.
-            Filestream = New System.IO.StreamWriter(Replace(FileName, ".txt", ".err"), True)
+            ' The log name is FileName with ".txt" replaced by ".err", or FileName plus ".err"
+            ' when it has no ".txt". It is opened for append, so entries from earlier runs stay.
+            Filestream = New System.IO.StreamWriter(If(InStr(FileName, ".txt") > 0, Replace(FileName, ".txt", ".err"), FileName & ".err"), True)
 
-            Filestream.Write(vbCrLf & "****** Errors " & Today & " " & TimeOfDay & " ******" & vbCrLf & nc & vbCrLf & Err.Description)
+            Filestream.Write(vbCrLf & "****** Errors " & Today & " " & TimeOfDay & " ******" & vbCrLf & nc & vbCrLf & ErrDescr)
             Filestream.Close()
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, enuSAFNotifies.nfFinished, " ", Nothing)
-                mCallback.MsgBox(124, nc & vbCrLf & Err.Description, SAFMsgBoxStyle.vbExclamation, "", "", 0)
+                mCallback.MsgBox(124, nc & vbCrLf & ErrDescr, SAFMsgBoxStyle.vbExclamation, "", "", 0)
             End If
         End If
 
@@ -380,6 +383,7 @@ Done_Renamed:
                 End If
                 Line_Renamed = 15
             End Try
+            If f Is Nothing Then GoTo Done_Renamed
 
             Line_Renamed = 16
             f.WriteLine(LogEntry)

@@ -372,17 +372,18 @@ Public Class TelehansaImport
                     ' pass IsDate below, or the row is skipped.
                     l_strTerminalDate = Mid(l_strExplanation, InStr(1, l_strExplanation, ";", vbTextCompare) + 2, 8)
                     l_intPos = InStr(1, l_strExplanation, "SUMMA:", vbTextCompare)
-                    If l_intPos > 0 Then
+                    If l_intPos > 0 AndAlso InStr(l_intPos, l_strExplanation, ";", vbTextCompare) > 0 Then
                         ' The amount runs from after "SUMMA:" to the next ";". With no ";"
-                        ' after it the length is negative, Mid raises, and the import stops at
-                        ' catch_err.
+                        ' after it the amount can't be read, and the row is skipped below.
                         l_strReferenceNo = Trim(Mid(l_strExplanation, l_intPos + 6, InStr(l_intPos, l_strExplanation, ";", vbTextCompare) - l_intPos - 6))
                         l_strReferenceNo = Replace(l_strReferenceNo, ".", VB6Helper.VB6Helper.Vb6Format(0, "."), 1, -1, vbTextCompare)
+                    ElseIf l_intPos > 0 Then
+                        l_strReferenceNo = ""
                     End If
                     l_intPos = InStr(1, l_strExplanation, " NR:", vbTextCompare)
                     ' The document number is taken from Sisu only when the fixed
                     ' document-number field is blank.
-                    If l_intPos > 0 And GetTHField(thFields.thDokNr) = "" Then l_strDocNo = Trim(Mid(l_strExplanation, l_intPos + 4, InStr(l_intPos, l_strExplanation, ";", vbTextCompare) - (l_intPos + 4)))
+                    If l_intPos > 0 And GetTHField(thFields.thDokNr) = "" AndAlso InStr(l_intPos, l_strExplanation, ";", vbTextCompare) > 0 Then l_strDocNo = Trim(Mid(l_strExplanation, l_intPos + 4, InStr(l_intPos, l_strExplanation, ";", vbTextCompare) - (l_intPos + 4)))
                     ' The 9 characters start at the marker itself, so the value keeps it: "
                     ' TERM:1234" trims to "TERM:1234". A matching Makseterminal comment below
                     ' replaces it with the comment text.
@@ -390,9 +391,11 @@ Public Class TelehansaImport
                 Else
                     l_strTerminalDate = Mid(l_strExplanation, InStr(1, l_strExplanation, ":", vbTextCompare) + 1, 8)
                     l_intPos = InStr(1, l_strExplanation, "SUMMA:", vbTextCompare)
-                    If l_intPos > 0 Then
+                    If l_intPos > 0 AndAlso InStr(l_intPos, l_strExplanation, " KOM", vbTextCompare) > 0 Then
                         l_strReferenceNo = Trim(Mid(l_strExplanation, l_intPos + 6, InStr(l_intPos, l_strExplanation, " KOM", vbTextCompare) - l_intPos - 6))
                         l_strReferenceNo = Replace(l_strReferenceNo, ".", VB6Helper.VB6Helper.Vb6Format(0, "."), 1, -1, vbTextCompare)
+                    ElseIf l_intPos > 0 Then
+                        l_strReferenceNo = ""
                     End If
                     l_intPos = InStr(1, l_strExplanation, " NR:", vbTextCompare)
                     If l_intPos > 0 And GetTHField(thFields.thDokNr) = "" Then l_strDocNo = Trim(Mid(l_strExplanation, l_intPos + 4, 8))
@@ -417,7 +420,7 @@ Public Class TelehansaImport
                     vbNewLine & "WHERE CT.Code='Makseterminal' AND '" & SQLReplace(l_strExplanation) & "' LIKE ('%' + cast(C.Description as nvarchar(2000)) + '%')", "", "", "", 1)
                     If Not l_cdbInsert.EOF Then
                         If Trim(l_cdbInsert.Field("Description")) <> "" Then l_strTerminalNo = Trim(l_cdbInsert.Field("Description"))
-                        l_strSourceID = l_cdbInsert.Field("IDGRCompany")
+                        If CStr(l_cdbInsert.Field("IDGRCompany")) <> "" Then l_strSourceID = l_cdbInsert.Field("IDGRCompany")
                         If CStr(l_cdbInsert.Field("InvoiceID")) <> "" Then l_strInvoiceID = l_cdbInsert.Field("InvoiceID")
                         l_intInvoiceCount = l_cdbInsert.Field("InvoiceCount")
                     Else
@@ -517,7 +520,7 @@ Public Class TelehansaImport
                     End If
                     ' Candidates from more than one partner cannot be told apart, so the row
                     ' keeps the error and no document.
-                    If l_cdbOrder.Count > 1 Then
+                    If l_strRowMark <> "C" AndAlso l_cdbOrder.Count > 1 Then
                         l_strErrorText = UIStrings.SStr(UIStrings.safStrings.str_ErrManyInvoices)
                     Else
                         l_cdbOrder = Nothing
@@ -590,7 +593,7 @@ label_0:
             Else
                 If Not strErrText = "" Then
                     strMessage = UIStrings.SStr(UIStrings.safStrings.str_ErrTerminalMissing) & vbNewLine & vbNewLine & strErrText
-                    If mCallback.MsgBox(1, strMessage, 49, "", "", 0) = 1 Then
+                    If Not mCallback Is Nothing AndAlso mCallback.MsgBox(1, strMessage, 49, "", "", 0) = 1 Then
                         strErrText = ""
                         strMessage = ""
                         l_cdbInsert = Nothing
@@ -1026,7 +1029,7 @@ GetTFieldError:
             ' non-zero.
             Call mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, IDGRCurrency, IDGRCompany, IDBRAccount, Amount" & vbNewLine & ", IDGRArticle" & vbNewLine & l_strInsertSQL & ")" &
                 vbNewLine & "SELECT " & l_intVoucherID & ", D.ID, D.IDGRCurrency, D.IDPartner, D.IDBRAccount, D.ApproxDifference" &
-                vbNewLine & If(l_strApproxProfit = "NULL" And l_strApproxLoss = "NULL", ", NULL", ", case when D.ApproxDifference<>0 then " & l_strApproxProfit & " else " & l_strApproxLoss & " end") & vbNewLine &
+                vbNewLine & If(l_strApproxProfit = "NULL" And l_strApproxLoss = "NULL", ", NULL", ", case when D.ApproxDifference>0 then " & l_strApproxProfit & " else " & l_strApproxLoss & " end") & vbNewLine &
                 l_strSelectSQL & vbNewLine & "FROM SDInvoice D" & vbNewLine & "WHERE D.ID=" & l_cdbSource.Field("ID") & " AND D.ApproxDifference<>0", 0)
             If l_bolSeparateTax Then
                 Call mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSDInvoiceRow, IDSourceDoc, IDGRCurrency, IDGRCompany, IDBRAccount, IDGRArticle, Amount" & vbNewLine & l_strInsertSQL & ")" &
@@ -1065,6 +1068,7 @@ GetTFieldError:
         Call l_cdbInsert.Execute("AfterUpdate", l_objParams, 0)
         CreateVoucher = "OK!"
 catch_err:
+        If Err.Number <> 0 Then CreateVoucher = Err.Description
         l_cdbData = Nothing
         l_cdbSource = Nothing
         l_cdbInsert = Nothing
@@ -1196,8 +1200,9 @@ catch_err:
                     ' group that exceeds what is still open on its reference is skipped whole,
                     ' and no voucher is made. Example: invoices of 100 with 30 paid leave 70,
                     ' so a group of 80 is skipped. AndAlso matters here: ISum and PSum are
-                    ' selected only when one of those flags is set.
-                    If (l_bolIsPenalty Or mNoPrepaymentsInAccount) AndAlso CDec(l_cdbData.Field("Amount")) > CDec(l_cdbData.Field("ISum")) - CDec(l_cdbData.Field("PSum")) Then
+                    ' selected only when one of those flags is set, and only for reference
+                    ' groups, so terminal and cash groups are never skipped.
+                    If (l_bolIsPenalty Or mNoPrepaymentsInAccount) AndAlso Not (CreateTerminalPayments Or CreateCashPayments) AndAlso CDec(l_cdbData.Field("Amount")) > CDec(l_cdbData.Field("ISum")) - CDec(l_cdbData.Field("PSum")) Then
                         GoTo label_0
                     End If
                     Call .Execute("DisableLogging", Nothing, 0)
@@ -1244,7 +1249,7 @@ catch_err:
                         ", T.VAmount AS Amount, T.TerminalAmount, T.Sisu FROM " & mPaymentTable & " T" &
                         " WHERE T.IDGRCompany=" & l_cdbData.Field("IDGRCompany") &
                         " AND T.Valuuta='" & SQLReplace(CStr(l_cdbData.Field("Valuuta"))) & "' AND T.VDate=" & SQLDate(l_cdbData.Field("VDate"), False, True) &
-                        " ORDER BY T.IDSDInvoice DESC, T.DocDate", "", "", "", 1)
+                        " AND T.RowMark=" & If(CreateCashPayments, "'M'", "'K'") & " ORDER BY T.IDSDInvoice DESC, T.DocDate", "", "", "", 1)
                     Else
                         ' IDSDInvoice -1 marks rows already booked in an earlier pass.
                         l_cdbData2 = mSAFConnect.Parent.InitObject("SELECT T.RowID, T.IDSDInvoice, T.DocDate, T.ReferenceNo, T.VDocNo" &
@@ -1401,14 +1406,15 @@ catch_err:
                         ' voucher itself (IDSourceDoc = voucher ID), which keeps an
                         ' overpayment as a prepayment. A terminal row puts gross minus net in
                         ' ApproxDifference, e.g. 58.80 net with 1.20. With DisablePrepayments
-                        ' set, the rest of a reference payment gets no row.
+                        ' set, the rest of a reference payment gets no row; a cash deposit
+                        ' still gets its row.
                         If Not l_decPaymentAmount = 0 Then
                             If CreateTerminalPayments Then
                                 Call mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, Explanation, Amount" &
                             ", ApproxDifference, IDGRCurrency, IDGRCompany) VALUES (" & l_intVoucherID & ", " & l_intVoucherID &
                             ", '" & Replace(Trim(l_cdbData2.Field("Sisu")), "'", "''", , , vbTextCompare) & "', " & SQLDouble(l_decPaymentAmount) & ", " & SQLDouble(l_decAmount - l_decPaymentAmount) &
                             ", " & l_cdbData.Field("IDGRCurrency") & ", " & l_cdbData.Field("IDGRCompany") & ")", 0)
-                            ElseIf Not l_bolIsPenalty Then
+                            ElseIf Not l_bolIsPenalty Or CreateCashPayments Then
                                 Call mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, Explanation, Amount" &
                                 ", IDGRCurrency, IDGRCompany) VALUES (" & l_intVoucherID & ", " & l_intVoucherID & ", '" & Replace(Trim(l_cdbData2.Field("Sisu")), "'", "''", , , vbTextCompare) & "', " & SQLDouble(l_decAmount) &
                                 ", " & l_cdbData.Field("IDGRCurrency") & ", " & l_cdbData.Field("IDGRCompany") & ")", 0)
@@ -1498,6 +1504,7 @@ label_0:
         If Not l_strOrderOnImport = "" Then Call mSAFConnect.ExecuteSQL("DROP TABLE " & l_strTempTable, 4)
         CreatePayments = "OK!"
 catch_err:
+        If Err.Number <> 0 Then CreatePayments = Err.Description
         l_cdbData = Nothing
     End Function
 
@@ -1680,6 +1687,7 @@ catch_err:
                 End If
                 l_intErrorFlow = 15
             End Try
+            If l_objLogStream Is Nothing Then GoTo catch_err
 
             l_intErrorFlow = 16
             l_objLogStream.WriteLine(LogEntry)

@@ -167,8 +167,8 @@ Public Class mTaskuImport : Implements Mellaria.SAF.SAFPluginNET.ISAFImportExpor
 
          ' The output name swaps the input folder for OutPath in the full path,
          ' case-insensitively and at every occurrence, e.g. C:\in\a.xml with C:\in\ and C:\out\
-         ' becomes C:\out\a.xml. ImportOneFile never sets Action, so sOutFn stays empty and the
-         ' first failed file ends the loop; later files wait for the next run.
+         ' becomes C:\out\a.xml. A file that is not camt sets Action to Skip and stays where it
+         ' is; any other failure ends the loop, and later files wait for the next run.
          If Not ImportOneFile(FileName, False, Replace(OneFileName, mFilePath, mOutPath, 1, -1, CompareMethod.Text), , sOutFn) Then
             If sOutFn <> "Skip" Then
                Exit For
@@ -216,6 +216,7 @@ label_exit:
          If OneFile Then
             mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrXML), SAFMsgBoxStyle.mbOKOnly Or SAFMsgBoxStyle.mbExclamation, "", "", 0)
          End If
+         Action = "Skip"
          GoTo label_exit
       End If
 
@@ -241,11 +242,12 @@ label_exit:
          If OneFile Then
             mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrXML), SAFMsgBoxStyle.mbOKOnly Or SAFMsgBoxStyle.mbExclamation, "", "", 0)
          End If
+         Action = "Skip"
          GoTo label_exit
       End If
 
       bret = ImportSEPAPayments(FileName, VPID)
-      outVPID = VPID
+      If bret Then outVPID = VPID
 
       ' With DisableImportTransactions set, or when ImportSEPAPayments fails, the file is not
       ' moved. In folder mode it stays in the input folder and is read again next run, where
@@ -436,18 +438,22 @@ label_exit:
       Dim xNSMan As New XmlNamespaceManager(xml.NameTable)
 
       ' camt elements sit in the document's default namespace, and XPath matches them only
-      ' through a bound prefix, hence x: in every path.
+      ' through a bound prefix, hence x: in every path. A file that declares no namespace is
+      ' read again with its type's namespace as the default.
       If xRoot.NamespaceURI <> "" Then
          xNSMan.AddNamespace("x", xml.DocumentElement.NamespaceURI)
       Else
          If xRoot.FirstChild.Name = "BkToCstmrAcctRpt" Then
-            xNSMan.AddNamespace("x", "xmlns:x='urn:iso:std:iso:20022:tech:xsd:camt.052.001.02'")
+            xNSMan.AddNamespace("x", "urn:iso:std:iso:20022:tech:xsd:camt.052.001.02")
          ElseIf xRoot.FirstChild.Name = "BkToCstmrStmt" Then
-            xNSMan.AddNamespace("x", "xmlns:x='urn:iso:std:iso:20022:tech:xsd:camt.053.001.02'")
+            xNSMan.AddNamespace("x", "urn:iso:std:iso:20022:tech:xsd:camt.053.001.02")
          ElseIf xRoot.FirstChild.Name = "BkToCstmrDbtCdtNtfctn" Then
-            xNSMan.AddNamespace("x", "xmlns:x='urn:iso:std:iso:20022:tech:xsd:camt.054.001.02'")
+            xNSMan.AddNamespace("x", "urn:iso:std:iso:20022:tech:xsd:camt.054.001.02")
          End If
+         xml.LoadXml(Replace(xml.OuterXml, "<Document", "<Document xmlns=""" & xNSMan.LookupNamespace("x") & """", 1, 1))
+         xRoot = xml.DocumentElement
       End If
+
 
       For Each xDocument In xRoot.FirstChild.ChildNodes
          Select Case xDocument.Name
@@ -470,8 +476,7 @@ label_exit:
                End If
                xCompany = GetNodeValue(xStmtEntry, "x:Acct/x:Ccy", xNSMan).InnerText
                ' CDbl parses with the current culture, so the XML dot is first replaced with
-               ' Vb6Format(0, "."). xAmount is the statement's total of credit entries and is
-               ' stored unchanged on every row of that statement.
+               ' Vb6Format(0, "."). xAmount is the statement's total of credit entries.
                xAmount = Vb6Format(CDbl(Replace(Trim(GetNodeValue(xStmtEntry, "x:TxsSummry/x:TtlCdtNtries/x:Sum", xNSMan).InnerText), ".", Vb6Format(0, "."))), "0.00")
                ' xCompany holds the account currency from Acct/Ccy.
                xTransactionCurrency = xCompany
@@ -603,15 +608,15 @@ label_exit:
                                  xReference = xProprietaryReference
 
                                  ' Arguments bind by position, and several land in differently
-                                 ' named parameters. Entity goes to Issuer, xAmount (the
-                                 ' statement's credit total) to InstructedAmount,
-                                 ' xTransactionCurrency to InstructedCurrency, xAmt to
-                                 ' TransactionAmount, xInstructedAcy to TransactionCurrency,
-                                 ' xIssuer to PartnerIdentity and xValueDate to InvoiceDate. A
+                                 ' named parameters. Entity goes to Issuer, xAmt (the entry's
+                                 ' amount) to Amount and TransactionAmount, xInstructedAmount
+                                 ' and xInstructedAcy (the detail's TxAmt) to InstructedAmount
+                                 ' and its currency and to TransactionCurrency, xIssuer to
+                                 ' PartnerIdentity and xValueDate to InvoiceDate. A
                                  ' False result abandons the rest of the file, and rows already
                                  ' inserted stay.
-                                 If Not InsertTransaction(xMsgID, xStmtId, FileName, xOwnerAccount, xCompany, xEntryReference, xAcy, xInstructedAmount, xCD, xReversal, xStatus, xBookingDate, xAccServicerReference, DomainCode, DomainFamilyCode, DomainSubFamilyCode, PropCode, Entity, xInstructionId, xProprietaryReference, xProprietaryRefType _
-                                     , xAmount, xTransactionCurrency, xAmt, xInstructedAcy, xPartnerAccount, xPartnerName, xPartnerAddress, xPartnerBIC, xIssuer _
+                                 If Not InsertTransaction(xMsgID, xStmtId, FileName, xOwnerAccount, xCompany, xEntryReference, xAcy, xAmt, xCD, xReversal, xStatus, xBookingDate, xAccServicerReference, DomainCode, DomainFamilyCode, DomainSubFamilyCode, PropCode, Entity, xInstructionId, xProprietaryReference, xProprietaryRefType _
+                                     , xInstructedAmount, xInstructedAcy, xAmt, xInstructedAcy, xPartnerAccount, xPartnerName, xPartnerAddress, xPartnerBIC, xIssuer _
                                      , xExplanation, xReference, TS, xValueDate) Then GoTo label_exit
                               Next
                            End If
@@ -700,7 +705,8 @@ label_exit:
       ' the server time from getdate(), not the batch ID. The where clause skips the insert
       ' when a row with the same entry reference and account servicer reference already exists
       ' with IDGDocument still null. Because of isnull, a stored null matches an empty value. A
-      ' matching row that already has IDGDocument set does not block a new insert.
+      ' matching row that already has IDGDocument set does not block a new insert, and an entry
+      ' without either reference is always inserted.
       sSql = "insert into " & mTableName & " (MsgId, StmtId, OwnerAcc, OwnerAccCurrency, EntryReference" & vbNewLine & _
       "   , Amount, Currency, CD, Reversal, BookingDate" & vbNewLine & _
       vbTab & ", AccServicerReference, DomainCode, DomainFamilyCode" & vbNewLine & _
@@ -721,20 +727,20 @@ label_exit:
       "   , N'" & SQLReplace(FileName) & "', getdate() " & values & ", " & SQLDate(BookingDate, False, False) & vbNewLine & _
       "where not exists (select *" & vbNewLine & _
       "       from " & mTableName & vbNewLine & _
-      "       where isnull(entryreference,'')=N'" & SQLReplace(EntryReference) & "' and isnull(accservicerreference,'')=N'" & SQLReplace(AccountServicerReference) & "' and IDGDocument is null)"
+      "       where isnull(entryreference,'')=N'" & SQLReplace(EntryReference) & "' and isnull(accservicerreference,'')=N'" & SQLReplace(AccountServicerReference) & "' and IDGDocument is null and N'" & SQLReplace(EntryReference & AccountServicerReference) & "'<>'')"
 
       mSAFConnect.ExecuteSQL(sSql, CType(4, SQLExecuteEnum))
 
       If Not VPId = 0 Then
 
          If mTableName = "SAFBTransaction" Then
-            ' Links the batch to the first unprocessed row with these references, which may be
+            ' Links the batch to the newest unprocessed row with these references, which may be
             ' a row left by an earlier import when the insert above was skipped. The not exists
             ' check stops a second link when the same entry occurs twice in one batch.
             sSql = "insert into vptelebankrow (idvptelebank, idsafbtransaction)" & vbNewLine & _
             "select " & VPId & ", b.id" & vbNewLine & _
              "from safbtransaction b" & vbNewLine & _
-             "where b.id=(select top 1 id" & vbNewLine & _
+             "where b.id=(select max(id)" & vbNewLine & _
              "       from safbtransaction" & vbNewLine & _
              "       where isnull(entryreference,'')='" & SQLReplace(EntryReference) & "' and isnull(accservicerreference,'')='" & SQLReplace(AccountServicerReference) & "' and IDGDocument is null)" & vbNewLine & _
              "   and not exists (select * from vptelebankrow where idvptelebank=" & VPId & " and idsafbtransaction=b.id)"

@@ -18,7 +18,8 @@ Public Class BankImportTests
         End Using
     End Sub
 
-    ''' <summary>Each format is written as "#7" blocks and booked by SEBImport; a second run finds its transactions in THVVLog.</summary>
+    ''' <summary>Each format is written as "#7" blocks and booked by SEBImport; a run whose booking fails leaves its
+    ''' transactions to the next run, and a run after a booked one finds them in THVVLog.</summary>
     <Theory>
     <InlineData("b4b-statement.xml", 204)>
     <InlineData("alert.xml", 205)>
@@ -27,6 +28,10 @@ Public Class BankImportTests
         Using host As New TestHost
             Directory.CreateDirectory(host.Folder & "/done")
             Dim file = host.Sample(Sample)
+            host.Run("UPDATE SAFUserOption SET OptValue='0' WHERE Name='GRDocType'")
+            host.Import("BankImport", file, "General/OutPath=" & host.Win & "done\")
+            Assert.Equal(0L, host.Scalar("SELECT COUNT(*) FROM VDVoucherRow"))
+            host.Run("UPDATE SAFUserOption SET OptValue='1' WHERE Name='GRDocType'")
             host.Import("BankImport", file, "General/OutPath=" & host.Win & "done\")
             Assert.Equal(1L, host.Scalar("SELECT COUNT(*) FROM VDVoucherRow WHERE IDSourceDoc=" & Invoice))
             Dim imp = Directory.GetFiles(host.Folder & "/done", "*.imp").Single()
@@ -87,6 +92,41 @@ Public Class BankImportTests
             Assert.Equal({"camt053.xml.sig", "telehansa.txt"}, Directory.GetFiles(host.Folder & "/in").Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
             Assert.Equal({"camt053.xml", "mtasku-camt054.xml"}, Directory.GetFiles(host.Folder & "/done").Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
             Assert.Equal(4L, host.Scalar("SELECT COUNT(*) FROM SAFBTransaction"))
+        End Using
+    End Sub
+
+    ''' <summary>camt files in the folder whose rows can't be stored are each reported and left in place.</summary>
+    <Theory>
+    <InlineData("BankImport")>
+    <InlineData("mTaskuImport")>
+    Public Sub CamtFileThatFailsDoesNotStopTheFolder(Plugin As String)
+        Using host As New TestHost
+            For Each d In {"in", "done", "err"}
+                Directory.CreateDirectory(host.Folder & "/" & d)
+            Next
+            Dim camt = host.Sample("camt053.xml").Replace("\", "/")
+            For Each f In {"a.xml", "b.xml"}
+                IO.File.Copy(camt, host.Folder & "/in/" & f)
+            Next
+            host.Import(Plugin, "", "General/FilePath=" & host.Win & "in", "General/OutPath=" & host.Win & "done", "General/ErrorsPath=" & host.Win & "err", "TableName=NoSuchTable")
+            Assert.Equal(2, host.Callback.Messages.Where(Function(m) m.Contains("no such table")).Count())
+            Assert.Equal(2, Directory.GetFiles(host.Folder & "/in").Length)
+        End Using
+    End Sub
+
+    ''' <summary>A camt file that declares no namespace is read alike, and entries without references or amount details each stand.</summary>
+    <Theory>
+    <InlineData("BankImport", "camt053.xml", 1560.5)>
+    <InlineData("mTaskuImport", "mtasku-camt054.xml", 64.9)>
+    Public Sub CamtWithoutNamespaceOrReferencesGivesEveryEntry(Plugin As String, Sample As String, Total As Double)
+        Using host As New TestHost
+            Dim file = host.Sample(Sample)
+            Dim xml = Text.RegularExpressions.Regex.Replace(IO.File.ReadAllText(host.Folder & "/" & Sample), " xmlns=""[^""]*""|<NtryRef>[^<]*</NtryRef>|<AcctSvcrRef>[^<]*</AcctSvcrRef>|<AmtDtls>.*?</AmtDtls>", "")
+            IO.File.WriteAllText(host.Folder & "/" & Sample, xml)
+            host.Import(Plugin, file)
+            Assert.Equal(2L, host.Scalar("SELECT COUNT(*) FROM SAFBTransaction"))
+            Assert.Equal(Total, host.Scalar("SELECT SUM(Amount) FROM SAFBTransaction"))
+            Assert.Equal(2L, host.Scalar("SELECT COUNT(*) FROM vptelebankrow"))
         End Using
     End Sub
 

@@ -11,6 +11,7 @@ Public Class ExportTests
             Assert.Equal("1", x("//p:GrpHdr/p:MsgId"))
             Assert.Equal("1", host.Scalar("SELECT OptValue FROM SAFUserOption WHERE Category='SEPA' AND Name='ExportMsgId'"))
             Assert.Equal("EE382200221020145685", x("//p:PmtInf[1]/p:DbtrAcct/p:Id/p:IBAN"))
+            Assert.Equal("2026-12-10", x("//p:PmtInf[1]/p:ReqdExctnDt"))
             Assert.Equal("1234561", x("//p:CdtTrfTxInf[p:PmtId/p:EndToEndId='P-101']/p:RmtInf/p:Strd/p:CdtrRefInf/p:Ref"))
             Assert.Equal("3300-1234567", x("//p:CdtTrfTxInf[p:PmtId/p:EndToEndId='P-102']/p:CdtrAcct/p:Id/p:Othr/p:Id"))
             Assert.Equal("SHAR", x("//p:PmtInf[2]/p:ChrgBr"))
@@ -79,6 +80,20 @@ Public Class ExportTests
             Assert.StartsWith("MKU 1  HABEE382200221020145685NDE3300-1234567", lines(1))
             Assert.True(host.Said("P-103 12/11/2026 - Receiver bank account is missing"))
             Assert.True(host.Said("P-104 12/12/2026 - Explanation is empty!"))
+            Assert.False(host.Said("Data exported successfully"))
+            host.Export("TelehansaExport", "VDBank", {101, 102}, host.Win & "pay")
+            Assert.Single(host.Callback.Messages.Where(Function(m) m.Contains("Data exported successfully")))
+        End Using
+    End Sub
+
+    ''' <summary>A runtime error is logged next to the payment file, not in it.</summary>
+    <Fact>
+    Public Sub TelehansaExportErrorGoesToItsOwnLog()
+        Using host As New TestHost
+            host.Run("CREATE TRIGGER locked BEFORE UPDATE ON gdocument BEGIN SELECT RAISE(ABORT, 'period is locked'); END")
+            host.Export("TelehansaExport", "VDBank", {101, 102}, host.Win & "pay")
+            Assert.Contains("****** Errors", IO.File.ReadAllText(host.Folder & "/pay.mk.err"))
+            Assert.DoesNotContain("Errors", IO.File.ReadAllText(host.Folder & "/pay.mk"))
         End Using
     End Sub
 

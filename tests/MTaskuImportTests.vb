@@ -9,7 +9,7 @@ Public Class MTaskuImportTests
             Dim plugin = host.Import("mTaskuImport", file)
             Assert.Equal(2L, host.Scalar("SELECT COUNT(*) FROM SAFBTransaction"))
             Assert.Equal(2L, host.Scalar("SELECT COUNT(*) FROM vptelebankrow WHERE idvptelebank=" & CStr(ParamsValue(plugin.Properties, "MsgId"))))
-            Assert.Equal(#12/13/2026#, host.Scalar("SELECT BookingDate FROM SAFBTransaction WHERE EntryReference='MT-0001' AND InstructionId='MT-INSTR-1' AND Issuer='mTasku'"))
+            Assert.Equal(#12/13/2026#, host.Scalar("SELECT BookingDate FROM SAFBTransaction WHERE EntryReference='MT-0001' AND InstructionId='MT-INSTR-1' AND Issuer='mTasku' AND InstructedAmount=42"))
             Assert.Equal(#12/14/2026#, host.Scalar("SELECT BookingDate FROM SAFBTransaction WHERE EntryReference='MT-0002'"))
             Assert.True(host.Said("ImportTransaction on SAFBTransaction"))
             host.Import("mTaskuImport", file)
@@ -41,6 +41,26 @@ Public Class MTaskuImportTests
             host.Import("mTaskuImport", "", folders)
             Assert.True(IO.File.Exists(host.Folder & "/done/a.xml"))
             Assert.Equal(2L, host.Scalar("SELECT COUNT(*) FROM SAFBTransaction"))
+        End Using
+    End Sub
+
+    ''' <summary>A file that is not camt stays in the folder, and the camt files listed after it are imported.</summary>
+    <Fact>
+    Public Sub FolderGoesOnPastAFileThatIsNotCamt()
+        Using host As New TestHost
+            For Each d In {"in", "done", "err"}
+                Directory.CreateDirectory(host.Folder & "/" & d)
+            Next
+            Dim camt = host.Sample("mtasku-camt054.xml").Replace("\", "/")
+            IO.File.WriteAllText(host.Folder & "/in/notes.txt", "not a statement")
+            Dim n = 0
+            Do
+                n += 1
+                IO.File.Copy(camt, host.Folder & "/in/c" & n & ".xml")
+            Loop Until Path.GetFileName(Directory.GetFiles(host.Folder & "/in").Last()) <> "notes.txt"
+            host.Import("mTaskuImport", "", "General/FilePath=" & host.Win & "in", "General/OutPath=" & host.Win & "done", "General/ErrorsPath=" & host.Win & "err")
+            Assert.Equal({"notes.txt"}, Directory.GetFiles(host.Folder & "/in").Select(Function(f) Path.GetFileName(f)))
+            Assert.Equal(n, Directory.GetFiles(host.Folder & "/done").Length)
         End Using
     End Sub
 

@@ -16,6 +16,26 @@ Public Class SEPAExportMTests
     End Sub
 
     <Fact>
+    Public Sub ReferenceCurrencyModePaysTheReferenceAmounts()
+        Using host As New TestHost
+            host.Run("UPDATE WPReport SET CurrencyMode='R'; UPDATE WPReportRow SET AmountRef=AmountBase/2; INSERT INTO SAFOption VALUES ('grcurrency', 'refcurrency', '2')")
+            host.Export("SepaExportM", "WPReport", 301, host.Win & "payroll")
+            Dim x = TestHost.Pain(host.Folder & "/payroll.xml")
+            Assert.Equal("1425.00", x("//p:PmtInf/p:CtrlSum"))
+            Assert.Equal("USD", x("//p:CdtTrfTxInf[p:Cdtr/p:Nm='Mari Maasikas']/p:Amt/p:InstdAmt/@Ccy"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UnsavedFileMarksNoRowSent()
+        Using host As New TestHost
+            host.Export("SepaExportM", "WPReport", 301, host.Win & "nowhere\payroll")
+            Assert.Equal(0L, host.Scalar("SELECT COUNT(*) FROM WDocumentRow WHERE SentTS IS NOT NULL"))
+            Assert.False(host.Said("Data exported successfully"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PurchaseInvoicesAreSummedPerWorker()
         Using host As New TestHost
             host.Export("SepaExportM", "PDInvoice", {401, 402}, host.Win & "expenses")
