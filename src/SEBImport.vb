@@ -145,35 +145,35 @@ Public Class SEBImport
         Dim f As StreamWriter
         Dim FileRows() As String
         Dim sTerminalID As String, sFileContents As String, sAmount As String, RowErrors As String
-        Dim sCD As String, sFirstCurrency As String, sPartnerRegNo As String
+        Dim sCompanyID As String, sErrText As String, sPartnerRegNo As String
         Dim FileErrors As String = ""
-        sFirstCurrency = ""
+        sErrText = ""
         i = 0
         RowErrors = ""
         ' Fields of current row
-        Dim sPartnerName As String
-        Dim sSourceDocNo As Integer
+        Dim sDescription As String
+        Dim iInvoiceCount As Integer
         Dim pField As String
         Dim mCount As Integer
         Dim L As ISAFObject, L2 As ISAFObject
         Dim CAcc As ISAFParams
         Dim fErr As frmImpMessagesBase
         Dim iAccId As Integer
-        Dim s As String, sExplanation1 As String
-        Dim sSourceDocNo1 As String = ""
-        sExplanation1 = ""
+        Dim s As String, sExplanation As String
+        Dim sSourceDocNo As String = ""
+        sExplanation = ""
 
         ImportData = Nothing
         On Error GoTo Done
-        Dim p As String, s2 As String, sProjectID As String, ImportFinished As String, sRowMark As String, sValueDate As String
+        Dim sPartnerName As String, s2 As String, sPartnerID As String, sRowMark As String, sDocNo As String
 
         ' With a FileName parameter the log goes to that name plus ".err", for example
         ' "stmt.txt.err". CreateLogFile deletes any existing file of that name.
         If CStr(ParamsValue(mProperties, "FileName")) <> "" Then CreateLogFile(CStr(ParamsValue(mProperties, "FileName")), ".err", True)
         ' DisableSAFImport stages and logs rows but books nothing.
         If ParamsValue(mProperties, "DisableSAFImport") Then bImportViaDB = True
-        If CStr(ParamsValue(mProperties, "General", "SourceDocNo")) <> "" Then sSourceDocNo1 = CStr(ParamsValue(mProperties, "General", "SourceDocNo"))
-        If CStr(ParamsValue(mProperties, "General", "Explanation")) <> "" Then sExplanation1 = CStr(ParamsValue(mProperties, "General", "Explanation"))
+        If CStr(ParamsValue(mProperties, "General", "SourceDocNo")) <> "" Then sSourceDocNo = CStr(ParamsValue(mProperties, "General", "SourceDocNo"))
+        If CStr(ParamsValue(mProperties, "General", "Explanation")) <> "" Then sExplanation = CStr(ParamsValue(mProperties, "General", "Explanation"))
 
         If Not mCallback Is Nothing Then
             mCallback.Notify(124, 2, "", 10)
@@ -327,18 +327,17 @@ Public Class SEBImport
 
         If Not mCallback Is Nothing Then mCallback.Notify(124, 3)
 
-        sPartnerName = ""
+        sDescription = ""
         sPartnerRegNo = ""
         sTerminalID = ""
         sAmount = ""
         sRowMark = ""
-        ImportFinished = ""
-        sCD = ""
+        sCompanyID = ""
         pField = ""
         L2 = Nothing
-        sValueDate = ""
-        p = ""
-        sProjectID = ""
+        sDocNo = ""
+        sPartnerName = ""
+        sPartnerID = ""
 
         ' One temp table per user ID: different users never collide, but two imports by the same
         ' user share it. An error on DROP is ignored because the table may not exist yet.
@@ -369,17 +368,17 @@ Public Class SEBImport
                 ' characters 1-2 day, 3-4 month, 5-8 year. Otherwise mVDate keeps the previous
                 ' block's value.
                 If Len(FileRows(i + 3)) = 8 Then mVDate = DateSerial(CInt(Mid(FileRows(i + 3), 5)), CInt(Mid(FileRows(i + 3), 3, 2)), CInt(Left(FileRows(i + 3), 2)))
-                sValueDate = Trim(FileRows(i + 4))
+                sDocNo = Trim(FileRows(i + 4))
                 mRefNo = Trim(FileRows(i + 5))
 
                 ' The amount is in minor units: "12345" becomes 123.45. A non-numeric line keeps
                 ' the previous block's amount.
                 If IsNumeric(FileRows(i + 6)) Then mVAmount = CDec(FileRows(i + 6)) / 100
 
-                p = Trim(FileRows(i + 7))
+                sPartnerName = Trim(FileRows(i + 7))
 
-                sPartnerName = Trim(FileRows(i + 9))
-                sProjectID = Trim(FileRows(i + 13))
+                sDescription = Trim(FileRows(i + 9))
+                sPartnerID = Trim(FileRows(i + 13))
                 mCurrency = Trim(FileRows(i + 11))
 
                 ' An empty currency falls back to the base currency code at the value date, so
@@ -389,19 +388,18 @@ Public Class SEBImport
                 End If
 
                 RowErrors = CheckRowData()
-                ImportFinished = ""
+                sRowMark = ""
                 sAmount = ""
                 sPartnerRegNo = ""
                 sTerminalID = "0"
-                sRowMark = ""
-                sCD = "NULL"
-                sSourceDocNo = 0
+                sCompanyID = "NULL"
+                iInvoiceCount = 0
                 pField = "NULL"
 
                 ' Only error-free positive amounts are matched. Outgoing and failed rows are
                 ' staged with no document and an empty RowMark or an error text.
                 If RowErrors = "" AndAlso mVAmount > 0 Then
-                    ImportFinished = "I"
+                    sRowMark = "I"
                     ' Invoice match: same reference and total, not in state 'F', not claimed by an
                     ' earlier row of this file, not on any voucher row. The earliest first, then
                     ' by APInvoice. VCount counts bank vouchers with the same reference, amount
@@ -415,14 +413,14 @@ Public Class SEBImport
                     ' reference, or the order is already invoiced. If none is found the mark
                     ' returns to 'I'.
                     If L.EOF And mImportPrepayments Then
-                        ImportFinished = "O"
+                        sRowMark = "O"
                         If mJoinPaymentsByReferenceNo Then
                             L = mSAFConnect.Parent.InitObject("SELECT D.ID, 0 AS VCount" & _
                                 " FROM SDOrder D WHERE D.RefType='SDOrder' AND D.ReferenceNo='" & SQLReplace(mRefNo) & "'" & _
                                 "  AND NOT EXISTS(SELECT * FROM VDBank WHERE ReferenceNo='" & SQLReplace(mRefNo) & "' AND TotalAmount=" & SQLDouble(mVAmount) & ")" & _
                                 " AND NOT EXISTS(SELECT * FROM SDInvoice X WHERE X.ReferenceNo='" & SQLReplace(mRefNo) & "' AND X.DocState<>'F') AND NOT EXISTS(SELECT * FROM SDInvoice X WHERE D.ID=X.IDSDOrder) ORDER BY D.DocDate", , , , 1)
                             If L.EOF Then
-                                ImportFinished = "I"
+                                sRowMark = "I"
                             End If
                         Else
                             L = mSAFConnect.Parent.InitObject("SELECT D.ID, 0 AS VCount" & _
@@ -439,7 +437,7 @@ Public Class SEBImport
                         " AND NOT EXISTS(SELECT * FROM VDBank WHERE ReferenceNo='" & SQLReplace(mRefNo) & "' AND TotalAmount=" & SQLDouble(mVAmount) & ")" & _
                         " AND NOT EXISTS(SELECT * FROM SDInvoice X WHERE X.ReferenceNo='" & SQLReplace(mRefNo) & "' AND X.DocState<>'F') ORDER BY D.DocDate DESC", , , , 1)
                         If Not L.EOF Then
-                            ImportFinished = "C"
+                            sRowMark = "C"
                         End If
                     End If
                     ' The order and contract queries return VCount 0 and rely on NOT EXISTS
@@ -449,13 +447,13 @@ Public Class SEBImport
                     ElseIf CInt(L("VCount")) > 0 Then
                         RowErrors = UIStrings.SStr(UIStrings.safStrings.str_ErrBankDocExists) & mVAmount & "; " & mRefNo
                     ElseIf L.Count > 1 Then
-                        If ImportFinished = "C" Then
-                        ElseIf ImportFinished = "O" Then
+                        If sRowMark = "C" Then
+                        ElseIf sRowMark = "O" Then
                             L2 = mSAFConnect.Parent.InitObject("SELECT D.IDPartner" & " FROM SDOrder D WHERE D.RefType='SDOrder' AND D.ReferenceNo='" & SQLReplace(mRefNo) & "' AND D.DocState<>'F' AND D.TotalAmount=" & SQLDouble(mVAmount) & " GROUP BY D.IDPartner", , , , 1)
                         Else
                             L2 = mSAFConnect.Parent.InitObject("SELECT D.IDPartner" & " FROM SDInvoice D WHERE D.RefType='SDInvoice' AND D.ReferenceNo='" & SQLReplace(mRefNo) & "' AND D.DocState<>'F' AND NOT EXISTS(SELECT * FROM VDVoucherRow X WHERE D.ID=X.IDSourceDoc) AND D.TotalAmount=" & SQLDouble(mVAmount) & " Group BY D.IDPartner", , , , 1)
                         End If
-                        If ImportFinished <> "C" AndAlso L2.Count > 1 Then
+                        If sRowMark <> "C" AndAlso L2.Count > 1 Then
                             RowErrors = UIStrings.SStr(UIStrings.safStrings.str_ErrManyInvoices)
                         Else
                             L2 = Nothing
@@ -485,12 +483,12 @@ Public Class SEBImport
                     L = Nothing
                 End If
                 ' Column mapping: the +7 line goes to Nimi, the +9 line to Sisu, and the +4 line
-                ' to VDocNo. sCD is always NULL here, so every staged row has IDGRCompany NULL,
-                ' which the later "IDGRCompany IS NULL" filters depend on.
+                ' to VDocNo. sCompanyID is always NULL here, so every staged row has IDGRCompany
+                ' NULL, which the later "IDGRCompany IS NULL" filters depend on.
                 mSAFConnect.ExecuteSQL("INSERT INTO " & mPaymentTable & _
                         "(RowID, RowMark, RowError, Ainetunnus, Kirjetunnus, OpLiik, CD, OmaKontonumber, Valuuta, Nimi, Sisu, VDate, VDocNo, VAmount, ReferenceNo, IDGRCompany, IDSDInvoice, ICount) VALUES (" & _
-                        CStr(i) & ", N'" & ImportFinished & "', N'" & SQLReplace(RowErrors) & "', N'', N'', '', N'', N'" & SQLReplace(mOwnerBAcc) & "', N'" & SQLReplace(mCurrency) & "', N'" & Replace(p, "'", "''") & "', N'" & Replace(sPartnerName, "'", "''") & "', " & SQLDate(mVDate) & _
-                        ", N'" & Replace(sValueDate, "'", "''") & "', " & SQLDouble(mVAmount) & ", N'" & SQLReplace(mRefNo) & "', " & sCD & ", " & pField & ", " & CStr(sSourceDocNo) & ")")
+                        CStr(i) & ", N'" & sRowMark & "', N'" & SQLReplace(RowErrors) & "', N'', N'', '', N'', N'" & SQLReplace(mOwnerBAcc) & "', N'" & SQLReplace(mCurrency) & "', N'" & Replace(sPartnerName, "'", "''") & "', N'" & Replace(sDescription, "'", "''") & "', " & SQLDate(mVDate) & _
+                        ", N'" & Replace(sDocNo, "'", "''") & "', " & SQLDouble(mVAmount) & ", N'" & SQLReplace(mRefNo) & "', " & sCompanyID & ", " & pField & ", " & CStr(iInvoiceCount) & ")")
             End If
 
 NextRow:
@@ -509,7 +507,7 @@ NextRow:
             L = mSAFConnect.Parent.InitObject("SELECT CD, VDocNo, TerminalNo, Sisu, DocDate, Valuuta, VDate, VAmount, TerminalAmount FROM " & _
                 mPaymentTable & " WHERE IDGRCompany IS NULL AND RowMark='K'", , , , 1)
             While Not L.EOF
-                sFirstCurrency = If(Trim(sFirstCurrency) = "", "", sFirstCurrency & vbCrLf) & CStr(L("TerminalNo"))
+                sErrText = If(Trim(sErrText) = "", "", sErrText & vbCrLf) & CStr(L("TerminalNo"))
                 L.NextRec()
             End While
             If bImportViaDB Then
@@ -524,10 +522,10 @@ NextRow:
                 ' Terminal rows without a company are listed by terminal number. A dialog answer
                 ' of 1 stops the import with FileErrors cleared, so no error file is written. Any
                 ' other answer logs those rows and continues.
-                If sFirstCurrency <> "" Then
-                    FileErrors = UIStrings.SStr(UIStrings.safStrings.str_ErrTerminalMissing) & vbCrLf & vbCrLf & sFirstCurrency
+                If sErrText <> "" Then
+                    FileErrors = UIStrings.SStr(UIStrings.safStrings.str_ErrTerminalMissing) & vbCrLf & vbCrLf & sErrText
                     If Not mCallback Is Nothing AndAlso mCallback.MsgBox(1, FileErrors, 49) = 1 Then
-                        sFirstCurrency = ""
+                        sErrText = ""
                         FileErrors = ""
                         L = Nothing
                         GoTo Done
@@ -541,19 +539,19 @@ NextRow:
                         L = Nothing
                     End If
                 End If
-                sFirstCurrency = CreatePayments(True, False, sSourceDocNo1, sExplanation1)
+                sErrText = CreatePayments(True, False, sSourceDocNo, sExplanation)
             End If
         End If
 
         If Not mCallback Is Nothing Then mCallback.Notify(124, 3)
         If mProcessCashPayments Then
-            sFirstCurrency = sFirstCurrency & If(sFirstCurrency = "", "", vbCrLf) & CreatePayments(False, True, sSourceDocNo1, sExplanation1)
+            sErrText = sErrText & If(sErrText = "", "", vbCrLf) & CreatePayments(False, True, sSourceDocNo, sExplanation)
         End If
 
         ' Runs before the per-row pass, so rows it books already carry RowError 'OK!' and
         ' IDSDInvoice -1 there.
         If mJoinPaymentsByReferenceNo AndAlso Not bImportViaDB Then
-            sFirstCurrency = sFirstCurrency & If(sFirstCurrency = "", "", vbCrLf) & CreatePayments(False, False, sSourceDocNo1, sExplanation1)
+            sErrText = sErrText & If(sErrText = "", "", vbCrLf) & CreatePayments(False, False, sSourceDocNo, sExplanation)
         End If
 
         If Not mCallback Is Nothing Then mCallback.Notify(124, 3)
@@ -580,7 +578,7 @@ NextRow:
                     ' Only rows still error-free and tied to a document get a voucher here. Booked
                     ' rows just report their stored 'OK!'.
                     If Trim(CStr(.Field("RowError"))) = "" AndAlso CInt(.Field("IDSDInvoice")) <> 0 Then
-                        RowErrors = CreateVoucher(CInt(.Field("IDSDInvoice")), mVDate, mVAmount, mOwnerBAcc, mCurrency, mRefNo, mDocNo, mDescr, CStr(.Field("RowMark")) = "O", CStr(.Field("RowMark")) = "C", sSourceDocNo1, sExplanation1)
+                        RowErrors = CreateVoucher(CInt(.Field("IDSDInvoice")), mVDate, mVAmount, mOwnerBAcc, mCurrency, mRefNo, mDocNo, mDescr, CStr(.Field("RowMark")) = "O", CStr(.Field("RowMark")) = "C", sSourceDocNo, sExplanation)
                     Else
                         RowErrors = Trim(CStr(.Field("RowError")))
                     End If
@@ -593,7 +591,7 @@ NextRow:
                 ' The summary line pads the message to column 90, then adds the trimmed file line
                 ' at RowID, which is the "#7" marker. Example: "OK!" is 3 characters, followed by
                 ' 87 spaces, then " - #7". Longer messages still get at least one space.
-                sFirstCurrency = If(Trim(sFirstCurrency) = "", "", sFirstCurrency & vbCrLf) & RowErrors & Space(90 - Len(Left(RowErrors, 89))) & " - " & Trim(FileRows(CInt(.Field("RowID"))))
+                sErrText = If(Trim(sErrText) = "", "", sErrText & vbCrLf) & RowErrors & Space(90 - Len(Left(RowErrors, 89))) & " - " & Trim(FileRows(CInt(.Field("RowID"))))
                 .NextRec()
             End While
         End With
@@ -603,8 +601,8 @@ NextRow:
             mCallback.Notify(124, 3)
         End If
 
-        FileErrors = sFirstCurrency
-        If Trim(sFirstCurrency) = "" Then
+        FileErrors = sErrText
+        If Trim(sErrText) = "" Then
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, 1, " ")
                 mCallback.MsgBox(124, UIStrings.SStr(UIStrings.safStrings.str_ErrNoCorrectRows), 0)
@@ -613,10 +611,10 @@ NextRow:
             ' A positive m_LogCount means lines reached the log file. Otherwise the summary and
             ' the last error text are appended to the .err file.
             If m_LogCount > 0 Then
-                sFirstCurrency = m_LogText
+                sErrText = m_LogText
                 If bImportViaDB Then
                     f = New StreamWriter(Left(FileName, Len(FileName) - 3) & "err", True)
-                    f.Write(sFirstCurrency)
+                    f.Write(sErrText)
                     f.Close()
                 End If
             Else
