@@ -56,16 +56,16 @@ Public Class BankImport
     End Property
 
 #Region "Set archived params"
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         mProperties = VB6Helper.VB6Helper.CreateParams
     End Sub
 
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         mProperties = Nothing
     End Sub
 #End Region
@@ -997,9 +997,9 @@ ShowError:
     ''' <summary>
     ''' Doubles single quotes for use inside SQL string literals, e.g. a'b becomes a''b.
     ''' </summary>
-    Private Function SQLReplace(ByRef str_Renamed As String) As String
+    Private Function SQLReplace(ByRef Value As String) As String
         On Error Resume Next
-        SQLReplace = Replace(str_Renamed, "'", "''", , , CompareMethod.Text)
+        SQLReplace = Replace(Value, "'", "''", , , CompareMethod.Text)
     End Function
     ''' <summary>
     ''' Replaces every character invalid in a file name with '_', e.g. "EE/12" becomes "EE_12".
@@ -1041,52 +1041,52 @@ LFErr:
     End Function
     ''' <summary>
     ''' Keeps every entry in m_LogText even without a log file, and returns True only when the line
-    ''' reached the file. Tr only marks progress.
+    ''' reached the file. ErrorLocation only marks progress.
     ''' </summary>
     Private Function AddLogEntry(ByRef LogEntry As String) As Boolean
-        Dim mf As System.IO.StreamWriter = Nothing, Tr As Integer = 1
+        Dim oLogFile As System.IO.StreamWriter = Nothing, ErrorLocation As Integer = 1
         m_LogText = m_LogText & LogEntry & vbCrLf
-        Tr = 2
+        ErrorLocation = 2
         If m_LogName <> "" Then
-            Tr = 3
+            ErrorLocation = 3
             Err.Clear()
-            Tr = 4
+            ErrorLocation = 4
             Try
-                Tr = 5
-                mf = New StreamWriter(m_LogName, True)
-                Tr = 6
+                ErrorLocation = 5
+                oLogFile = New StreamWriter(m_LogName, True)
+                ErrorLocation = 6
             Catch myException As Exception
-                Tr = 7
+                ErrorLocation = 7
                 ' An access error is retried once after 100 ms; a second failure gives up on this
                 ' entry.
                 If TypeOf myException Is Security.SecurityException OrElse TypeOf myException Is UnauthorizedAccessException Then
                     'Wait a litle bit
-                    Tr = 8
+                    ErrorLocation = 8
                     System.Threading.Thread.Sleep(100)
-                    Tr = 9
+                    ErrorLocation = 9
                     Try
-                        Tr = 10
-                        mf = New StreamWriter(m_LogName, True)
-                        Tr = 11
+                        ErrorLocation = 10
+                        oLogFile = New StreamWriter(m_LogName, True)
+                        ErrorLocation = 11
                     Catch myException1 As Exception
                         'sorry,folder is locked
-                        Tr = 12
+                        ErrorLocation = 12
                         GoTo Done
                     End Try
-                    Tr = 14
+                    ErrorLocation = 14
                 End If
-                Tr = 15
+                ErrorLocation = 15
             End Try
-            Tr = 16
-            mf.WriteLine(LogEntry)
-            Tr = 17
-            mf.Close()
-            Tr = 18
+            ErrorLocation = 16
+            oLogFile.WriteLine(LogEntry)
+            ErrorLocation = 17
+            oLogFile.Close()
+            ErrorLocation = 18
             m_LogCount = m_LogCount + 1 ' One more ticket in one log
-            Tr = 19
+            ErrorLocation = 19
             AddLogEntry = True
 Done:
-            Tr = 20
+            ErrorLocation = 20
         End If
     End Function
 #End Region

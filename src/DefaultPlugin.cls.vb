@@ -14,13 +14,13 @@ Public Class DefaultPlugin
     ''' UI strings are loaded when the plugin object is built, so they are ready before any
     ''' CreatePlugin call.
     ''' </summary>
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         UIStrings.LoadSAFStrings()
     End Sub
 
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
     ''' <summary>

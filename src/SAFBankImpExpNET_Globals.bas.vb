@@ -153,20 +153,16 @@ Friend Module Globals
     End Function
 
     'Alustab elemendi kirjutamist
-    Public Sub StartDomElement(ByRef ChildNode As XmlElement, ByRef ParentNode As XmlElement, ByVal ElementName As String, Optional ByVal TabNum As Integer = 0, Optional ByVal Namespace_Renamed As String = "")
-        Dim tNamespace As String
-
-
-        tNamespace = Namespace_Renamed
+    Public Sub StartDomElement(ByRef ChildNode As XmlElement, ByRef ParentNode As XmlElement, ByVal ElementName As String, Optional ByVal TabNum As Integer = 0, Optional ByVal NamespaceURI As String = "")
 
         ' An empty namespace means the element takes the parent's namespace, just as in
         ' AddDOMElement.
-        If tNamespace = "" Then
-            tNamespace = ParentNode.NamespaceURI
+        If NamespaceURI = "" Then
+            NamespaceURI = ParentNode.NamespaceURI
         End If
 
         ParentNode.AppendChild(domOB.CreateTextNode(vbCrLf & New String(vbTab, TabNum)))
-        ChildNode = domOB.CreateElement(ElementName, tNamespace)
+        ChildNode = domOB.CreateElement(ElementName, NamespaceURI)
         ' ChildNode is set through ByRef and is already attached, so children added later land
         ' inside it.
         ParentNode.AppendChild(ChildNode)

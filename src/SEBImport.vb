@@ -83,7 +83,7 @@ Public Class SEBImport
     ''' Starts each instance with empty parameters and an empty currency-ID cache that ignores case.
     ''' gOwnerBank is the bank code AddBankAccount uses when it has to create a bank.
     ''' </summary>
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         mProperties = VB6Helper.VB6Helper.CreateParams
         gCurIDColl = New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
         gOwnerBank = "401"
@@ -91,7 +91,7 @@ Public Class SEBImport
 
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
     ''' <summary>
@@ -99,14 +99,14 @@ Public Class SEBImport
     ''' instead of showing the picker.
     ''' </summary>
     Public Sub New(ByVal pCurrency As String, ByVal pOwnerBankAccount As String, ByVal pNoUI As Boolean)
-        Class_Initialize_Renamed()
+        Class_Initialize()
 
         mCurrency = pCurrency
         mOwnerBAcc = pOwnerBankAccount
         bNoUI = pNoUI
     End Sub
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         mProperties = Nothing
     End Sub
 
@@ -1493,9 +1493,9 @@ Message:
     ''' <summary>
     ''' Doubles single quotes for use inside SQL string literals: "it's" becomes "it''s".
     ''' </summary>
-    Private Function SQLReplace(ByRef str_Renamed As String) As String
+    Private Function SQLReplace(ByRef Value As String) As String
         On Error Resume Next
-        SQLReplace = Replace(str_Renamed, "'", "''")
+        SQLReplace = Replace(Value, "'", "''")
     End Function
 
     ''' <summary>
@@ -1559,49 +1559,49 @@ Message:
     ''' only lines that reached the file.
     ''' </summary>
     Private Function AddLogEntry(ByRef LogEntry As String) As Boolean
-        Dim faf As System.IO.StreamWriter = Nothing
+        Dim oLogFile As System.IO.StreamWriter = Nothing
         Dim ex As Exception
-        Dim sTitleStep As Integer = 1
+        Dim ErrorLocation As Integer = 1
         m_LogText = m_LogText & LogEntry & vbCrLf
-        sTitleStep = 2
+        ErrorLocation = 2
         If m_LogName <> "" Then
-            sTitleStep = 3
+            ErrorLocation = 3
             Err.Clear()
-            sTitleStep = 4
+            ErrorLocation = 4
             Try
-                sTitleStep = 5
-                faf = New System.IO.StreamWriter(m_LogName, True)
-                sTitleStep = 6
+                ErrorLocation = 5
+                oLogFile = New System.IO.StreamWriter(m_LogName, True)
+                ErrorLocation = 6
             Catch ex
-                sTitleStep = 7
+                ErrorLocation = 7
                 If TypeOf (ex) Is System.Security.SecurityException _
                     OrElse TypeOf (ex) Is System.UnauthorizedAccessException Then
-                    sTitleStep = 8
+                    ErrorLocation = 8
                     System.Threading.Thread.Sleep(100)
-                    sTitleStep = 9
+                    ErrorLocation = 9
                     Try
-                        sTitleStep = 10
-                        faf = New System.IO.StreamWriter(m_LogName, True)
-                        sTitleStep = 11
+                        ErrorLocation = 10
+                        oLogFile = New System.IO.StreamWriter(m_LogName, True)
+                        ErrorLocation = 11
                     Catch
-                        sTitleStep = 12
+                        ErrorLocation = 12
                         GoTo Message
                     End Try
-                    sTitleStep = 14
+                    ErrorLocation = 14
                 End If
-                sTitleStep = 15
+                ErrorLocation = 15
             End Try
-            If faf Is Nothing Then GoTo Message
-            sTitleStep = 16
-            faf.WriteLine(LogEntry)
-            sTitleStep = 17
-            faf.Close()
-            sTitleStep = 18
+            If oLogFile Is Nothing Then GoTo Message
+            ErrorLocation = 16
+            oLogFile.WriteLine(LogEntry)
+            ErrorLocation = 17
+            oLogFile.Close()
+            ErrorLocation = 18
             m_LogCount = m_LogCount + 1
-            sTitleStep = 19
+            ErrorLocation = 19
             AddLogEntry = True
 Message:
-            sTitleStep = 20
+            ErrorLocation = 20
         End If
     End Function
 

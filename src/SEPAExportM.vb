@@ -43,7 +43,7 @@ Public Class SEPAExportM
     '****************************************************************
     '* Name: Class_Initialize
     '****************** Code Start **********************************
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         ' New instances start with a parameter set whose file mask matches all files.
         mProperties = VB6Helper.VB6Helper.CreateParams
 
@@ -53,13 +53,13 @@ Public Class SEPAExportM
     '******************* Code End ***********************************
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
     '****************************************************************
     '* Name: Class_Terminate
     '****************** Code Start **********************************
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         mProperties = Nothing
     End Sub
     '******************* Code End ***********************************

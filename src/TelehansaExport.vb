@@ -38,7 +38,7 @@ Public Class TelehansaExport
 		End Set
 	End Property
 	
-	Private Sub Class_Initialize_Renamed()
+	Private Sub Class_Initialize()
 		mProperties = VB6Helper.VB6Helper.CreateParams
 		With mProperties
 			SAFServFunctions.ParamsValue(mProperties, New String() {"FileMask"}) = SStr(safStrings.strFileMask, "", "")
@@ -47,10 +47,10 @@ Public Class TelehansaExport
 	
 	Public Sub New()
 		MyBase.New()
-		Class_Initialize_Renamed()
+		Class_Initialize()
 	End Sub
 	
-	Private Sub Class_Terminate_Renamed()
+	Private Sub Class_Terminate()
 		
 		mProperties = Nothing
 	End Sub
@@ -295,7 +295,7 @@ Line7:
     ''' </summary>
     Private Function CreateLogFile(ByRef SourceName As String, Optional ByVal Extension As String = ".errors.txt", Optional ByRef ReCreate As Boolean = True) As String
 
-        On Error GoTo Done_Renamed
+        On Error GoTo Done
 
         m_LogCount = 0
 
@@ -333,7 +333,7 @@ Line7:
         CreateLogFile = m_LogName
         Exit Function
 
-Done_Renamed:
+Done:
         m_LogName = ""
 
     End Function
@@ -347,55 +347,55 @@ Done_Renamed:
         Dim f As System.IO.StreamWriter = Nothing
         Dim fx As System.Exception
 
-        Dim Line_Renamed As Integer
+        Dim ErrorLocation As Integer
 
-        Line_Renamed = 1
+        ErrorLocation = 1
 
         m_LogText = m_LogText & LogEntry & vbCrLf
-        Line_Renamed = 2
+        ErrorLocation = 2
         If m_LogName <> "" Then
 
-            Line_Renamed = 3
+            ErrorLocation = 3
             Err.Clear()
-            Line_Renamed = 4
+            ErrorLocation = 4
             Try
-                Line_Renamed = 5
+                ErrorLocation = 5
                 f = New System.IO.StreamWriter(m_LogName, True)
-                Line_Renamed = 6
+                ErrorLocation = 6
             Catch fx
-                Line_Renamed = 7
+                ErrorLocation = 7
                 ' Access errors get one retry after 100 ms. If that also fails, the entry is not
                 ' written and False is returned.
                 If TypeOf fx Is System.Security.SecurityException OrElse TypeOf fx Is UnauthorizedAccessException Then
                     'Segnalazono casino... file gia' aperto...
-                    Line_Renamed = 8
+                    ErrorLocation = 8
                     System.Threading.Thread.Sleep(100)
-                    Line_Renamed = 9
+                    ErrorLocation = 9
                     Try
-                        Line_Renamed = 10
+                        ErrorLocation = 10
                         f = New System.IO.StreamWriter(m_LogName, True)
-                        Line_Renamed = 11
+                        ErrorLocation = 11
                     Catch
-                        Line_Renamed = 12
-                        GoTo Done_Renamed
+                        ErrorLocation = 12
+                        GoTo Done
                     End Try
-                    Line_Renamed = 14
+                    ErrorLocation = 14
                 End If
-                Line_Renamed = 15
+                ErrorLocation = 15
             End Try
-            If f Is Nothing Then GoTo Done_Renamed
+            If f Is Nothing Then GoTo Done
 
-            Line_Renamed = 16
+            ErrorLocation = 16
             f.WriteLine(LogEntry)
-            Line_Renamed = 17
+            ErrorLocation = 17
             f.Close()
-            Line_Renamed = 18
+            ErrorLocation = 18
             m_LogCount = m_LogCount + 1
-            Line_Renamed = 19
+            ErrorLocation = 19
             AddLogEntry = True
 
-Done_Renamed:
-            Line_Renamed = 20
+Done:
+            ErrorLocation = 20
 
         End If
 

@@ -99,7 +99,7 @@ Public Class TelehansaImport
     ''' The currency cache is reset for each new instance and ignores case. gOwnerBank is the
     ''' bank code AddBankAccount uses when it has to create an account.
     ''' </summary>
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         mProperties = VB6Helper.VB6Helper.CreateParams()
 
         gCurIDColl = New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
@@ -108,10 +108,10 @@ Public Class TelehansaImport
 
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         mProperties = Nothing
     End Sub
 
@@ -1576,9 +1576,9 @@ catch_err:
     ''' <summary>
     ''' Doubles single quotes for use inside a SQL string literal: O'Neil becomes O''Neil.
     ''' </summary>
-    Private Function SQLReplace(ByRef str_Renamed As String) As String
+    Private Function SQLReplace(ByRef Value As String) As String
         On Error Resume Next
-        SQLReplace = Replace(str_Renamed, "'", "''", , , vbTextCompare)
+        SQLReplace = Replace(Value, "'", "''", , , vbTextCompare)
     End Function
 
     ''' <summary>

@@ -55,17 +55,17 @@ Public Class mTaskuImport : Implements Mellaria.SAF.SAFPluginNET.ISAFImportExpor
       End Set
    End Property
 
-   Private Sub Class_Initialize_Renamed()
+   Private Sub Class_Initialize()
       ' Gives the plug-in its own settings container before the host assigns one.
       mProperties = VB6Helper.VB6Helper.CreateParams()
    End Sub
 
    Public Sub New()
       MyBase.New()
-      Class_Initialize_Renamed()
+      Class_Initialize()
    End Sub
 
-   Private Sub Class_Terminate_Renamed()
+   Private Sub Class_Terminate()
       mProperties = Nothing
    End Sub
 
@@ -764,12 +764,12 @@ read_next:
 
    End Function
 
-   Private Function SQLReplace(ByRef str_Renamed As String) As String
+   Private Function SQLReplace(ByRef Value As String) As String
 
       On Error Resume Next
 
       ' Doubling single quotes lets a value sit inside a quoted SQL literal.
-      SQLReplace = Replace(str_Renamed, "'", "''")
+      SQLReplace = Replace(Value, "'", "''")
 
    End Function
 
