@@ -72,7 +72,6 @@ Public Class BankImport
 
 #Region "Import Payment data"
     Private Function ISAFImportExportNET_ImportData(ByVal SAFConnect As SAFTypeLibNET.ISAFConnect, ByVal FileName As String) As Object Implements ISAFImportExportNET.ImportData
-        Dim Buffer As String
         On Error GoTo Cleanup
         If Not mCallback Is Nothing Then
             mCallback.Notify(124, enuSAFNotifies.saPluginAction, "", 12)
@@ -135,14 +134,13 @@ Public Class BankImport
         ' Listed with the system's separator and handed on with "\", since MONO_IOMAP does not map
         ' the folder of a directory listing.
         For Each f As String In Directory.GetFiles(Replace(mFilePath, "\", Path.DirectorySeparatorChar)).Select(Function(n) Replace(n, Path.DirectorySeparatorChar, "\"))
-            Buffer = f
             ' Names ending in "sig", in any case, are neither imported nor moved.
-            If Right(Buffer, 3) <> "sig" Then
+            If Right(f, 3) <> "sig" Then
                 FileName = f
                 Dim MoveFileName As String
                 ' Text comparison swaps the prefix regardless of case; e.g. "c:\in\a.xml" with
                 ' FilePath "C:\In\" and OutPath "C:\Out\" gives "C:\Out\a.xml".
-                MoveFileName = Replace(Buffer, mFilePath, mOutPath, , , CompareMethod.Text)
+                MoveFileName = Replace(f, mFilePath, mOutPath, , , CompareMethod.Text)
                 Dim VPID As Integer = 0, ErrMsg As String
                 ErrMsg = ""
                 If Not ImportOneFile(FileName, False, MoveFileName, VPID, ErrMsg) Then
@@ -162,7 +160,7 @@ Cleanup:
     ''' jump to loppu. outVPID receives the batch ID on the camt and CSV paths.
     ''' </summary>
     Private Function ImportOneFile(ByVal FileName As String, ByVal OneFile As Boolean, ByVal MoveFileName As String, Optional ByRef outVPID As Integer = 0, Optional ByRef Action As String = "") As Boolean
-        Dim bFileHasErrors As Boolean, bFileImportError As Boolean, bForward As Boolean, bUpd As Boolean
+        Dim bImportOK As Boolean, bFileImportError As Boolean, bForward As Boolean, bUpd As Boolean
         Dim SEB As ISAFImportExportNET
         Dim XMLCurrency As XmlNode, XMLRec As XmlNode, XMLElem As XmlElement, XMLSubElem As XmlElement, XMLTransElem As XmlElement
         ' sAmount holds whole cents in an Integer, so only amounts up to 21,474,836.47 fit.
@@ -245,13 +243,13 @@ Cleanup:
             End If
         End If
         If bSEPA Then
-            bFileHasErrors = ImportSEPAPayments(FileName, sVPID)
-            If bFileHasErrors Then outVPID = CInt(sVPID)
+            bImportOK = ImportSEPAPayments(FileName, sVPID)
+            If bImportOK Then outVPID = CInt(sVPID)
 
             ' ImportSEPAPayments returns True on success, so here the file was read and the ledger
             ' import runs on its batch. The vptelebank header is deleted afterwards, whatever
             ' ImportTransaction returns.
-            If bFileHasErrors AndAlso Not bDisableImportTransactions Then
+            If bImportOK AndAlso Not bDisableImportTransactions Then
                 bFileImportError = False
                 safReceivedRecord = mSAFConnect.Parent.NewObject("SAFBTransaction")
                 QParams = mSAFConnect.Parent.newISAFParams
@@ -263,7 +261,7 @@ Cleanup:
                     ParamsValue(QParams, "DisableSAFImport") = True
                     ParamsValue(mProperties, "MsgId") = sVPID
                 End If
-                bFileHasErrors = CBool(safReceivedRecord.Execute("ImportTransaction", QParams))
+                bImportOK = CBool(safReceivedRecord.Execute("ImportTransaction", QParams))
                 mSAFConnect.ExecuteSQL("delete from vptelebank where id=" & sVPID)
                 safReceivedRecord = Nothing
             Else
@@ -285,7 +283,7 @@ Cleanup:
                     ParamsValue(QParams, "DisableSAFImport") = True
                     ParamsValue(mProperties, "MsgId") = CStr(outVPID)
                 End If
-                bFileHasErrors = CBool(safReceivedRecord.Execute("ImportTransaction", QParams))
+                bImportOK = CBool(safReceivedRecord.Execute("ImportTransaction", QParams))
                 mSAFConnect.ExecuteSQL("delete from vptelebank where id=" & CStr(outVPID))
                 safReceivedRecord = Nothing
             Else
@@ -364,14 +362,14 @@ EndLoop:
                         SEB = New SEBImport(sSysId, sAkaunt, bNoUI)
 
                         SEB.Callback = mCallback
-                        bFileHasErrors = CBool(SEB.ImportData(mSAFConnect, Path & sNewFileName))
+                        bImportOK = CBool(SEB.ImportData(mSAFConnect, Path & sNewFileName))
                         ' Once one account or currency block returns False, bFileImportError stays
                         ' True for the rest of the file, so the source file is left in the input
                         ' folder. The block's transactions are then taken out of THVVLog, so that
                         ' the next run imports them again.
-                        If Not bFileImportError Then bFileImportError = Not bFileHasErrors
-                        If Not bFileHasErrors Then mSAFConnect.ExecuteSQL("delete from thvvlog where transid in (" & Mid(sLoggedIDs, 2) & ")")
-                        If bFileHasErrors = True Then
+                        If Not bFileImportError Then bFileImportError = Not bImportOK
+                        If Not bImportOK Then mSAFConnect.ExecuteSQL("delete from thvvlog where transid in (" & Mid(sLoggedIDs, 2) & ")")
+                        If bImportOK = True Then
                             ' File.Move throws when the target exists, so each target is deleted
                             ' first. The .imp file and its .err and .errors.txt companions move
                             ' only after a True result.
@@ -475,10 +473,10 @@ EndLoop2:
                 fs.Close()
                 SEB = New SEBImport(sSysId, sAkaunt, bNoUI)
                 SEB.Callback = mCallback
-                bFileHasErrors = CBool(SEB.ImportData(mSAFConnect, Path & sNewFileName))
-                If Not bFileImportError Then bFileImportError = Not bFileHasErrors
-                If Not bFileHasErrors Then mSAFConnect.ExecuteSQL("delete from thvvlog where transid in (" & Mid(sLoggedIDs, 2) & ")")
-                If bFileHasErrors = True Then
+                bImportOK = CBool(SEB.ImportData(mSAFConnect, Path & sNewFileName))
+                If Not bFileImportError Then bFileImportError = Not bImportOK
+                If Not bImportOK Then mSAFConnect.ExecuteSQL("delete from thvvlog where transid in (" & Mid(sLoggedIDs, 2) & ")")
+                If bImportOK = True Then
                     If File.Exists(mOutPath & sNewFileName) Then File.Delete(mOutPath & sNewFileName)
                     File.Move(Path & sNewFileName, mOutPath & sNewFileName)
                     If File.Exists(mOutPath & Replace(sNewFileName, ".imp", ".err", , , CompareMethod.Text)) Then File.Delete(mOutPath & Replace(sNewFileName, ".imp", ".err", , , CompareMethod.Text))
@@ -519,7 +517,7 @@ EndLoop2:
             If rec2.EOF Then
                 mSAFConnect.ExecuteSQL("insert into thvvlog (transid,userid,ts, transdate) values ('" & SQLReplace(sTransId) & "'," & CStr(mSAFConnect.UserID) & "," & SQLDate(Now(), True, False) & "," & SQLDate(XMLSubElem.SelectSingleNode("saatmise-kuupaev").InnerText, False, False) & ")")
             Else
-                bFileHasErrors = True
+                bImportOK = True
                 GoTo loppu
             End If
             XMLSubElem = XMLElem.SelectSingleNode("saaja")
@@ -537,7 +535,7 @@ EndLoop2:
             End If
             ' A negative sum also goes to loppu, after its order number has been logged.
             If sAmount < 0 Then
-                bFileHasErrors = True
+                bImportOK = True
                 GoTo loppu
             End If
             sSysId = XMLSubElem.SelectSingleNode("valuuta").InnerText
@@ -566,10 +564,10 @@ EndLoop2:
             fs.Close()
             SEB = New SEBImport(sSysId, sAkaunt, bNoUI)
             SEB.Callback = mCallback
-            bFileHasErrors = CBool(SEB.ImportData(mSAFConnect, Path & sNewFileName))
-            If Not bFileImportError Then bFileImportError = Not bFileHasErrors
-            If Not bFileHasErrors Then mSAFConnect.ExecuteSQL("delete from thvvlog where transid in (" & Mid(sLoggedIDs, 2) & ")")
-            If bFileHasErrors = True Then
+            bImportOK = CBool(SEB.ImportData(mSAFConnect, Path & sNewFileName))
+            If Not bFileImportError Then bFileImportError = Not bImportOK
+            If Not bImportOK Then mSAFConnect.ExecuteSQL("delete from thvvlog where transid in (" & Mid(sLoggedIDs, 2) & ")")
+            If bImportOK = True Then
                 If File.Exists(mOutPath & sNewFileName) Then File.Delete(mOutPath & sNewFileName)
                 File.Move(Path & sNewFileName, mOutPath & sNewFileName)
                 If File.Exists(mOutPath & Replace(sNewFileName, ".imp", ".err", , , CompareMethod.Text)) Then File.Delete(mOutPath & Replace(sNewFileName, ".imp", ".err", , , CompareMethod.Text))

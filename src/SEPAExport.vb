@@ -129,10 +129,10 @@ Public Class SEPAExport
         nodeDtls = Nothing
         nodeRmtInf = Nothing
         nodeCdtrRefInf = Nothing
-        Dim sEnd As String
+        Dim sErrText As String
         Dim sTmp As String
         Dim sTDocuments As String
-        Dim FForm2 As SAFCompNET.frmImpMessagesBase
+        Dim frmImpMessages As SAFCompNET.frmImpMessagesBase
         Dim sOwnerBICCharge As String
         Dim sOwnerIBANCharge As String
         Dim bParams As SAFParamsTypeLib.ISAFParams
@@ -176,9 +176,9 @@ Public Class SEPAExport
 
         On Error GoTo ErrHandle
 
-        ' sEnd is cleared only after a normal finish. At Close, a non-empty sEnd means an error
-        ' jumped to ErrHandle, which writes the error file and shows the message.
-        sEnd = SStr(safStrings.str_ErrInsertRecord)
+        ' sErrText is cleared only after a normal finish. At Close, a non-empty sErrText means an
+        ' error jumped to ErrHandle, which writes the error file and shows the message.
+        sErrText = SStr(safStrings.str_ErrInsertRecord)
 
         If SAFObject Is Nothing Then
             Return Nothing
@@ -205,8 +205,8 @@ Public Class SEPAExport
         If File.Exists(FileName) Then
 
             msAFMsgResult = mCallback.MsgBox(1, SStr(safStrings.msg_OverwriteFile, FileName), SAFMsgBoxStyle.ebQuestion + SAFMsgBoxStyle.ebYesNo, "", "", 0)
-            ' Answering No skips the whole export. FinishExport then finds no log text, and sEnd
-            ' is still set.
+            ' Answering No skips the whole export. FinishExport then finds no log text, and
+            ' sErrText is still set.
             If msAFMsgResult = SAFMsgBoxResult.ebNo Then GoTo FinishExport
         End If
 
@@ -617,9 +617,7 @@ Public Class SEPAExport
             StartDomElement(nodePmtInf, nodeCstmrCdtTrfInitn, "PmtInf", 0, "")
             Randomize()
 
-            Dim rex As String = "PmtInfId"
-
-            AddDOMElement(nodePmtInf, rex, Vb6Format(Now, "ddmmyyyyhhnnss") & "-" & Int((Rnd() * 100000)) & "-" & I, 0, False, False)
+            AddDOMElement(nodePmtInf, "PmtInfId", Vb6Format(Now, "ddmmyyyyhhnnss") & "-" & Int((Rnd() * 100000)) & "-" & I, 0, False, False)
             AddDOMElement(nodePmtInf, "PmtMtd", "TRF", 0, False, False)
             AddDOMElement(nodePmtInf, "BtchBookg", "false", 0, False, False)
             AddDOMElement(nodePmtInf, "NbOfTxs", "1", 0, False, False)
@@ -1006,18 +1004,18 @@ FinishExport:
                 mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.ebStart, " ", Nothing)
                 mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.ebEnd, "", Nothing)
 
-                FForm2 = New SAFCompNET.frmImpMessagesBase
-                FForm2.Messages = sLogFile
-                FForm2.ShowDialog()
-                FForm2.Dispose()
-                FForm2 = Nothing
+                frmImpMessages = New SAFCompNET.frmImpMessagesBase
+                frmImpMessages.Messages = sLogFile
+                frmImpMessages.ShowDialog()
+                frmImpMessages.Dispose()
+                frmImpMessages = Nothing
             End If
         End If
 
-        sEnd = ""
+        sErrText = ""
 
-' Normal flow also falls through to this label. sEnd is already empty by then, so Close does
-' nothing visible.
+' Normal flow also falls through to this label. sErrText is already empty by then, so Close
+' does nothing visible.
 ErrHandle:
         errDescr = Err.Description
         GoTo Close
@@ -1026,15 +1024,15 @@ ErrHandle:
 Close:
         On Error Resume Next
         oSAFObject = Nothing
-        If sEnd <> "" Then
+        If sErrText <> "" Then
             ParamsValue(mProperties, "Refresh") = ""
             sStreamWriter = New StreamWriter(FileName & ".err", True)
-            sStreamWriter.WriteLine("****** Errors " & Today & " " & TimeOfDay & " ******" & vbCrLf & sEnd & vbCrLf & errDescr)
+            sStreamWriter.WriteLine("****** Errors " & Today & " " & TimeOfDay & " ******" & vbCrLf & sErrText & vbCrLf & errDescr)
             sStreamWriter.Close()
 
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.ebStart, " ", Nothing)
-                mCallback.MsgBox(124, sEnd & vbCrLf & errDescr, SAFMsgBoxStyle.ebExclamation, "", "", 0)
+                mCallback.MsgBox(124, sErrText & vbCrLf & errDescr, SAFMsgBoxStyle.ebExclamation, "", "", 0)
             End If
 
         End If

@@ -188,7 +188,7 @@ Public Class SEPAExportM
         Dim strBnkAccOwner As String
         Dim sqlstring As String
         Dim objCurrency As SAFTypeLibNET.ISAFObject
-        Dim strBasrCurrency As String
+        Dim strCurrencyCodeOrig As String
         Dim blnForeignWP As Boolean
         Dim objTmp As SAFTypeLibNET.ISAFObject
         Dim DocIDs As String
@@ -536,9 +536,9 @@ Public Class SEPAExportM
 
         ' Currency codes longer than 3 characters are cut to 3 and a warning is logged.
         If Len(strCurrencyCode) > 3 Then
-            strBasrCurrency = strCurrencyCode
+            strCurrencyCodeOrig = strCurrencyCode
             strCurrencyCode = FieldToFile(strCurrencyCode, 3, " ")
-            AddError(SStr(UIStrings.safStrings.str_Warning) & strBasrCurrency & " - " & SStr(UIStrings.safStrings.str_CurrencyTruncated, strBasrCurrency, strCurrencyCode))
+            AddError(SStr(UIStrings.safStrings.str_Warning) & strCurrencyCodeOrig & " - " & SStr(UIStrings.safStrings.str_CurrencyTruncated, strCurrencyCodeOrig, strCurrencyCode))
         End If
 
 

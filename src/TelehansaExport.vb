@@ -21,7 +21,7 @@ Public Class TelehansaExport
 	Private m_LogCount As Integer
 	Private m_LogText As String
 	
-	Private _Mode1 As String
+	Private mMode As String
 	
 	Private WriteOnly Property ISAFImportExportNET_Callback() As ISAFCallback Implements ISAFImportExportNET.Callback
 		Set(ByVal value As ISAFCallback)
@@ -60,14 +60,14 @@ Public Class TelehansaExport
 		Dim I As Integer
 		Dim SelectionFilter As String
 		Dim oRS As ISAFObject
-		Dim nc As String
+		Dim ErrText As String
 		Dim SelectionStr As String = ""
         Dim KeepSt As Boolean
 
 		Dim ErrStr As String = ""
 		Dim ErrDescr As String
 
-		Dim Checkt As Boolean
+		Dim NoOutGoing As Boolean
 		Dim WriteOnlyOutGoing As Boolean
 
 		Dim s1 As String
@@ -83,10 +83,11 @@ Public Class TelehansaExport
 		Dim PBAccNo As String
 
 		ISAFImportExportNET_ExportData = Nothing
-		' Any runtime error jumps to Line7 while nc still holds the insert-record message, so the
-		' error branch there logs and reports it. nc is cleared only after the file is closed.
-		On Error GoTo Line7
-		nc = SStr(safStrings.str_ErrInsertRecord)
+		' Any runtime error jumps to Finish while ErrText still holds the insert-record message, so
+		' the error branch there logs and reports it. ErrText is cleared only after the file is
+		' closed.
+		On Error GoTo Finish
+		ErrText = SStr(safStrings.str_ErrInsertRecord)
 		If SAFObject Is Nothing Then
 			Exit Function
 		End If
@@ -143,9 +144,6 @@ Public Class TelehansaExport
             mCallback.Notify(123, enuSAFNotifies.nfProgressMax, "", oRS.Count + 1)
         End If
 
-        Dim tmstr As String
-        tmstr = ""
-
         If System.IO.File.Exists(FileName) Then
             System.IO.File.Delete(FileName)
         End If
@@ -155,15 +153,15 @@ Public Class TelehansaExport
             I = 0
             ' Stays True only if no record was an outgoing payment. It then selects the
             ' outgoing-only warning instead of the success message.
-            Checkt = True
+            NoOutGoing = True
             While Not .EOF
                 If Not CBool(.Field("IsOutGo")) Then
-                    GoTo Line1
+                    GoTo NextRecord
                 ElseIf CStr(.Field("DocState")) <> "H" AndAlso WriteOnlyOutGoing Then
-                    Checkt = False
-                    GoTo Line1
+                    NoOutGoing = False
+                    GoTo NextRecord
                 Else
-                    Checkt = False
+                    NoOutGoing = False
                 End If
 
                 BankCode = FieldToFile(.Field("OwnerBAcc.GRBank.Code"), 3, " ")
@@ -187,15 +185,15 @@ Public Class TelehansaExport
                 ' neither written nor reopened.
                 If Trim(BankCode) = "" Or Trim(BAccNo) = "" Then
                     ErrStr = ErrStr & vbCrLf & CStr(.Field("SourceDocNo")) & " " & CStr(.Field("DocDate")) & " - " & SStr(safStrings.str_ErrOwnerBAccMissing)
-                    GoTo Line1
+                    GoTo NextRecord
 
                 ElseIf Trim(PBankCode) = "" Or Trim(PBAccNo) = "" Then
                     ErrStr = ErrStr & vbCrLf & CStr(.Field("SourceDocNo")) & " " & CStr(.Field("DocDate")) & " - " & SStr(safStrings.str_ErrPartnerBAccMissing)
-                    GoTo Line1
+                    GoTo NextRecord
 
                 ElseIf Trim(CStr(.Field("Explanation"))) = "" Then
                     ErrStr = ErrStr & vbCrLf & CStr(.Field("SourceDocNo")) & " " & CStr(.Field("DocDate")) & " - " & SStr(safStrings.str_ExplanationEmpty)
-                    GoTo Line1
+                    GoTo NextRecord
                 End If
 
                 'file record compiling
@@ -237,16 +235,16 @@ Public Class TelehansaExport
                 Filestream.WriteLine(s1)
 
 ' Skipped records must still reach this point, so that the counter and NextRec advance the loop.
-Line1:
+NextRecord:
                 I = I + 1
                 .NextRec()
             End While
         End With
         Filestream.Close()
 
-        ' An empty nc tells Line7 that the export finished without a runtime error.
-        nc = ""
-        If Checkt Then
+        ' An empty ErrText tells Finish that the export finished without a runtime error.
+        ErrText = ""
+        If NoOutGoing Then
             mCallback.MsgBox(123, SStr(safStrings.str_OutGoOnly), SAFMsgBoxStyle.vbExclamation, "", "", 0)
         Else
             If Trim(ErrStr) = "" Then
@@ -258,7 +256,7 @@ Line1:
 
 ' Reached both after a normal run and after an error. Resume Next lets cleanup continue even when
 ' oRS or the stream was never created.
-Line7:
+Finish:
         ErrDescr = Err.Description
         On Error Resume Next
 
@@ -268,7 +266,7 @@ Line7:
         Filestream.Close()
 
         ' The result message was shown above; here the progress is only ended.
-        If nc = "" Then
+        If ErrText = "" Then
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, enuSAFNotifies.nfFinished, "", Nothing)
             End If
@@ -277,11 +275,11 @@ Line7:
             ' when it has no ".txt". It is opened for append, so entries from earlier runs stay.
             Filestream = New System.IO.StreamWriter(If(InStr(FileName, ".txt") > 0, Replace(FileName, ".txt", ".err"), FileName & ".err"), True)
 
-            Filestream.Write(vbCrLf & "****** Errors " & Today & " " & TimeOfDay & " ******" & vbCrLf & nc & vbCrLf & ErrDescr)
+            Filestream.Write(vbCrLf & "****** Errors " & Today & " " & TimeOfDay & " ******" & vbCrLf & ErrText & vbCrLf & ErrDescr)
             Filestream.Close()
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, enuSAFNotifies.nfFinished, " ", Nothing)
-                mCallback.MsgBox(124, nc & vbCrLf & ErrDescr, SAFMsgBoxStyle.vbExclamation, "", "", 0)
+                mCallback.MsgBox(124, ErrText & vbCrLf & ErrDescr, SAFMsgBoxStyle.vbExclamation, "", "", 0)
             End If
         End If
 
@@ -426,12 +424,12 @@ Done:
 	Public Property Mode() As String Implements ISAFImportExportNET.Mode
 		Get
 			
-			Mode = _Mode1
+			Mode = mMode
 			
 		End Get
 		Set(ByVal Value As String)
 			
-			_Mode1 = Value
+			mMode = Value
 			
 		End Set
 	End Property
