@@ -1008,19 +1008,19 @@ Message:
         Dim CurrencyFactor As Double
         Dim InvoiceAmount As Decimal, RP As Decimal
         Dim VBaseCurrencyID As Integer
-        Dim bCheckFromOrders As Boolean
+        Dim bDisablePrepayments As Boolean
         Dim ApproxDiff As Decimal
         Dim VRate As Double
         Dim VID As Integer
         Dim sByDate As String
-        Dim mOrder As Integer
+        Dim iPass As Integer
         Dim sLine As String
         Dim bSameInvoice As Boolean
         Dim r As ISAFObject, L As ISAFObject
         Dim Inv As ISAFObject = Nothing
         sLine = ""
         Dim Chk As ISAFObject, VBAcc As ISAFObject
-        Dim sLineVTable As String
+        Dim sTempTable As String
         Dim ParamsPosting As ISAFParams
         Dim sLongOrder As String, sOrder As String
         Dim RegularCur As Integer
@@ -1029,11 +1029,11 @@ Message:
         Dim TerminalAmount As Decimal
         Dim sSourceInvoices As String = ""
         Dim VPaymentAmount As Decimal
-        mOrder = 0
+        iPass = 0
         sByDate = ""
         sOrder = ""
         sLongOrder = ""
-        sLineVTable = ""
+        sTempTable = ""
 
         On Error GoTo Message
         VBaseCurrencyID = mSAFConnect.GetOption(, "GRCurrency", "BaseCurrency")
@@ -1041,7 +1041,7 @@ Message:
         UseRowsFromSourceDoc = mSAFConnect.GetUserOption(, "VDVoucher", "RegistersFromSourceDoc")
         ' The DisablePrepayments option both caps each group at the unpaid total and suppresses
         ' the remainder row.
-        bCheckFromOrders = mSAFConnect.GetUserOption(, "VDVoucher", "DisablePrepayments")
+        bDisablePrepayments = mSAFConnect.GetUserOption(, "VDVoucher", "DisablePrepayments")
         sByDate = CStr(mSAFConnect.GetUserOption(mSAFConnect.userID, "VDVoucher", "ImportByDate", ""))
         sOrder = CStr(mSAFConnect.GetUserOption(mSAFConnect.userID, "VDVoucher", "OrderOnImport", ""))
         ' The final sort key is the due date when ImportByDate is PromptDate, otherwise the
@@ -1068,11 +1068,11 @@ Message:
         ' The per-user scratch table is needed only for an OrderOnImport sort, because that ORDER
         ' BY uses the computed PaidAmount2 and PenaltyInvoice columns.
         If sOrder <> "" Then
-            sLineVTable = "tmpCreatePayments_" & CStr(mSAFConnect.userID)
+            sTempTable = "tmpCreatePayments_" & CStr(mSAFConnect.userID)
             On Error Resume Next
-            mSAFConnect.ExecuteSQL("DROP TABLE " & sLineVTable)
+            mSAFConnect.ExecuteSQL("DROP TABLE " & sTempTable)
             On Error GoTo Message
-            mSAFConnect.ExecuteSQL("CREATE TABLE " & sLineVTable & "(ID int, DocDate datetime, PromptDate datetime, VDate datetime, IDGRCurrency int" & vbCrLf & _
+            mSAFConnect.ExecuteSQL("CREATE TABLE " & sTempTable & "(ID int, DocDate datetime, PromptDate datetime, VDate datetime, IDGRCurrency int" & vbCrLf & _
                "   , TotalAmount money, PaidAmount money, PaidAmount2 money, PenaltyInvoice int)")
         End If
         If UseRowsFromSourceDoc Then
@@ -1090,11 +1090,11 @@ Message:
         ' goes through Message, which skips the DROP of the scratch table at the end. That table
         ' is dropped again at the start of the next call.
         Do
-            If mOrder > 1 Then
+            If iPass > 1 Then
                 CreatePayments = "OK!"
                 GoTo Message
             End If
-            mOrder = mOrder + 1
+            iPass = iPass + 1
 
             If CreateTerminalPayments Or CreateCashPayments Then
                 ' Terminal ('K') and cash ('M') rows are grouped into one voucher per company,
@@ -1109,14 +1109,14 @@ Message:
                 ' ID among those invoices becomes the voucher partner.
                 r = mSAFConnect.Parent.InitObject("SELECT T.ReferenceNo, T.VDate, MAX(T.VDocNo) AS DocNo, " & _
                     "T.Valuuta, CUR.ID AS IDGRCurrency, (SELECT MIN(X.IDPartner) FROM SDInvoice X WHERE X.ReferenceNo=T.ReferenceNo AND X.DocState<>'F') AS IDGRCompany, '' AS PartnerName, '' AS PartnerAddr, SUM(T.VAmount) AS Amount, SUM(T.VAmount) AS TerminalAmount" & _
-                    If(bCheckFromOrders Or mNoPrepaymentsInAccount, ", (SELECT SUM(X.TotalAmount) FROM SDInvoice X WHERE X.ReferenceNo=T.ReferenceNo AND X.DocState<>'F') AS ISum, (SELECT SUM(Y.DocAmount) FROM SDInvoice X INNER JOIN VDVoucherRow Y ON X.ID=Y.IDSourceDoc WHERE X.ReferenceNo=T.ReferenceNo AND X.DocState<>'F') AS PSum", "") & _
+                    If(bDisablePrepayments Or mNoPrepaymentsInAccount, ", (SELECT SUM(X.TotalAmount) FROM SDInvoice X WHERE X.ReferenceNo=T.ReferenceNo AND X.DocState<>'F') AS ISum, (SELECT SUM(Y.DocAmount) FROM SDInvoice X INNER JOIN VDVoucherRow Y ON X.ID=Y.IDSourceDoc WHERE X.ReferenceNo=T.ReferenceNo AND X.DocState<>'F') AS PSum", "") & _
                     " FROM " & mPaymentTable & " T LEFT JOIN GRCurrency CUR ON CUR.Code=T.Valuuta" & _
                     " WHERE T.RowMark='I' AND T.ReferenceNo<>'' AND T.IDSDInvoice IS NULL AND (SELECT COUNT(*) FROM SDInvoice X WHERE X.ReferenceNo=T.ReferenceNo AND X.DocState<>'F')>0 GROUP BY T.IDGRCompany, T.ReferenceNo, T.Valuuta, CUR.ID, T.VDate", , , , 1)
             End If
             With VBAcc
                 While Not r.EOF
 
-                    If (bCheckFromOrders Or mNoPrepaymentsInAccount) AndAlso Not (CreateTerminalPayments Or CreateCashPayments) Then
+                    If (bDisablePrepayments Or mNoPrepaymentsInAccount) AndAlso Not (CreateTerminalPayments Or CreateCashPayments) Then
                         ' With prepayments disabled, or switched off for this bank account, a
                         ' reference group is skipped when it exceeds what is still unpaid on the
                         ' reference; only reference groups select ISum and PSum.
@@ -1205,13 +1205,13 @@ Message:
                                         Inv = mSAFConnect.Parent.InitObject("SELECT D.ID, D.TotalAmount, D.IDGRCurrency, (SELECT SUM(X.DocAmount) FROM VDVoucherRow X WHERE D.ID=X.IDSourceDoc) AS PaidAmount FROM SDInvoice D WHERE D.ReferenceNo='" & SQLReplace(Trim(CType(r.Field("ReferenceNo"), String))) & "' AND D.DocState<>'F'" & " AND NOT exists(SELECT * FROM " & mPaymentTable & " X WHERE D.ID=X.IDSDInvoice) ORDER BY D.APInvoice", , , , 1)
                                     Else
                                         If sOrder <> "" Then
-                                            mSAFConnect.ExecuteSQL("DELETE FROM " & sLineVTable, 0)
+                                            mSAFConnect.ExecuteSQL("DELETE FROM " & sTempTable, 0)
                                             ' PaidAmount2 counts only payments on vouchers dated
                                             ' no later than the invoice due date. PenaltyInvoice
                                             ' is 1 when any invoice row has a penalty line. Only
                                             ' invoices in the base currency, the reference
                                             ' currency or the payment currency are listed.
-                                            mSAFConnect.ExecuteSQL("INSERT INTO " & sLineVTable & "(ID, DocDate, PromptDate, VDate, IDGRCurrency, TotalAmount" & Chr(13) & Chr(10) & _
+                                            mSAFConnect.ExecuteSQL("INSERT INTO " & sTempTable & "(ID, DocDate, PromptDate, VDate, IDGRCurrency, TotalAmount" & Chr(13) & Chr(10) & _
                                                 "   , PaidAmount" & Chr(13) & Chr(10) & _
                                                 "   , PaidAmount2" & Chr(13) & Chr(10) & _
                                                 "   , PenaltyInvoice)" & Chr(13) & Chr(10) & _
@@ -1223,7 +1223,7 @@ Message:
                                                 "WHERE D.ReferenceNo='" & SQLReplace(Trim(CType(r.Field("ReferenceNo"), String))) & "' AND D.DocState<>'F'" & Chr(13) & Chr(10) & _
                                                 "   AND NOT exists(SELECT * FROM " & mPaymentTable & " X WHERE D.ID=X.IDSDInvoice)" & Chr(13) & Chr(10) & _
                                                 "   AND ((D.IDGRCurrency=" & CStr(VBaseCurrencyID) & If(RegularCur = 0, "", " OR D.IDGRCurrency=" & CStr(RegularCur)) & ") OR D.IDGRCurrency=" & CStr(r.Field("IDGRCurrency")) & ")")
-                                            Inv = mSAFConnect.Parent.InitObject("SELECT ID, TotalAmount, PaidAmount, IDGRCurrency FROM " & sLineVTable & sLongOrder, , , , 1)
+                                            Inv = mSAFConnect.Parent.InitObject("SELECT ID, TotalAmount, PaidAmount, IDGRCurrency FROM " & sTempTable & sLongOrder, , , , 1)
                                         Else
                                             Inv = mSAFConnect.Parent.InitObject("SELECT D.ID, D.TotalAmount, D.IDGRCurrency, (SELECT SUM(X.DocAmount) FROM VDVoucherRow X WHERE D.ID=X.IDSourceDoc) AS PaidAmount FROM SDInvoice D WHERE D.ReferenceNo='" & SQLReplace(Trim(CType(r.Field("ReferenceNo"), String))) & "' AND D.DocState<>'F'" & _
                                                 " AND ((D.IDGRCurrency=" & CStr(VBaseCurrencyID) & If(RegularCur = 0, "", " OR D.IDGRCurrency=" & CStr(RegularCur)) & ") OR D.IDGRCurrency=" & CStr(r.Field("IDGRCurrency")) & ")" _
@@ -1324,7 +1324,7 @@ Message:
                                     mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, Explanation, Amount, ApproxDifference, IDGRCurrency, IDGRCompany) VALUES (" & _
                                         CStr(VID) & ", " & CStr(VID) & ", '" & Replace(Trim(CType(L("Sisu"), String)), "'", "''") & "', " & SQLDouble(InvoiceAmount) & ", " & _
                                         SQLDouble(TerminalAmount - InvoiceAmount) & ", " & CStr(r.Field("IDGRCurrency")) & ", " & CStr(r.Field("IDGRCompany")) & ")", 0)
-                                ElseIf Not bCheckFromOrders Or CreateCashPayments Then
+                                ElseIf Not bDisablePrepayments Or CreateCashPayments Then
                                     mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, Explanation, Amount, IDGRCurrency, IDGRCompany) VALUES (" & _
                                         CStr(VID) & ", " & CStr(VID) & ", '" & Replace(Trim(CType(L("Sisu"), String)), "'", "''") & "', " & SQLDouble(TerminalAmount) & ", " & _
                                         CStr(r.Field("IDGRCurrency")) & ", " & CStr(r.Field("IDGRCompany")) & ")", 0)
@@ -1419,7 +1419,7 @@ NextRegister:
             End If
         Loop
         ' Drop temp table
-        If sOrder <> "" Then mSAFConnect.ExecuteSQL("DROP TABLE " & sLineVTable)
+        If sOrder <> "" Then mSAFConnect.ExecuteSQL("DROP TABLE " & sTempTable)
         CreatePayments = "OK!"
 Message:
         If Err.Number <> 0 Then CreatePayments = Err.Description

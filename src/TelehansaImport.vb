@@ -81,7 +81,7 @@ Public Class TelehansaImport
 
     Private ReadOnly Property ISAFImportExportNET_ImportFileMask() As String Implements ISAFImportExportNET.ImportFileMask
         Get
-            Return UIStrings.SStr(CType(1, UIStrings.safStrings), "", "")
+            Return UIStrings.SStr(UIStrings.safStrings.strFileMask, "", "")
         End Get
     End Property
 
@@ -826,7 +826,7 @@ GetTFieldError:
         ByVal OwnerBAcc As String, ByVal CurrencyCode As String, ByVal RefNo As String, ByVal DocNo As String, ByVal Descr As String,
         Optional ByVal SourceIsOrder As Boolean = False, Optional ByVal SourceIsContract As Boolean = False,
         Optional ByVal SourceDocNo As String = "", Optional ByVal Explanation As String = "") As String
-        Dim l_lngRateExp As Double
+        Dim l_dblExchangeRate As Double
         Dim l_intCurrID As Integer
         Dim l_intVoucherID As Integer
         Dim l_strInsertSQL As String = ""
@@ -835,7 +835,7 @@ GetTFieldError:
         Dim l_cdbBankAccount As ISAFObject
         Dim l_objParams As ISAFParams
         Dim l_cdbSource As ISAFObject
-        Dim l_intBAccd As Integer
+        Dim l_intBAccID As Integer
         Dim l_bolUseRegFromSource As Boolean
         Dim l_bolUseRowsFromSource As Boolean
         Dim l_strSelectSQL As String = ""
@@ -896,7 +896,7 @@ GetTFieldError:
         ' A code not yet cached raises under Resume Next and leaves l_intCurrID at 0, which
         ' triggers the lookup and caching below. Cache keys ignore case.
         On Error Resume Next
-        l_intBAccd = mOwnerBAccID
+        l_intBAccID = mOwnerBAccID
         l_intCurrID = gCurIDColl(CurrencyCode)
         On Error GoTo catch_err
         If l_intCurrID = 0 Then
@@ -918,9 +918,9 @@ GetTFieldError:
             vbNewLine & "WHERE C.ID=" & l_intCurrID, "", "", "", 1)
             If Not l_cdbData.EOF Then
                 If Not CDec(l_cdbData.Field("ConversionRate")) = 0 Then
-                    l_lngRateExp = CDec(l_cdbData.Field("ConversionRate"))
+                    l_dblExchangeRate = CDec(l_cdbData.Field("ConversionRate"))
                 ElseIf Not CDec(l_cdbData.Field("FixedRate")) = 0 And CDec(l_cdbData.Field("DivThresHold")) = 0 Then
-                    l_lngRateExp = CDec(l_cdbData.Field("FixedRate"))
+                    l_dblExchangeRate = CDec(l_cdbData.Field("FixedRate"))
                 Else
                     CreateVoucher = UIStrings.SStr(UIStrings.safStrings.str_ErrRateMissing)
                     GoTo catch_err
@@ -930,18 +930,18 @@ GetTFieldError:
         End If
 
         'GRBankAccount check
-        If l_intBAccd = 0 Then
+        If l_intBAccID = 0 Then
             l_cdbBankAccount = mSAFConnect.Parent.InitObject("SELECT ID, IDGRCompany, IDBRAccount" &
             vbNewLine & "FROM GRBankAccount" &
             vbNewLine & "WHERE BankAccNo='" & SQLReplace(OwnerBAcc) & "' AND (IDGRCurrency=" & l_intCurrID & " OR IDGRCurrency IS NULL)", "", "", "", 1)
             If l_cdbBankAccount.EOF Then
-                l_intBAccd = AddBankAccount(OwnerBAcc, l_cdbSource.Field("IDOwner"), gOwnerBank)
-                If l_intBAccd = 0 Then
+                l_intBAccID = AddBankAccount(OwnerBAcc, l_cdbSource.Field("IDOwner"), gOwnerBank)
+                If l_intBAccID = 0 Then
                     CreateVoucher = UIStrings.SStr(UIStrings.safStrings.str_ErrInsertRecord)
                     GoTo catch_err
                 End If
             ElseIf l_cdbBankAccount.Count = 1 And CInt(l_cdbBankAccount.Field("IDGRCompany")) = CInt(l_cdbSource.Field("IDOwner")) Then
-                l_intBAccd = l_cdbBankAccount.Field("ID")
+                l_intBAccID = l_cdbBankAccount.Field("ID")
                 mAccountID = l_cdbBankAccount.Field("IDBRAccount")
             Else
                 CreateVoucher = UIStrings.SStr(UIStrings.safStrings.str_ErrInsertRecord)
@@ -967,8 +967,8 @@ GetTFieldError:
             .Field("DocName") = "VDBank"
             .Field("ReferenceNo") = Trim(RefNo)
             .Field("SourceDocNo") = Trim(DocNo)
-            If l_intCurrID <> mBaseCurrencyID Then .Field("ExchangeRate") = l_lngRateExp
-            .Field("IDOwnerBAcc") = l_intBAccd
+            If l_intCurrID <> mBaseCurrencyID Then .Field("ExchangeRate") = l_dblExchangeRate
+            .Field("IDOwnerBAcc") = l_intBAccID
             .Field("IDGRCurrency") = l_intCurrID
             .Field("IDPartner") = l_cdbSource.Field("IDPartner")
             .Field("PartnerName") = l_cdbSource.Field("PartnerName")
@@ -1083,9 +1083,9 @@ catch_err:
         Dim l_decPaymentAmount As Decimal
         Dim l_decDocAmount As Decimal
         Dim l_intBaseCurrencyID As Integer
-        Dim l_bolIsPenalty As Boolean
+        Dim l_bolDisablePrepayments As Boolean
         Dim l_decUseInvoice As Decimal
-        Dim l_lngRateExp As Double
+        Dim l_dblExchangeRate As Double
         Dim l_intVoucherID As Integer
         Dim l_strImportByDate As String
         Dim l_intCount As Integer
@@ -1119,7 +1119,7 @@ catch_err:
         l_intBaseCurrencyID = mSAFConnect.GetOption(0, "GRCurrency", "BaseCurrency", 0, False)   'Read base currency ID from options
         l_intReferenceCurrencyID = mSAFConnect.GetOption(0, "GRCurrency", "RefCurrency", 0, False)   'Read reference currency ID from options
         l_bolUseRegFromSource = mSAFConnect.GetUserOption(0, "VDVoucher", "RegistersFromSourceDoc", 0, False)
-        l_bolIsPenalty = mSAFConnect.GetUserOption(0, "VDVoucher", "DisablePrepayments", 0, False)
+        l_bolDisablePrepayments = mSAFConnect.GetUserOption(0, "VDVoucher", "DisablePrepayments", 0, False)
         l_strImportByDate = mSAFConnect.GetUserOption(mSAFConnect.UserID, "VDVoucher", "ImportByDate", "", False)
         l_strOrderOnImport = mSAFConnect.GetUserOption(mSAFConnect.UserID, "VDVoucher", "OrderOnImport", "", False)
         ' Invoice order for spreading, with DocDate or PromptDate as the last key. Overdue
@@ -1186,7 +1186,7 @@ catch_err:
                 l_cdbData = mSAFConnect.Parent.InitObject("SELECT T.ReferenceNo, T.VDate, MAX(T.VDocNo) AS DocNo, T.Valuuta" &
                 ", CUR.ID AS IDGRCurrency, (SELECT MIN(X.IDPartner) FROM SDInvoice X WHERE X.ReferenceNo=T.ReferenceNo AND X.DocState<>'F') AS IDGRCompany" &
                 ", '' AS PartnerName, '' AS PartnerAddr, SUM(T.VAmount) AS Amount, SUM(T.VAmount) AS TerminalAmount" &
-                If(l_bolIsPenalty Or mNoPrepaymentsInAccount, ", (SELECT SUM(X.TotalAmount) FROM SDInvoice X WHERE X.ReferenceNo=T.ReferenceNo AND X.DocState<>'F') AS ISum" &
+                If(l_bolDisablePrepayments Or mNoPrepaymentsInAccount, ", (SELECT SUM(X.TotalAmount) FROM SDInvoice X WHERE X.ReferenceNo=T.ReferenceNo AND X.DocState<>'F') AS ISum" &
                  ", (SELECT SUM(Y.DocAmount) FROM SDInvoice X INNER JOIN VDVoucherRow Y ON X.ID=Y.IDSourceDoc" &
                  " WHERE X.ReferenceNo=T.ReferenceNo AND X.DocState<>'F') AS PSum", "") &
                 " FROM " & mPaymentTable & " T LEFT JOIN GRCurrency CUR ON CUR.Code=T.Valuuta" &
@@ -1202,7 +1202,7 @@ catch_err:
                     ' so a group of 80 is skipped. AndAlso matters here: ISum and PSum are
                     ' selected only when one of those flags is set, and only for reference
                     ' groups, so terminal and cash groups are never skipped.
-                    If (l_bolIsPenalty Or mNoPrepaymentsInAccount) AndAlso Not (CreateTerminalPayments Or CreateCashPayments) AndAlso CDec(l_cdbData.Field("Amount")) > CDec(l_cdbData.Field("ISum")) - CDec(l_cdbData.Field("PSum")) Then
+                    If (l_bolDisablePrepayments Or mNoPrepaymentsInAccount) AndAlso Not (CreateTerminalPayments Or CreateCashPayments) AndAlso CDec(l_cdbData.Field("Amount")) > CDec(l_cdbData.Field("ISum")) - CDec(l_cdbData.Field("PSum")) Then
                         GoTo label_0
                     End If
                     Call .Execute("DisableLogging", Nothing, 0)
@@ -1231,7 +1231,7 @@ catch_err:
                     l_intVoucherID = .Field("ID")
                     ' ExchangeRate is read back after Update; it is the voucher rate used for
                     ' DocAmount below.
-                    l_lngRateExp = CDec(.Field("ExchangeRate"))
+                    l_dblExchangeRate = CDec(.Field("ExchangeRate"))
                     If .IsValid Then
                         If mSAFConnect.GetAudit(0, "Document", "VDBank", 0, 8) = 8 Then
                             Call mSAFConnect.WriteLog(LogActionEnum.LOGACTION_ADD, "VDBank", l_intVoucherID,
@@ -1414,7 +1414,7 @@ catch_err:
                             ", ApproxDifference, IDGRCurrency, IDGRCompany) VALUES (" & l_intVoucherID & ", " & l_intVoucherID &
                             ", '" & Replace(Trim(l_cdbData2.Field("Sisu")), "'", "''", , , vbTextCompare) & "', " & SQLDouble(l_decPaymentAmount) & ", " & SQLDouble(l_decAmount - l_decPaymentAmount) &
                             ", " & l_cdbData.Field("IDGRCurrency") & ", " & l_cdbData.Field("IDGRCompany") & ")", 0)
-                            ElseIf Not l_bolIsPenalty Or CreateCashPayments Then
+                            ElseIf Not l_bolDisablePrepayments Or CreateCashPayments Then
                                 Call mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, Explanation, Amount" &
                                 ", IDGRCurrency, IDGRCompany) VALUES (" & l_intVoucherID & ", " & l_intVoucherID & ", '" & Replace(Trim(l_cdbData2.Field("Sisu")), "'", "''", , , vbTextCompare) & "', " & SQLDouble(l_decAmount) &
                                 ", " & l_cdbData.Field("IDGRCurrency") & ", " & l_cdbData.Field("IDGRCompany") & ")", 0)
@@ -1461,8 +1461,8 @@ label_1:
                             l_cdbError = Nothing
                             l_cdbError = mSAFConnect.Parent.InitObject("SELECT R.ID, R.Amount, R.ApproxDifference, R.PAmount, D.ExchangeRate, D.DealDate, V.IsOutgo, D.TotalAmount FROM (VDVoucherRow R INNER JOIN GDocument D ON D.ID=R.IDSourceDoc) INNER JOIN VDVoucher V ON V.ID=R.IDVDVoucher WHERE R.IDVDVoucher=" & l_intVoucherID & " AND D.IDGRCurrency<>" & l_cdbData.Field("IDGRCurrency") & " AND R.DocAmount=0", "", "", "", 1)
                             While Not l_cdbError.EOF
-                                l_decDocAmount = CDec(SAFServFunctions.Round((CDec(l_cdbError.Field("Amount")) + CDec(l_cdbError.Field("ApproxDifference")) - CDec(l_cdbError.Field("pAmount"))) * l_lngRateExp / CDec(l_cdbError.Field("ExchangeRate")), 2))
-                                If l_lngRateExp > CDec(l_cdbError.Field("ExchangeRate")) And Math.Abs(l_decDocAmount - CDec(l_cdbError.Field("TotalAmount"))) < 0.08 Then
+                                l_decDocAmount = CDec(SAFServFunctions.Round((CDec(l_cdbError.Field("Amount")) + CDec(l_cdbError.Field("ApproxDifference")) - CDec(l_cdbError.Field("pAmount"))) * l_dblExchangeRate / CDec(l_cdbError.Field("ExchangeRate")), 2))
+                                If l_dblExchangeRate > CDec(l_cdbError.Field("ExchangeRate")) And Math.Abs(l_decDocAmount - CDec(l_cdbError.Field("TotalAmount"))) < 0.08 Then
                                     l_decDocAmount = CDec(l_cdbError.Field("TotalAmount"))
                                 End If
                                 Call mSAFConnect.ExecuteSQL("UPDATE VDVoucherRow SET DocAmount=" & SQLDouble(l_decDocAmount) &
