@@ -233,7 +233,7 @@ Public Class SEBImport
             L = mSAFConnect.Parent.InitObject("SELECT ID, Name AS Code, ReferenceNo, IsDefault " & _
                                       "FROM GRBankAccount " & _
                                       "WHERE IDGRCompany=" & CLng(mSAFConnect.GetOption(, "Owner", "GRCompany")) & s2 & _
-                                      " ORDER BY ABS(IsDefault) DESC", , , , 1)
+                                      " ORDER BY ABS(IsDefault) DESC", , , , SAFRecordSetType.saRecordsetReadOnly)
             If L.EOF Then
                 If Not mCallback Is Nothing Then
                     mCallback.MsgBox(1001, mSAFConnect.Parent.Translate("Err_BankMissing"), 0)
@@ -299,7 +299,7 @@ Public Class SEBImport
         If Not mCallback Is Nothing Then mCallback.Notify(124, 3)
 
         ' Check if current company needs terminal payments
-        L = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM GRCommentType WHERE Code='Makseterminal'", , , , 1)
+        L = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM GRCommentType WHERE Code='Makseterminal'", , , , SAFRecordSetType.saRecordsetReadOnly)
         If CInt(L("C")) > 0 Then
             mProcessTerminalPayments = True
             mTerminalAccountID = mSAFConnect.GetUserOption(mSAFConnect.userID, "Default_BRAccount", "TerminalPaymentExpenses")
@@ -321,7 +321,7 @@ Public Class SEBImport
         ' contracts, and CreatePayments caps amounts.
         L = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM SAFUserOption" & Chr(13) & Chr(10) & _
             "WHERE Category=N'VDVoucher'" & Chr(13) & Chr(10) & _
-            vbTab & "AND Name='EttemImp_'+(SELECT Name FROM GRBankAccount WHERE ID=" & CStr(mOwnerBAccID) & ") AND IDSAFUser IS NULL AND OptValue='0'", , , , 1)
+            vbTab & "AND Name='EttemImp_'+(SELECT Name FROM GRBankAccount WHERE ID=" & CStr(mOwnerBAccID) & ") AND IDSAFUser IS NULL AND OptValue='0'", , , , SAFRecordSetType.saRecordsetReadOnly)
         If CInt(L("C")) > 0 Then mNoPrepaymentsInAccount = True
         L = Nothing
 
@@ -406,7 +406,7 @@ Public Class SEBImport
                     ' and date, to catch a file imported twice.
                     L = mSAFConnect.Parent.InitObject("SELECT D.ID, (SELECT COUNT(*) FROM VDBank WHERE ReferenceNo='" & SQLReplace(mRefNo) & "' AND TotalAmount=" & SQLDouble(mVAmount) & " AND DocDate=" & SQLDate(mVDate) & ") AS VCount" & _
                         " FROM SDInvoice D WHERE D.RefType='SDInvoice' AND D.ReferenceNo='" & SQLReplace(mRefNo) & "' AND D.DocState<>'F' AND D.TotalAmount=" & SQLDouble(mVAmount) & " AND NOT EXISTS(SELECT * FROM " & mPaymentTable & " X WHERE D.ID=X.IDSDInvoice)" & _
-                        " AND NOT EXISTS(SELECT * FROM VDVoucherRow X WHERE D.ID=X.IDSourceDoc) ORDER BY D.DocDate, D.APInvoice", , , , 1)
+                        " AND NOT EXISTS(SELECT * FROM VDVoucherRow X WHERE D.ID=X.IDSourceDoc) ORDER BY D.DocDate, D.APInvoice", , , , SAFRecordSetType.saRecordsetReadOnly)
                     ' When prepayments are allowed and no invoice matches, orders are tried. With
                     ' join-by-reference the amount need not match. The order is excluded when a
                     ' bank voucher already has this reference and amount, an open invoice has the
@@ -418,7 +418,7 @@ Public Class SEBImport
                             L = mSAFConnect.Parent.InitObject("SELECT D.ID, 0 AS VCount" & _
                                 " FROM SDOrder D WHERE D.RefType='SDOrder' AND D.ReferenceNo='" & SQLReplace(mRefNo) & "'" & _
                                 "  AND NOT EXISTS(SELECT * FROM VDBank WHERE ReferenceNo='" & SQLReplace(mRefNo) & "' AND TotalAmount=" & SQLDouble(mVAmount) & ")" & _
-                                " AND NOT EXISTS(SELECT * FROM SDInvoice X WHERE X.ReferenceNo='" & SQLReplace(mRefNo) & "' AND X.DocState<>'F') AND NOT EXISTS(SELECT * FROM SDInvoice X WHERE D.ID=X.IDSDOrder) ORDER BY D.DocDate", , , , 1)
+                                " AND NOT EXISTS(SELECT * FROM SDInvoice X WHERE X.ReferenceNo='" & SQLReplace(mRefNo) & "' AND X.DocState<>'F') AND NOT EXISTS(SELECT * FROM SDInvoice X WHERE D.ID=X.IDSDOrder) ORDER BY D.DocDate", , , , SAFRecordSetType.saRecordsetReadOnly)
                             If L.EOF Then
                                 sRowMark = "I"
                             End If
@@ -426,7 +426,7 @@ Public Class SEBImport
                             L = mSAFConnect.Parent.InitObject("SELECT D.ID, 0 AS VCount" & _
                                 " FROM SDOrder D WHERE D.RefType='SDOrder' AND D.ReferenceNo='" & SQLReplace(mRefNo) & "' AND D.TotalAmount=" & _
                                 SQLDouble(mVAmount) & " AND NOT EXISTS(SELECT * FROM VDBank WHERE ReferenceNo='" & _
-                                SQLReplace(mRefNo) & "' AND TotalAmount=" & SQLDouble(mVAmount) & ") AND NOT EXISTS(SELECT * FROM SDInvoice X WHERE D.ID=X.IDSDOrder) ORDER BY D.DocDate", , , , 1)
+                                SQLReplace(mRefNo) & "' AND TotalAmount=" & SQLDouble(mVAmount) & ") AND NOT EXISTS(SELECT * FROM SDInvoice X WHERE D.ID=X.IDSDOrder) ORDER BY D.DocDate", , , , SAFRecordSetType.saRecordsetReadOnly)
                         End If
                     End If
                     ' Contracts are tried only when both prepayments and join-by-reference are on,
@@ -435,7 +435,7 @@ Public Class SEBImport
                         L = mSAFConnect.Parent.InitObject("SELECT D.ID, 0 AS VCount" & _
                         " FROM GDContract D WHERE D.ReferenceNo='" & SQLReplace(mRefNo) & "' " & _
                         " AND NOT EXISTS(SELECT * FROM VDBank WHERE ReferenceNo='" & SQLReplace(mRefNo) & "' AND TotalAmount=" & SQLDouble(mVAmount) & ")" & _
-                        " AND NOT EXISTS(SELECT * FROM SDInvoice X WHERE X.ReferenceNo='" & SQLReplace(mRefNo) & "' AND X.DocState<>'F') ORDER BY D.DocDate DESC", , , , 1)
+                        " AND NOT EXISTS(SELECT * FROM SDInvoice X WHERE X.ReferenceNo='" & SQLReplace(mRefNo) & "' AND X.DocState<>'F') ORDER BY D.DocDate DESC", , , , SAFRecordSetType.saRecordsetReadOnly)
                         If Not L.EOF Then
                             sRowMark = "C"
                         End If
@@ -449,9 +449,9 @@ Public Class SEBImport
                     ElseIf L.Count > 1 Then
                         If sRowMark = "C" Then
                         ElseIf sRowMark = "O" Then
-                            L2 = mSAFConnect.Parent.InitObject("SELECT D.IDPartner" & " FROM SDOrder D WHERE D.RefType='SDOrder' AND D.ReferenceNo='" & SQLReplace(mRefNo) & "' AND D.DocState<>'F' AND D.TotalAmount=" & SQLDouble(mVAmount) & " GROUP BY D.IDPartner", , , , 1)
+                            L2 = mSAFConnect.Parent.InitObject("SELECT D.IDPartner" & " FROM SDOrder D WHERE D.RefType='SDOrder' AND D.ReferenceNo='" & SQLReplace(mRefNo) & "' AND D.DocState<>'F' AND D.TotalAmount=" & SQLDouble(mVAmount) & " GROUP BY D.IDPartner", , , , SAFRecordSetType.saRecordsetReadOnly)
                         Else
-                            L2 = mSAFConnect.Parent.InitObject("SELECT D.IDPartner" & " FROM SDInvoice D WHERE D.RefType='SDInvoice' AND D.ReferenceNo='" & SQLReplace(mRefNo) & "' AND D.DocState<>'F' AND NOT EXISTS(SELECT * FROM VDVoucherRow X WHERE D.ID=X.IDSourceDoc) AND D.TotalAmount=" & SQLDouble(mVAmount) & " Group BY D.IDPartner", , , , 1)
+                            L2 = mSAFConnect.Parent.InitObject("SELECT D.IDPartner" & " FROM SDInvoice D WHERE D.RefType='SDInvoice' AND D.ReferenceNo='" & SQLReplace(mRefNo) & "' AND D.DocState<>'F' AND NOT EXISTS(SELECT * FROM VDVoucherRow X WHERE D.ID=X.IDSourceDoc) AND D.TotalAmount=" & SQLDouble(mVAmount) & " Group BY D.IDPartner", , , , SAFRecordSetType.saRecordsetReadOnly)
                         End If
                         If sRowMark <> "C" AndAlso L2.Count > 1 Then
                             RowErrors = UIStrings.SStr(UIStrings.safStrings.str_ErrManyInvoices)
@@ -459,7 +459,7 @@ Public Class SEBImport
                             L2 = Nothing
                             L.FirstRec()
                             While Not L.EOF
-                                L2 = mSAFConnect.Parent.InitObject("SELECT ID FROM VDVoucherRow WHERE IDSourceDoc=" & CStr(L("ID")), , , , 1)
+                                L2 = mSAFConnect.Parent.InitObject("SELECT ID FROM VDVoucherRow WHERE IDSourceDoc=" & CStr(L("ID")), , , , SAFRecordSetType.saRecordsetReadOnly)
                                 If Not L2.EOF Then
                                     bOK = True
                                 Else
@@ -505,7 +505,7 @@ NextRow:
         If mProcessTerminalPayments Then
             If bTerminalRowError And Not mCallback Is Nothing Then mCallback.MsgBox(124, UIStrings.SStr(UIStrings.safStrings.str_ErrTerminalRowFormat), 48) 'vbExclamation + vbOKOnly
             L = mSAFConnect.Parent.InitObject("SELECT CD, VDocNo, TerminalNo, Sisu, DocDate, Valuuta, VDate, VAmount, TerminalAmount FROM " & _
-                mPaymentTable & " WHERE IDGRCompany IS NULL AND RowMark='K'", , , , 1)
+                mPaymentTable & " WHERE IDGRCompany IS NULL AND RowMark='K'", , , , SAFRecordSetType.saRecordsetReadOnly)
             While Not L.EOF
                 sErrText = If(Trim(sErrText) = "", "", sErrText & vbCrLf) & CStr(L("TerminalNo"))
                 L.NextRec()
@@ -560,7 +560,7 @@ NextRow:
         '--------------------------------------------------------------
         L = mSAFConnect.Parent.InitObject("SELECT RowID, RowMark, RowError, OpLiik, CD, VDocNo, Nimi, TerminalNo, Sisu, Valuuta, VDate" & _
             ", VAmount, IDSDInvoice, RowMark, OmaKontonumber, ReferenceNo FROM " & _
-            mPaymentTable & " WHERE IDGRCompany IS NULL AND RowMark<>'K'", , , , 1)
+            mPaymentTable & " WHERE IDGRCompany IS NULL AND RowMark<>'K'", , , , SAFRecordSetType.saRecordsetReadOnly)
         With L
             While Not .EOF
                 mVDate = CType(.Field("VDate"), Date)
@@ -643,12 +643,12 @@ Processed:
                 L = mSAFConnect.Parent.InitObject("select T.CD, T.VDate as BookingDate, T.VDocNo as InstructionID, rtrim(T.Nimi) as PartnerName, N'' as PartnerIdentity, rtrim(T.Sisu) as [Explanation], rtrim(T.ReferenceNo) as Reference" & Chr(13) & Chr(10) & _
                     vbTab & ", T.VAmount as TranAmount, T.TerminalAmount, T.Valuuta as TranCurrency, rtrim(T.RowError) as ErrDescription" & Chr(13) & Chr(10) & _
                     "from " & mPaymentTable & " T with (nolock)" & Chr(13) & Chr(10) & _
-                    "where T.IDGRCompany is null and RowMark<>N'K'", , , , 1)
+                    "where T.IDGRCompany is null and RowMark<>N'K'", , , , SAFRecordSetType.saRecordsetReadOnly)
             Else
                 L = mSAFConnect.Parent.InitObject("select T.CD, T.VDate as BookingDate, T.VDocNo as InstructionID, rtrim(T.Nimi) as PartnerName, N'' as PartnerIdentity, rtrim(T.Sisu) as [Explanation], rtrim(T.ReferenceNo) as Reference" & Chr(13) & Chr(10) & _
                     vbTab & ", T.VAmount as TranAmount, T.TerminalAmount, T.Valuuta as TranCurrency, rtrim(T.RowError) as ErrDescription" & Chr(13) & Chr(10) & _
                     "from " & mPaymentTable & " T with (nolock)" & Chr(13) & Chr(10) & _
-                    "where T.IDSDInvoice is null and RowMark<>N'K'", , , , 1)
+                    "where T.IDSDInvoice is null and RowMark<>N'K'", , , , SAFRecordSetType.saRecordsetReadOnly)
             End If
             With L
                 While Not .EOF
@@ -784,16 +784,16 @@ Skip:
             If mNoPrepaymentsInAccount Then GoTo Message
             L = mSAFConnect.Parent.InitObject("SELECT D.ID, D.IDGDContract, D.IDOwner, D.IDBRAccount, D.IDPartner, D.PartnerName" & _
                 ", D.PartnerAddr" & sPField2 & _
-                " FROM SDOrder D WHERE D.ID=" & SourceID & " ORDER BY D.DocDate", , , , 4)
+                " FROM SDOrder D WHERE D.ID=" & SourceID & " ORDER BY D.DocDate", , , , SAFRecordSetType.ADODB)
         ElseIf SourceIsContract Then
             If mNoPrepaymentsInAccount Then GoTo Message
             L = mSAFConnect.Parent.InitObject("SELECT D.ID, D.ID as IDGDContract, D.IDOwner, D.IDBRAccount, D.IDPartner, D.PayerName as PartnerName" & _
                 ", '' as PartnerAddr" & sPField2 & _
-                " FROM GDContract D WHERE D.ID=" & SourceID & " ORDER BY D.DocDate", , , , 1)
+                " FROM GDContract D WHERE D.ID=" & SourceID & " ORDER BY D.DocDate", , , , SAFRecordSetType.saRecordsetReadOnly)
         Else
             L = mSAFConnect.Parent.InitObject("SELECT D.ID, D.IDGDContract AS IDGDContract, D.IDOwner AS IDOwner, D.IDBRAccount, D.IDPartner AS IDPartner, D.PartnerName AS PartnerName, D.PartnerAddr AS PartnerAddr" & _
                 sPField2 & _
-                " FROM SDInvoice D WHERE D.ID=" & SourceID & " ORDER BY D.DocDate", , , , 1)
+                " FROM SDInvoice D WHERE D.ID=" & SourceID & " ORDER BY D.DocDate", , , , SAFRecordSetType.saRecordsetReadOnly)
         End If
         ' Item throws for a currency code not yet cached. Resume Next leaves VCurrencyID at 0,
         ' which triggers the database lookup and caches the ID. Lookups ignore case.
@@ -803,7 +803,7 @@ Skip:
         On Error GoTo Message
         If VCurrencyID = 0 Then
             FromCur = mSAFConnect.Parent.InitObject("SELECT ID FROM GRCurrency WHERE Code='" & _
-                SQLReplace(CurrencyCode) & "'", , , , 1)
+                SQLReplace(CurrencyCode) & "'", , , , SAFRecordSetType.saRecordsetReadOnly)
             If FromCur.EOF Then
                 CreateVoucher = UIStrings.SStr(UIStrings.safStrings.str_ErrInsertRecord)
                 GoTo Message
@@ -820,7 +820,7 @@ Skip:
             FromCur = mSAFConnect.Parent.InitObject("SELECT C.FixedRate, C.DivThreshold, V.ConversionRate" & _
                 vbCrLf & "FROM GRCurrency C" & _
                     vbCrLf & "   LEFT JOIN (SELECT IDGRCurrency, ConversionRate FROM GRCurValue WHERE ChangeDate=" & SQLDate(VDate) & ") V ON C.ID=V.IDGRCurrency" & _
-                vbCrLf & "WHERE C.ID=" & CStr(VCurrencyID), , , , 1)
+                vbCrLf & "WHERE C.ID=" & CStr(VCurrencyID), , , , SAFRecordSetType.saRecordsetReadOnly)
             If Not FromCur.EOF Then
                 If CDec(FromCur("ConversionRate")) <> 0 Then
                     VRate = CType(FromCur("ConversionRate"), Decimal)
@@ -840,7 +840,7 @@ Skip:
         If BAccount = 0 Then
             BRAcc = mSAFConnect.Parent.InitObject("SELECT ID, IDGRCompany, IDBRAccount" & Chr(13) & Chr(10) & _
                 "FROM GRBankAccount" & Chr(13) & Chr(10) & _
-                "WHERE BankAccNo='" & SQLReplace(OwnerBAcc) & "' AND (IDGRCurrency=" & CStr(VCurrencyID) & " OR IDGRCurrency IS NULL)", , , , 1)
+                "WHERE BankAccNo='" & SQLReplace(OwnerBAcc) & "' AND (IDGRCurrency=" & CStr(VCurrencyID) & " OR IDGRCurrency IS NULL)", , , , SAFRecordSetType.saRecordsetReadOnly)
             If BRAcc.EOF Then
                 BAccount = AddBankAccount(OwnerBAcc, CInt(L("IDOwner")), gOwnerBank)
                 If BAccount = 0 Then
@@ -859,7 +859,7 @@ Skip:
         End If
 
         ' A filter that matches nothing opens an empty object to add the new header into.
-        VBAcc = mSAFConnect.Parent.InitObject("VDBank", , "0=1", , 4)
+        VBAcc = mSAFConnect.Parent.InitObject("VDBank", , "0=1", , SAFRecordSetType.ADODB)
         With VBAcc
             .Execute("DisableLogging")
             .AddNew()
@@ -1083,7 +1083,7 @@ Message:
                 ", D.IDGBRegister2, D.IDGBRegister3, D.IDGBRegister4, D.IDGBRegister5"
         End If
 
-        VBAcc = mSAFConnect.Parent.InitObject("VDBank", , "0=1", , 4)
+        VBAcc = mSAFConnect.Parent.InitObject("VDBank", , "0=1", , SAFRecordSetType.ADODB)
 
         ' At most two passes run. A second pass runs only when the first one booked invoices by
         ' reference and released rows pre-assigned to them. The exit at the top of a third pass
@@ -1102,7 +1102,7 @@ Message:
                 r = mSAFConnect.Parent.InitObject("SELECT T.IDGRCompany, T.VDate, MAX(T.ReferenceNo) AS ReferenceNo, MAX(T.VDocNo) AS DocNo, " & _
                     "T.Valuuta, CUR.ID AS IDGRCurrency, SUM(T.VAmount) AS Amount, SUM(T.TerminalAmount) AS TerminalAmount FROM (" & mPaymentTable & " T INNER JOIN GRCompany C ON C.ID=T.IDGRCompany)" & _
                     " LEFT JOIN GRCurrency CUR ON CUR.Code=T.Valuuta WHERE T.RowMark=" & If(CreateCashPayments, "'M'", "'K'") & _
-                    " GROUP BY T.IDGRCompany, T.Valuuta, CUR.ID, C.Name, C.LocationAddr, T.VDate", , , , 1)
+                    " GROUP BY T.IDGRCompany, T.Valuuta, CUR.ID, C.Name, C.LocationAddr, T.VDate", , , , SAFRecordSetType.saRecordsetReadOnly)
             Else
                 ' Reference pass: only 'I' rows with a non-empty reference, no pre-assigned
                 ' document, and at least one open invoice for that reference. The lowest partner
@@ -1111,7 +1111,7 @@ Message:
                     "T.Valuuta, CUR.ID AS IDGRCurrency, (SELECT MIN(X.IDPartner) FROM SDInvoice X WHERE X.ReferenceNo=T.ReferenceNo AND X.DocState<>'F') AS IDGRCompany, '' AS PartnerName, '' AS PartnerAddr, SUM(T.VAmount) AS Amount, SUM(T.VAmount) AS TerminalAmount" & _
                     If(bDisablePrepayments Or mNoPrepaymentsInAccount, ", (SELECT SUM(X.TotalAmount) FROM SDInvoice X WHERE X.ReferenceNo=T.ReferenceNo AND X.DocState<>'F') AS ISum, (SELECT SUM(Y.DocAmount) FROM SDInvoice X INNER JOIN VDVoucherRow Y ON X.ID=Y.IDSourceDoc WHERE X.ReferenceNo=T.ReferenceNo AND X.DocState<>'F') AS PSum", "") & _
                     " FROM " & mPaymentTable & " T LEFT JOIN GRCurrency CUR ON CUR.Code=T.Valuuta" & _
-                    " WHERE T.RowMark='I' AND T.ReferenceNo<>'' AND T.IDSDInvoice IS NULL AND (SELECT COUNT(*) FROM SDInvoice X WHERE X.ReferenceNo=T.ReferenceNo AND X.DocState<>'F')>0 GROUP BY T.IDGRCompany, T.ReferenceNo, T.Valuuta, CUR.ID, T.VDate", , , , 1)
+                    " WHERE T.RowMark='I' AND T.ReferenceNo<>'' AND T.IDSDInvoice IS NULL AND (SELECT COUNT(*) FROM SDInvoice X WHERE X.ReferenceNo=T.ReferenceNo AND X.DocState<>'F')>0 GROUP BY T.IDGRCompany, T.ReferenceNo, T.Valuuta, CUR.ID, T.VDate", , , , SAFRecordSetType.saRecordsetReadOnly)
             End If
             With VBAcc
                 While Not r.EOF
@@ -1169,7 +1169,7 @@ Message:
                         L = mSAFConnect.Parent.InitObject("SELECT T.RowID, T.IDSDInvoice, T.DocDate, T.ReferenceNo, T.VDocNo, T.VAmount AS Amount" & _
                             ", T.TerminalAmount, T.Sisu FROM " & mPaymentTable & " T WHERE T.IDGRCompany=" & CStr(r.Field("IDGRCompany")) & _
                             " AND T.Valuuta='" & SQLReplace(CStr(r.Field("Valuuta"))) & "' AND T.VDate=" & SQLDate(r.Field("VDate")) & _
-                            " AND T.RowMark=" & If(CreateCashPayments, "'M'", "'K'") & " ORDER BY T.IDSDInvoice DESC, T.DocDate", , , , 1)
+                            " AND T.RowMark=" & If(CreateCashPayments, "'M'", "'K'") & " ORDER BY T.IDSDInvoice DESC, T.DocDate", , , , SAFRecordSetType.saRecordsetReadOnly)
                     Else
                         ' Rows already booked (-1) are left out, so a second pass only sees rows
                         ' still open.
@@ -1177,7 +1177,7 @@ Message:
                             ", T.VAmount AS TerminalAmount, T.Sisu FROM " & _
                             mPaymentTable & " T WHERE T.ReferenceNo='" & SQLReplace(CStr(r.Field("ReferenceNo"))) & "' AND T.Valuuta='" & SQLReplace(CStr(r.Field("Valuuta"))) & "' AND T.VDate=" & SQLDate(r.Field("VDate")) & _
                             " AND isnull(T.IDSDInvoice,0)<>-1" & _
-                            " ORDER BY T.DocDate", , , , 1)
+                            " ORDER BY T.DocDate", , , , SAFRecordSetType.saRecordsetReadOnly)
                     End If
                     While Not L.EOF
 
@@ -1195,14 +1195,14 @@ Message:
                             If Not (bSameInvoice And CDate(L("DocDate")) = InvoiceDate) Then
                                 InvoiceRest = 0
                                 If CreateTerminalPayments Then
-                                    Inv = mSAFConnect.Parent.InitObject("SELECT D.ID, D.TotalAmount, D.IDGRCurrency, (SELECT SUM(X.DocAmount) FROM VDVoucherRow X WHERE D.ID=X.IDSourceDoc) AS PaidAmount FROM SDInvoice D WHERE D.DocDate=" & SQLDate(L("DocDate")) & " AND D.IDPartner=" & CStr(r.Field("IDGRCompany")) & " AND D.DocState<>'F'", , , , 1)
+                                    Inv = mSAFConnect.Parent.InitObject("SELECT D.ID, D.TotalAmount, D.IDGRCurrency, (SELECT SUM(X.DocAmount) FROM VDVoucherRow X WHERE D.ID=X.IDSourceDoc) AS PaidAmount FROM SDInvoice D WHERE D.DocDate=" & SQLDate(L("DocDate")) & " AND D.IDPartner=" & CStr(r.Field("IDGRCompany")) & " AND D.DocState<>'F'", , , , SAFRecordSetType.saRecordsetReadOnly)
                                 ElseIf CreateCashPayments Then
                                     ' Cash payments match no invoice, so their whole amount falls
                                     ' through to the remainder row.
-                                    Inv = mSAFConnect.Parent.InitObject("SELECT * FROM SDInvoice WHERE 1=0", , , , 1)
+                                    Inv = mSAFConnect.Parent.InitObject("SELECT * FROM SDInvoice WHERE 1=0", , , , SAFRecordSetType.saRecordsetReadOnly)
                                 Else
                                     If mImportToRegularInvoices Then
-                                        Inv = mSAFConnect.Parent.InitObject("SELECT D.ID, D.TotalAmount, D.IDGRCurrency, (SELECT SUM(X.DocAmount) FROM VDVoucherRow X WHERE D.ID=X.IDSourceDoc) AS PaidAmount FROM SDInvoice D WHERE D.ReferenceNo='" & SQLReplace(Trim(CType(r.Field("ReferenceNo"), String))) & "' AND D.DocState<>'F'" & " AND NOT exists(SELECT * FROM " & mPaymentTable & " X WHERE D.ID=X.IDSDInvoice) ORDER BY D.APInvoice", , , , 1)
+                                        Inv = mSAFConnect.Parent.InitObject("SELECT D.ID, D.TotalAmount, D.IDGRCurrency, (SELECT SUM(X.DocAmount) FROM VDVoucherRow X WHERE D.ID=X.IDSourceDoc) AS PaidAmount FROM SDInvoice D WHERE D.ReferenceNo='" & SQLReplace(Trim(CType(r.Field("ReferenceNo"), String))) & "' AND D.DocState<>'F'" & " AND NOT exists(SELECT * FROM " & mPaymentTable & " X WHERE D.ID=X.IDSDInvoice) ORDER BY D.APInvoice", , , , SAFRecordSetType.saRecordsetReadOnly)
                                     Else
                                         If sOrder <> "" Then
                                             mSAFConnect.ExecuteSQL("DELETE FROM " & sTempTable, 0)
@@ -1223,11 +1223,11 @@ Message:
                                                 "WHERE D.ReferenceNo='" & SQLReplace(Trim(CType(r.Field("ReferenceNo"), String))) & "' AND D.DocState<>'F'" & Chr(13) & Chr(10) & _
                                                 "   AND NOT exists(SELECT * FROM " & mPaymentTable & " X WHERE D.ID=X.IDSDInvoice)" & Chr(13) & Chr(10) & _
                                                 "   AND ((D.IDGRCurrency=" & CStr(VBaseCurrencyID) & If(RegularCur = 0, "", " OR D.IDGRCurrency=" & CStr(RegularCur)) & ") OR D.IDGRCurrency=" & CStr(r.Field("IDGRCurrency")) & ")")
-                                            Inv = mSAFConnect.Parent.InitObject("SELECT ID, TotalAmount, PaidAmount, IDGRCurrency FROM " & sTempTable & sLongOrder, , , , 1)
+                                            Inv = mSAFConnect.Parent.InitObject("SELECT ID, TotalAmount, PaidAmount, IDGRCurrency FROM " & sTempTable & sLongOrder, , , , SAFRecordSetType.saRecordsetReadOnly)
                                         Else
                                             Inv = mSAFConnect.Parent.InitObject("SELECT D.ID, D.TotalAmount, D.IDGRCurrency, (SELECT SUM(X.DocAmount) FROM VDVoucherRow X WHERE D.ID=X.IDSourceDoc) AS PaidAmount FROM SDInvoice D WHERE D.ReferenceNo='" & SQLReplace(Trim(CType(r.Field("ReferenceNo"), String))) & "' AND D.DocState<>'F'" & _
                                                 " AND ((D.IDGRCurrency=" & CStr(VBaseCurrencyID) & If(RegularCur = 0, "", " OR D.IDGRCurrency=" & CStr(RegularCur)) & ") OR D.IDGRCurrency=" & CStr(r.Field("IDGRCurrency")) & ")" _
-                                                & " AND NOT exists(SELECT * FROM " & mPaymentTable & " X WHERE D.ID=X.IDSDInvoice)" & sLongOrder, , , , 1)
+                                                & " AND NOT exists(SELECT * FROM " & mPaymentTable & " X WHERE D.ID=X.IDSDInvoice)" & sLongOrder, , , , SAFRecordSetType.saRecordsetReadOnly)
                                         End If
                                     End If
                                 End If
@@ -1365,11 +1365,11 @@ Message:
                             " WHERE RowID=" & CStr(L("RowID")), 0)
 
                         Chk = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM VDVoucherRow R INNER JOIN GDocument D ON D.ID=R.IDSourceDoc WHERE R.IDVDVoucher=" & _
-                            CStr(VID) & " AND D.IDGRCurrency<>" & CStr(r.Field("IDGRCurrency")) & " AND R.DocAmount=0", , , , 1)
+                            CStr(VID) & " AND D.IDGRCurrency<>" & CStr(r.Field("IDGRCurrency")) & " AND R.DocAmount=0", , , , SAFRecordSetType.saRecordsetReadOnly)
                         If CInt(Chk("C")) > 0 Then
                             Chk = Nothing
                             Chk = mSAFConnect.Parent.InitObject("SELECT R.ID, R.Amount, R.ApproxDifference, R.PAmount, D.ExchangeRate, D.DealDate, V.IsOutgo, D.TotalAmount FROM (VDVoucherRow R INNER JOIN GDocument D ON D.ID=R.IDSourceDoc) INNER JOIN VDVoucher V ON V.ID=R.IDVDVoucher WHERE R.IDVDVoucher=" & _
-                                CStr(VID) & " AND D.IDGRCurrency<>" & CStr(r.Field("IDGRCurrency")) & " AND R.DocAmount=0", , , , 1)
+                                CStr(VID) & " AND D.IDGRCurrency<>" & CStr(r.Field("IDGRCurrency")) & " AND R.DocAmount=0", , , , SAFRecordSetType.saRecordsetReadOnly)
                             While Not Chk.EOF
                                 ' Fills DocAmount for rows against documents in another currency
                                 ' as (Amount + ApproxDifference - PAmount) * voucher rate /
@@ -1435,9 +1435,9 @@ Message:
         On Error GoTo Message
         Dim L As ISAFObject
         Dim VBAcc As ISAFObject
-        L = mSAFConnect.Parent.InitObject("GRBank", , "Code='" & BankCode & "'", , 4)
+        L = mSAFConnect.Parent.InitObject("GRBank", , "Code='" & BankCode & "'", , SAFRecordSetType.ADODB)
         If L.EOF Then
-            L = mSAFConnect.Parent.InitObject("GRBank", , "0=1", , 4)
+            L = mSAFConnect.Parent.InitObject("GRBank", , "0=1", , SAFRecordSetType.ADODB)
             With L
                 .AddNew()
                 .Field("Code") = BankCode
@@ -1449,7 +1449,7 @@ Message:
             End With
         End If
 
-        VBAcc = mSAFConnect.Parent.InitObject("GRBankAccount", , , , 4)
+        VBAcc = mSAFConnect.Parent.InitObject("GRBankAccount", , , , SAFRecordSetType.ADODB)
         With VBAcc
             .AddNew()
             .Field("Code") = BankAccNo

@@ -220,7 +220,7 @@ Public Class TelehansaImport
         ' ABS sorts IsDefault first whether true is stored as 1 or -1, so the default account
         ' heads the list.
         l_cdbData = mSAFConnect.Parent.InitObject("SELECT ID, Name AS Code, ReferenceNo, IsDefault FROM GRBankAccount WHERE IDGRCompany=" &
-            CLng(mSAFConnect.GetOption(0, "Owner", "GRCompany", 0, False)) & l_strIncludeArchive & " ORDER BY ABS(IsDefault) DESC", "", "", "", 1)
+            CLng(mSAFConnect.GetOption(0, "Owner", "GRCompany", 0, False)) & l_strIncludeArchive & " ORDER BY ABS(IsDefault) DESC", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
         If l_cdbData.EOF Then
             If Not mCallback Is Nothing Then Call mCallback.MsgBox(1001, mSAFConnect.Parent.Translate("Err_BankMissing", SAFLanguageEnum.SAFLanguageID, 1), 0, "", "", 0)
             GoTo catch_err
@@ -291,7 +291,7 @@ Public Class TelehansaImport
         If Not mCallback Is Nothing Then Call mCallback.Notify(124, enuSAFNotifies.SAFNotifyDisableCancel, "", Nothing)
         ' Terminal processing is switched on only when a Makseterminal comment type exists,
         ' and then a terminal document type is required.
-        l_cdbInsert = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM GRCommentType WHERE Code='Makseterminal'", "", "", "", 1)
+        l_cdbInsert = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM GRCommentType WHERE Code='Makseterminal'", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
         If CInt(l_cdbInsert.Field("C")) > 0 Then
             mProcessTerminalPayments = True
             mTerminalAccountID = mSAFConnect.GetUserOption(mSAFConnect.UserID, "Default_BRAccount", "TerminalPaymentExpenses", 0, False)
@@ -304,7 +304,7 @@ Public Class TelehansaImport
         End If
         l_cdbInsert = Nothing
         ' Cash deposits are handled only when a Sissemaksekaart comment type exists.
-        l_cdbInsert = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM GRCommentType WHERE Code='Sissemaksekaart'", "", "", "", 4)
+        l_cdbInsert = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM GRCommentType WHERE Code='Sissemaksekaart'", "", "", "", SAFRecordSetType.ADODB)
         If CInt(l_cdbInsert.Field("C")) > 0 Then mProcessCashPayments = True
         l_cdbInsert = Nothing
         mJoinPaymentsByReferenceNo = mSAFConnect.GetUserOption(mSAFConnect.UserID, "VDVoucher", "CheckOnImportOnlyRefNo", 0, False)
@@ -315,7 +315,7 @@ Public Class TelehansaImport
         ' contracts, and makes CreatePayments skip groups larger than the open amount.
         l_cdbInsert = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM SAFUserOption" &
             vbNewLine & "WHERE Category=N'VDVoucher'" &
-            vbNewLine & vbTab & "AND Name='EttemImp_'+(SELECT Name FROM GRBankAccount WHERE ID=" & mOwnerBAccID & ") AND IDSAFUser IS NULL AND OptValue='0'", "", "", "", 1)
+            vbNewLine & vbTab & "AND Name='EttemImp_'+(SELECT Name FROM GRBankAccount WHERE ID=" & mOwnerBAccID & ") AND IDSAFUser IS NULL AND OptValue='0'", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
         If CInt(l_cdbInsert.Field("C")) > 0 Then mNoPrepaymentsInAccount = True
         l_cdbInsert = Nothing
         If Not mCallback Is Nothing Then Call mCallback.Notify(124, enuSAFNotifies.SAFNotifyDisableCancel, "", Nothing)
@@ -332,13 +332,13 @@ Public Class TelehansaImport
         ' is dropped first; the error when none exists is ignored.
         mPaymentTable = "tmp_TFRow_" & mSAFConnect.UserID
         On Error Resume Next
-        Call mSAFConnect.ExecuteSQL("DROP TABLE " & mPaymentTable, 4)
+        Call mSAFConnect.ExecuteSQL("DROP TABLE " & mPaymentTable, SQLExecuteEnum.seExecuteNoRecords)
         On Error GoTo catch_err
         Call mSAFConnect.ExecuteSQL("CREATE TABLE " & mPaymentTable &
             vbNewLine & " (RowID int, RowMark nvarCHAR(1), RowError nvarCHAR(127), Ainetunnus nvarCHAR(4), Kirjetunnus nvarCHAR(1), OpLiik nvarCHAR(4), CD nvarCHAR(2)" &
             vbNewLine & ", OmaKontonumber nvarCHAR(20), Valuuta nvarCHAR(3), Nimi nvarCHAR(35), Sisu nvarCHAR(240)" &
             vbNewLine & ", VDate datetime, VDocNo nvarCHAR(8), VAmount money, ReferenceNo nvarCHAR(35)" &
-            vbNewLine & ", DocDate datetime, TerminalNo nvarCHAR(50), TerminalAmount money, IDGRCompany int, IDSDInvoice int, ICount int)", 4)
+            vbNewLine & ", DocDate datetime, TerminalNo nvarCHAR(50), TerminalAmount money, IDGRCompany int, IDSDInvoice int, ICount int)", SQLExecuteEnum.seExecuteNoRecords)
         For l_i = 0 To l_lngFileLine
             ' Trim also removes leading spaces, so a line that starts with blanks has every
             ' column shifted left.
@@ -417,7 +417,7 @@ Public Class TelehansaImport
                     vbNewLine & vbTab & ", (SELECT COUNT(*) FROM SDInvoice X WHERE X.DocDate=" & SQLDate(l_strTerminalDate, False, True) &
                     ") AS InvoiceCount" &
                     vbNewLine & "FROM GRComment C INNER JOIN GRCommentType CT ON CT.ID=C.IDGRCommentType" &
-                    vbNewLine & "WHERE CT.Code='Makseterminal' AND '" & SQLReplace(l_strExplanation) & "' LIKE ('%' + cast(C.Description as nvarchar(2000)) + '%')", "", "", "", 1)
+                    vbNewLine & "WHERE CT.Code='Makseterminal' AND '" & SQLReplace(l_strExplanation) & "' LIKE ('%' + cast(C.Description as nvarchar(2000)) + '%')", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
                     If Not l_cdbInsert.EOF Then
                         If Trim(l_cdbInsert.Field("Description")) <> "" Then l_strTerminalNo = Trim(l_cdbInsert.Field("Description"))
                         If CStr(l_cdbInsert.Field("IDGRCompany")) <> "" Then l_strSourceID = l_cdbInsert.Field("IDGRCompany")
@@ -439,7 +439,7 @@ Public Class TelehansaImport
                 End If
                 l_cdbInsert = mSAFConnect.Parent.InitObject("SELECT C.IDGRCompany" &
                     vbNewLine & "FROM GRComment C INNER JOIN GRCommentType CT ON CT.ID=C.IDGRCommentType" &
-                    vbNewLine & "WHERE CT.Code='Sissemaksekaart' AND cast(C.Description as nvarchar(2000))='" & SQLReplace(l_strDocNo) & "'", "", "", "", 1)
+                    vbNewLine & "WHERE CT.Code='Sissemaksekaart' AND cast(C.Description as nvarchar(2000))='" & SQLReplace(l_strDocNo) & "'", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
                 If Not l_cdbInsert.EOF Then
                     l_strSourceID = l_cdbInsert.Field("IDGRCompany")
                 End If
@@ -465,14 +465,14 @@ Public Class TelehansaImport
                     vbNewLine & vbTab & vbTab & "(SELECT COUNT(*) FROM SDInvoice X" &
                     vbNewLine & vbTab & vbTab & "WHERE X.ReferenceNo='" & SQLReplace(mRefNo) & "' AND X.DocState<>'F' AND X.APInvoice=0 AND X.IDGRCurrency=" & mCurrencyID &
                     vbNewLine & vbTab & vbTab & vbTab & "AND NOT EXISTS(SELECT * FROM " & mPaymentTable & " Y WHERE X.ID=Y.IDSDInvoice))=0))" &
-                    vbNewLine & "ORDER BY D.DocDate", "", "", "", 1)
+                    vbNewLine & "ORDER BY D.DocDate", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
                 Else
                     l_cdbInsert = mSAFConnect.Parent.InitObject("SELECT D.ID, (SELECT COUNT(*) FROM VDBank WHERE ReferenceNo='" & SQLReplace(mRefNo) &
                     "' AND TotalAmount=" & SQLDouble(mVAmount) & " AND IDGRCurrency=" & mCurrencyID & " AND DocDate=" & SQLDate(mVDate, False, True) &
                     ") AS VCount FROM SDInvoice D WHERE D.RefType='SDInvoice' AND D.ReferenceNo='" & SQLReplace(mRefNo) &
                     "' AND D.DocState<>'F' AND D.TotalAmount=" & SQLDouble(mVAmount) & " AND D.IDGRCurrency=" & mCurrencyID &
                     " AND NOT EXISTS(SELECT * FROM VDVoucherRow X WHERE D.ID=X.IDSourceDoc) AND NOT EXISTS(SELECT * FROM " & mPaymentTable &
-                    " X WHERE D.ID=X.IDSDInvoice) ORDER BY D.DocDate, D.APInvoice", "", "", "", 1)
+                    " X WHERE D.ID=X.IDSDInvoice) ORDER BY D.DocDate, D.APInvoice", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
                 End If
                 ' No invoice found, so try an order as a prepayment. When joining by
                 ' reference, the order need only share the reference, and it is refused if any
@@ -486,12 +486,12 @@ Public Class TelehansaImport
                         "' " & " AND NOT EXISTS(SELECT * FROM VDBank WHERE ReferenceNo='" & SQLReplace(mRefNo) & "' AND TotalAmount=" & SQLDouble(mVAmount) &
                         " AND D.IDGRCurrency=" & mCurrencyID & ") AND NOT EXISTS(SELECT * FROM SDInvoice X WHERE X.ReferenceNo='" & SQLReplace(mRefNo) &
                         "' AND X.DocState<>'F' AND X.IDGRCurrency=" & mCurrencyID &
-                        ") AND NOT EXISTS(SELECT * FROM SDInvoice X WHERE D.ID=X.IDSDOrder) ORDER BY D.DocDate", "", "", "", 1)
+                        ") AND NOT EXISTS(SELECT * FROM SDInvoice X WHERE D.ID=X.IDSDOrder) ORDER BY D.DocDate", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
                         If l_cdbInsert.EOF = True Then l_strRowMark = "I"
                     Else
                         l_cdbInsert = mSAFConnect.Parent.InitObject("SELECT D.ID, 0 AS VCount FROM SDOrder D WHERE D.RefType='SDOrder' AND D.ReferenceNo='" & SQLReplace(mRefNo) &
                         "' AND D.TotalAmount=" & SQLDouble(mVAmount) & " AND D.IDGRCurrency=" & mCurrencyID & " AND NOT EXISTS(SELECT * FROM VDBank WHERE ReferenceNo='" & SQLReplace(mRefNo) &
-                        "' AND TotalAmount=" & SQLDouble(mVAmount) & " AND D.IDGRCurrency=" & mCurrencyID & ") AND NOT EXISTS(SELECT * FROM SDInvoice X WHERE D.ID=X.IDSDOrder) ORDER BY D.DocDate", "", "", "", 1)
+                        "' AND TotalAmount=" & SQLDouble(mVAmount) & " AND D.IDGRCurrency=" & mCurrencyID & ") AND NOT EXISTS(SELECT * FROM SDInvoice X WHERE D.ID=X.IDSDOrder) ORDER BY D.DocDate", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
                     End If
                 End If
                 ' Contracts are tried only when joining by reference, newest first.
@@ -500,7 +500,7 @@ Public Class TelehansaImport
                     "' " & " AND NOT EXISTS(SELECT * FROM VDBank WHERE ReferenceNo='" & SQLReplace(mRefNo) & "' AND TotalAmount=" & SQLDouble(mVAmount) &
                     " AND D.IDGRCurrency=" & mCurrencyID & ") AND NOT EXISTS(SELECT * FROM SDInvoice X WHERE X.ReferenceNo='" & SQLReplace(mRefNo) &
                     "' AND X.DocState<>'F' AND X.IDGRCurrency=" & mCurrencyID &
-                    ") ORDER BY D.DocDate DESC", "", "", "", 1)
+                    ") ORDER BY D.DocDate DESC", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
                     If Not l_cdbInsert.EOF Then l_strRowMark = "C"
                 End If
                 ' Possible outcomes: no document gives the NoInvoice text with amount and
@@ -514,9 +514,9 @@ Public Class TelehansaImport
                 ElseIf l_cdbInsert.Count > 1 Then
                     If l_strRowMark = "C" Then
                     ElseIf l_strRowMark = "O" Then
-                        l_cdbOrder = mSAFConnect.Parent.InitObject("SELECT D.IDPartner FROM SDOrder D WHERE D.RefType='SDOrder' AND D.ReferenceNo='" & SQLReplace(mRefNo) & "' AND D.DocState<>'F' AND D.TotalAmount=" & SQLDouble(mVAmount) & " GROUP BY D.IDPartner", "", "", "", 1)
+                        l_cdbOrder = mSAFConnect.Parent.InitObject("SELECT D.IDPartner FROM SDOrder D WHERE D.RefType='SDOrder' AND D.ReferenceNo='" & SQLReplace(mRefNo) & "' AND D.DocState<>'F' AND D.TotalAmount=" & SQLDouble(mVAmount) & " GROUP BY D.IDPartner", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
                     Else
-                        l_cdbOrder = mSAFConnect.Parent.InitObject("SELECT D.IDPartner FROM SDInvoice D WHERE D.RefType='SDInvoice' AND D.ReferenceNo='" & SQLReplace(mRefNo) & "' AND D.DocState<>'F' AND D.TotalAmount=" & SQLDouble(mVAmount) & " Group BY D.IDPartner", "", "", "", 1)
+                        l_cdbOrder = mSAFConnect.Parent.InitObject("SELECT D.IDPartner FROM SDInvoice D WHERE D.RefType='SDInvoice' AND D.ReferenceNo='" & SQLReplace(mRefNo) & "' AND D.DocState<>'F' AND D.TotalAmount=" & SQLDouble(mVAmount) & " Group BY D.IDPartner", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
                     End If
                     ' Candidates from more than one partner cannot be told apart, so the row
                     ' keeps the error and no document.
@@ -526,7 +526,7 @@ Public Class TelehansaImport
                         l_cdbOrder = Nothing
                         l_cdbInsert.FirstRec()
                         While Not l_cdbInsert.EOF
-                            l_cdbOrder = mSAFConnect.Parent.InitObject("SELECT ID FROM VDVoucherRow WHERE IDSourceDoc=" & l_cdbInsert.Field("ID"), "", "", "", 1)
+                            l_cdbOrder = mSAFConnect.Parent.InitObject("SELECT ID FROM VDVoucherRow WHERE IDSourceDoc=" & l_cdbInsert.Field("ID"), "", "", "", SAFRecordSetType.saRecordsetReadOnly)
                             If Not l_cdbOrder.EOF Then
                                 l_bolInclude = True
                             Else
@@ -562,7 +562,7 @@ Public Class TelehansaImport
             "', '" & SQLReplace(GetTHField(thFields.thCD)) & "', '" & SQLReplace(mOwnerBAcc) & "', '" & SQLReplace(mCurrency) &
             "', '" & Replace(GetTHField(thFields.thNimi), "'", "''", 1, -1, vbTextCompare) & "', '" & Replace(GetTHField(thFields.thSisu), "'", "''", 1, -1, vbTextCompare) & "', " &
             SQLDate(mVDate, False, True) & ", '" & Replace(l_strDocNo, "'", "''", 1, -1, vbTextCompare) & "', " & SQLDouble(mVAmount) & ", '" & SQLReplace(mRefNo) & "', " & SQLDate(l_dteDocDate, False, True) & ", '" & SQLReplace(l_strTerminalNo) & "', " & SQLDouble(CDbl(l_strReferenceNo)) &
-            ", " & l_strSourceID & ", " & l_strInvoiceID & ", " & l_intInvoiceCount & ")", 4)
+            ", " & l_strSourceID & ", " & l_strInvoiceID & ", " & l_intInvoiceCount & ")", SQLExecuteEnum.seExecuteNoRecords)
 label_0:
         Next
         If Not mCallback Is Nothing Then Call mCallback.Notify(124, enuSAFNotifies.SAFNotifyDisableCancel, "", Nothing)
@@ -577,7 +577,7 @@ label_0:
             If l_bolTerminalError And Not mCallback Is Nothing Then
                 Call mCallback.MsgBox(124, UIStrings.SStr(UIStrings.safStrings.str_ErrTerminalRowFormat), 48, "", "", 0)
             End If
-            l_cdbInsert = mSAFConnect.Parent.InitObject("SELECT CD, VDocNo, TerminalNo, Sisu, DocDate, Valuuta, VDate, VAmount, TerminalAmount FROM " & mPaymentTable & " WHERE IDGRCompany IS NULL AND RowMark='K'", "", "", "", 1)
+            l_cdbInsert = mSAFConnect.Parent.InitObject("SELECT CD, VDocNo, TerminalNo, Sisu, DocDate, Valuuta, VDate, VAmount, TerminalAmount FROM " & mPaymentTable & " WHERE IDGRCompany IS NULL AND RowMark='K'", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
             While Not l_cdbInsert.EOF
                 strErrText = If(Trim(strErrText) = "", "", strErrText & vbNewLine) & CStr(l_cdbInsert.Field("TerminalNo"))
                 Call l_cdbInsert.NextRec()
@@ -623,7 +623,7 @@ label_0:
         ' carry RowError "OK!" and IDSDInvoice -1, so they reach the Else branch and are
         ' reported as OK! rather than booked again. A row goes to CreateVoucher only with no
         ' error and a matched document.
-        l_cdbInsert = mSAFConnect.Parent.InitObject("SELECT RowID, RowMark, RowError, OpLiik, CD, VDocNo, Nimi, TerminalNo, Sisu, Valuuta, VDate, VAmount, IDSDInvoice, RowMark, OmaKontonumber, ReferenceNo FROM " & mPaymentTable & " WHERE IDGRCompany IS NULL AND RowMark<>'K'", "", "", "", 1)
+        l_cdbInsert = mSAFConnect.Parent.InitObject("SELECT RowID, RowMark, RowError, OpLiik, CD, VDocNo, Nimi, TerminalNo, Sisu, Valuuta, VDate, VAmount, IDSDInvoice, RowMark, OmaKontonumber, ReferenceNo FROM " & mPaymentTable & " WHERE IDGRCompany IS NULL AND RowMark<>'K'", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
         With l_cdbInsert
             While Not .EOF
                 mVDate = .Field("VDate")
@@ -703,7 +703,7 @@ label_1:
             l_cdbInsert = mSAFConnect.Parent.InitObject("select T.CD, T.VDate as BookingDate, 0 as InstructionID, rtrim(T.Nimi) as PartnerName, N'' as PartnerIdentity, rtrim(T.Sisu) as [Explanation], rtrim(T.ReferenceNo) as Reference" &
                 vbNewLine & vbTab & ", T.VAmount as TranAmount, T.TerminalAmount, T.Valuuta as TranCurrency, rtrim(T.RowError) as ErrDescription" &
                 vbNewLine & "from " & mPaymentTable & " T with (nolock)" &
-                vbNewLine & "where T.IDSDInvoice is null", "", "", "", 1)
+                vbNewLine & "where T.IDSDInvoice is null", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
             With l_cdbInsert
                 While Not .EOF
                     l_strLogLine = "; " & If(Left(.Field("CD"), 1) = "C", "C", "D") & "; " & .Field("BookingDate") & "; " & Trim(.Field("InstructionID")) &
@@ -783,7 +783,7 @@ catch_err:
         If Len(GetTHField(thFields.thValuuta)) = 3 Then
             mCurrency = GetTHField(thFields.thValuuta)
             ' An unknown currency code leaves mCurrencyID at the previous line's value.
-            With mSAFConnect.Parent.InitObject("SELECT ID FROM GRCurrency WHERE Code='" & SQLReplace(mCurrency) & "'", "", "", "", 1)
+            With mSAFConnect.Parent.InitObject("SELECT ID FROM GRCurrency WHERE Code='" & SQLReplace(mCurrency) & "'", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
                 If Not .EOF Then mCurrencyID = .Field("ID")
             End With
         End If
@@ -881,16 +881,16 @@ GetTFieldError:
             If mNoPrepaymentsInAccount Then
                 GoTo catch_err
             Else
-                l_cdbSource = mSAFConnect.Parent.InitObject("SELECT D.ID, D.IDGDContract, D.IDOwner, D.IDBRAccount, D.IDPartner, D.PartnerName, D.PartnerAddr" & l_strSelectSQL & " FROM SDOrder D WHERE D.ID=" & SourceID & " ORDER BY D.DocDate", "", "", "", 4)
+                l_cdbSource = mSAFConnect.Parent.InitObject("SELECT D.ID, D.IDGDContract, D.IDOwner, D.IDBRAccount, D.IDPartner, D.PartnerName, D.PartnerAddr" & l_strSelectSQL & " FROM SDOrder D WHERE D.ID=" & SourceID & " ORDER BY D.DocDate", "", "", "", SAFRecordSetType.ADODB)
             End If
         ElseIf SourceIsContract Then
             If mNoPrepaymentsInAccount Then
                 GoTo catch_err
             Else
-                l_cdbSource = mSAFConnect.Parent.InitObject("SELECT D.ID, D.ID as IDGDContract, D.IDOwner, D.IDBRAccount, D.IDPartner, D.PayerName as PartnerName, '' as PartnerAddr" & l_strSelectSQL & " FROM GDContract D WHERE D.ID=" & SourceID & " ORDER BY D.DocDate", "", "", "", 1)
+                l_cdbSource = mSAFConnect.Parent.InitObject("SELECT D.ID, D.ID as IDGDContract, D.IDOwner, D.IDBRAccount, D.IDPartner, D.PayerName as PartnerName, '' as PartnerAddr" & l_strSelectSQL & " FROM GDContract D WHERE D.ID=" & SourceID & " ORDER BY D.DocDate", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
             End If
         Else
-            l_cdbSource = mSAFConnect.Parent.InitObject("SELECT D.ID, D.IDGDContract AS IDGDContract, D.IDOwner AS IDOwner, D.IDBRAccount, D.IDPartner AS IDPartner, D.PartnerName AS PartnerName, D.PartnerAddr AS PartnerAddr" & l_strSelectSQL & " FROM SDInvoice D WHERE D.ID=" & SourceID & " ORDER BY D.DocDate", "", "", "", 1)
+            l_cdbSource = mSAFConnect.Parent.InitObject("SELECT D.ID, D.IDGDContract AS IDGDContract, D.IDOwner AS IDOwner, D.IDBRAccount, D.IDPartner AS IDPartner, D.PartnerName AS PartnerName, D.PartnerAddr AS PartnerAddr" & l_strSelectSQL & " FROM SDInvoice D WHERE D.ID=" & SourceID & " ORDER BY D.DocDate", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
         End If
 
         ' A code not yet cached raises under Resume Next and leaves l_intCurrID at 0, which
@@ -900,7 +900,7 @@ GetTFieldError:
         l_intCurrID = gCurIDColl(CurrencyCode)
         On Error GoTo catch_err
         If l_intCurrID = 0 Then
-            l_cdbData = mSAFConnect.Parent.InitObject("SELECT ID FROM GRCurrency WHERE Code='" & SQLReplace(CurrencyCode) & "'", "", "", "", 1)
+            l_cdbData = mSAFConnect.Parent.InitObject("SELECT ID FROM GRCurrency WHERE Code='" & SQLReplace(CurrencyCode) & "'", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
             If l_cdbData.EOF Then
                 CreateVoucher = UIStrings.SStr(UIStrings.safStrings.str_ErrInsertRecord)
                 GoTo catch_err
@@ -915,7 +915,7 @@ GetTFieldError:
             l_cdbData = mSAFConnect.Parent.InitObject("SELECT C.FixedRate, C.DivThreshold, V.ConversionRate" &
             vbNewLine & "FROM GRCurrency C" & vbNewLine &
             "   LEFT JOIN (SELECT IDGRCurrency, ConversionRate FROM GRCurValue WHERE ChangeDate=" & SQLDate(VDate, False, True) & ") V ON C.ID=V.IDGRCurrency" &
-            vbNewLine & "WHERE C.ID=" & l_intCurrID, "", "", "", 1)
+            vbNewLine & "WHERE C.ID=" & l_intCurrID, "", "", "", SAFRecordSetType.saRecordsetReadOnly)
             If Not l_cdbData.EOF Then
                 If Not CDec(l_cdbData.Field("ConversionRate")) = 0 Then
                     l_dblExchangeRate = CDec(l_cdbData.Field("ConversionRate"))
@@ -933,7 +933,7 @@ GetTFieldError:
         If l_intBAccID = 0 Then
             l_cdbBankAccount = mSAFConnect.Parent.InitObject("SELECT ID, IDGRCompany, IDBRAccount" &
             vbNewLine & "FROM GRBankAccount" &
-            vbNewLine & "WHERE BankAccNo='" & SQLReplace(OwnerBAcc) & "' AND (IDGRCurrency=" & l_intCurrID & " OR IDGRCurrency IS NULL)", "", "", "", 1)
+            vbNewLine & "WHERE BankAccNo='" & SQLReplace(OwnerBAcc) & "' AND (IDGRCurrency=" & l_intCurrID & " OR IDGRCurrency IS NULL)", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
             If l_cdbBankAccount.EOF Then
                 l_intBAccID = AddBankAccount(OwnerBAcc, l_cdbSource.Field("IDOwner"), gOwnerBank)
                 If l_intBAccID = 0 Then
@@ -950,7 +950,7 @@ GetTFieldError:
         End If
         'VDBank insert
 
-        l_cdbInsert = mSAFConnect.Parent.InitObject("VDBank", "", "0=1", "", 4)
+        l_cdbInsert = mSAFConnect.Parent.InitObject("VDBank", "", "0=1", "", SAFRecordSetType.ADODB)
         ' The 0=1 filter opens an empty VDBank set, used only to add the new record.
         With l_cdbInsert
             'disable logging
@@ -1021,9 +1021,9 @@ GetTFieldError:
         If SourceIsOrder Then
             ' Orders and contracts get one row for the paid amount, with IDSourceDoc pointing
             ' at the voucher itself; partner and account come from the source.
-            Call mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, Amount, IDGRCurrency, IDGRCompany, IDBRAccount" & l_strInsertSQL & ") SELECT " & l_intVoucherID & ", " & l_intVoucherID & ", " & SQLDouble(VAmount) & ", " & If(l_intCurrID = 0, "NULL", CStr(l_intCurrID)) & ", D.IDPartner, D.IDBRAccount" & l_strSelectSQL & " FROM SDOrder D WHERE D.ID=" & l_cdbSource.Field("ID"), 4)
+            Call mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, Amount, IDGRCurrency, IDGRCompany, IDBRAccount" & l_strInsertSQL & ") SELECT " & l_intVoucherID & ", " & l_intVoucherID & ", " & SQLDouble(VAmount) & ", " & If(l_intCurrID = 0, "NULL", CStr(l_intCurrID)) & ", D.IDPartner, D.IDBRAccount" & l_strSelectSQL & " FROM SDOrder D WHERE D.ID=" & l_cdbSource.Field("ID"), SQLExecuteEnum.seExecuteNoRecords)
         ElseIf SourceIsContract Then
-            Call mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, Amount, IDGRCurrency, IDGRCompany, IDBRAccount" & l_strInsertSQL & ") SELECT " & l_intVoucherID & ", " & l_intVoucherID & ", " & SQLDouble(VAmount) & ", " & If(l_intCurrID = 0, "NULL", CStr(l_intCurrID)) & ", D.IDPartner, D.IDBRAccount" & l_strSelectSQL & " FROM GDContract D WHERE D.ID=" & l_cdbSource.Field("ID"), 4)
+            Call mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, Amount, IDGRCurrency, IDGRCompany, IDBRAccount" & l_strInsertSQL & ") SELECT " & l_intVoucherID & ", " & l_intVoucherID & ", " & SQLDouble(VAmount) & ", " & If(l_intCurrID = 0, "NULL", CStr(l_intCurrID)) & ", D.IDPartner, D.IDBRAccount" & l_strSelectSQL & " FROM GDContract D WHERE D.ID=" & l_cdbSource.Field("ID"), SQLExecuteEnum.seExecuteNoRecords)
         ElseIf l_bolUseRowsFromSource Then
             ' A row for the invoice's ApproxDifference, written only when that difference is
             ' non-zero.
@@ -1042,7 +1042,7 @@ GetTFieldError:
                     vbNewLine & "   INNER JOIN GRArticle A ON A.ID=R.IDGRArticle" &
                     vbNewLine & "WHERE D.ID=" & l_cdbSource.Field("ID") & " AND R.Amount<>0" &
                     vbNewLine & "GROUP BY case when A.IDMasterArticle is null then R.ID else NULL end, D.ID, D.IDGRCurrency, D.IDPartner, D.IDBRAccount" &
-                    vbNewLine & "   , isnull(A.IDMasterArticle,A.ID), DR.Amount, DT.Amount" & vbNewLine & l_strSelectSQL2, 4)
+                    vbNewLine & "   , isnull(A.IDMasterArticle,A.ID), DR.Amount, DT.Amount" & vbNewLine & l_strSelectSQL2, SQLExecuteEnum.seExecuteNoRecords)
             Else
                 ' Tax rows first, one per tax with the tax class as article, then net amounts
                 ' per line or master article.
@@ -1055,11 +1055,11 @@ GetTFieldError:
                     vbNewLine & "   INNER JOIN GRArticle A ON A.ID=R.IDGRArticle" &
                     vbNewLine & "WHERE D.ID=" & l_cdbSource.Field("ID") & " AND R.Amount<>0" &
                     vbNewLine & "GROUP BY case when A.IDMasterArticle is null then R.ID else NULL end, D.ID, D.IDGRCurrency, D.IDPartner, D.IDBRAccount" &
-                    vbNewLine & "   , isnull(A.IDMasterArticle,A.ID)" & vbNewLine & l_strSelectSQL2, 4)
+                    vbNewLine & "   , isnull(A.IDMasterArticle,A.ID)" & vbNewLine & l_strSelectSQL2, SQLExecuteEnum.seExecuteNoRecords)
             End If
         Else
             ' Without source rows: one row for the paid amount against the invoice.
-            Call mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, Amount, IDGRCurrency, IDGRCompany, IDBRAccount" & l_strInsertSQL & ") SELECT " & l_intVoucherID & ", D.ID, " & SQLDouble(VAmount) & ", " & If(l_intCurrID = 0, "NULL", CStr(l_intCurrID)) & ", D.IDPartner, D.IDBRAccount" & l_strSelectSQL & " FROM SDInvoice D WHERE D.ID=" & l_cdbSource.Field("ID"), 4)
+            Call mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, Amount, IDGRCurrency, IDGRCompany, IDBRAccount" & l_strInsertSQL & ") SELECT " & l_intVoucherID & ", D.ID, " & SQLDouble(VAmount) & ", " & If(l_intCurrID = 0, "NULL", CStr(l_intCurrID)) & ", D.IDPartner, D.IDBRAccount" & l_strSelectSQL & " FROM SDInvoice D WHERE D.ID=" & l_cdbSource.Field("ID"), SQLExecuteEnum.seExecuteNoRecords)
         End If
         ' The rows were written with plain SQL, so AfterUpdate runs for the voucher
         ' afterwards.
@@ -1147,10 +1147,10 @@ catch_err:
         If l_strOrderOnImport <> "" Then
             l_strTempTable = "tmpCreatePayments_" & mSAFConnect.UserID
             On Error Resume Next
-            Call mSAFConnect.ExecuteSQL("DROP TABLE " & l_strTempTable, 4)
+            Call mSAFConnect.ExecuteSQL("DROP TABLE " & l_strTempTable, SQLExecuteEnum.seExecuteNoRecords)
             On Error GoTo catch_err
             Call mSAFConnect.ExecuteSQL("CREATE TABLE " & l_strTempTable & "(ID int, DocDate datetime, PromptDate datetime, VDate datetime, IDGRCurrency int" &
-                   vbNewLine & "   , TotalAmount money, PaidAmount money, PaidAmount2 money, PenaltyInvoice int)", 4)
+                   vbNewLine & "   , TotalAmount money, PaidAmount money, PaidAmount2 money, PenaltyInvoice int)", SQLExecuteEnum.seExecuteNoRecords)
         End If
         If l_bolUseRegFromSource Then
             l_strInsertSQL = ", IDGRProject, IDGRDepartment, IDDRStore, IDWorker, IDGARegister1, IDGARegister2, IDGARegister3, IDGARegister4, IDGARegister5" &
@@ -1159,7 +1159,7 @@ catch_err:
             ", D.IDGARegister1, D.IDGARegister2, D.IDGARegister3, D.IDGARegister4, D.IDGARegister5" &
             ", D.IDGBRegister1, D.IDGBRegister2, D.IDGBRegister3, D.IDGBRegister4, D.IDGBRegister5"
         End If
-        l_cdbVoucher = mSAFConnect.Parent.InitObject("VDBank", "", "0=1", "", 4)
+        l_cdbVoucher = mSAFConnect.Parent.InitObject("VDBank", "", "0=1", "", SAFRecordSetType.ADODB)
         ' This loop runs at most two passes: l_intCount is 2 after the second pass, and a
         ' third entry returns "OK!" at once. A second pass happens only when
         ' l_strCheckInvoices2 is non-empty. That means the first pass paid invoices that other
@@ -1181,7 +1181,7 @@ catch_err:
                 ", SUM(T.TerminalAmount) AS TerminalAmount FROM (" & mPaymentTable & " T INNER JOIN GRCompany C ON C.ID=T.IDGRCompany)" &
                 " LEFT JOIN GRCurrency CUR ON CUR.Code=T.Valuuta" &
                 " WHERE T.RowMark=" & If(CreateCashPayments, "'M'", "'K'") &
-                " GROUP BY T.IDGRCompany, T.Valuuta, CUR.ID, C.Name, C.LocationAddr, T.VDate", "", "", "", 1)
+                " GROUP BY T.IDGRCompany, T.Valuuta, CUR.ID, C.Name, C.LocationAddr, T.VDate", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
             Else
                 l_cdbData = mSAFConnect.Parent.InitObject("SELECT T.ReferenceNo, T.VDate, MAX(T.VDocNo) AS DocNo, T.Valuuta" &
                 ", CUR.ID AS IDGRCurrency, (SELECT MIN(X.IDPartner) FROM SDInvoice X WHERE X.ReferenceNo=T.ReferenceNo AND X.DocState<>'F') AS IDGRCompany" &
@@ -1192,7 +1192,7 @@ catch_err:
                 " FROM " & mPaymentTable & " T LEFT JOIN GRCurrency CUR ON CUR.Code=T.Valuuta" &
                 " WHERE T.RowMark='I' AND T.ReferenceNo<>'' AND T.IDSDInvoice IS NULL" &
                 " AND (SELECT COUNT(*) FROM SDInvoice X WHERE X.ReferenceNo=T.ReferenceNo AND X.DocState<>'F')>0" &
-                " GROUP BY T.IDGRCompany, T.ReferenceNo, T.Valuuta, CUR.ID, T.VDate", "", "", "", 1)
+                " GROUP BY T.IDGRCompany, T.ReferenceNo, T.Valuuta, CUR.ID, T.VDate", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
             End If
             With l_cdbVoucher
                 While Not l_cdbData.EOF
@@ -1249,14 +1249,14 @@ catch_err:
                         ", T.VAmount AS Amount, T.TerminalAmount, T.Sisu FROM " & mPaymentTable & " T" &
                         " WHERE T.IDGRCompany=" & l_cdbData.Field("IDGRCompany") &
                         " AND T.Valuuta='" & SQLReplace(CStr(l_cdbData.Field("Valuuta"))) & "' AND T.VDate=" & SQLDate(l_cdbData.Field("VDate"), False, True) &
-                        " AND T.RowMark=" & If(CreateCashPayments, "'M'", "'K'") & " ORDER BY T.IDSDInvoice DESC, T.DocDate", "", "", "", 1)
+                        " AND T.RowMark=" & If(CreateCashPayments, "'M'", "'K'") & " ORDER BY T.IDSDInvoice DESC, T.DocDate", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
                     Else
                         ' IDSDInvoice -1 marks rows already booked in an earlier pass.
                         l_cdbData2 = mSAFConnect.Parent.InitObject("SELECT T.RowID, T.IDSDInvoice, T.DocDate, T.ReferenceNo, T.VDocNo" &
                         ", T.VAmount AS Amount, T.VAmount AS TerminalAmount, T.Sisu FROM " & mPaymentTable & " T" &
                         " WHERE T.ReferenceNo='" & SQLReplace(CStr(l_cdbData.Field("ReferenceNo"))) & "' AND T.Valuuta='" & SQLReplace(CStr(l_cdbData.Field("Valuuta"))) & "' AND T.VDate=" & SQLDate(l_cdbData.Field("VDate"), False, True) &
                         " AND isnull(T.IDSDInvoice,0)<>-1" &
-                        " ORDER BY T.DocDate", "", "", "", 1)
+                        " ORDER BY T.DocDate", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
                     End If
                     ' A staged row already matched to an invoice is booked straight to it,
                     ' skipping the allocation.
@@ -1276,17 +1276,17 @@ catch_err:
                             If CreateTerminalPayments Then
                                 l_cdbInvoices = mSAFConnect.Parent.InitObject("SELECT D.ID, D.TotalAmount, D.IDGRCurrency" &
                                 ", (SELECT SUM(X.DocAmount) FROM VDVoucherRow X WHERE D.ID=X.IDSourceDoc) AS PaidAmount" &
-                                " FROM SDInvoice D WHERE D.DocDate=" & SQLDate(l_cdbData2.Field("DocDate"), False, True) & " AND D.IDPartner=" & l_cdbData.Field("IDGRCompany") & " AND D.DocState<>'F'", "", "", "", 1)
+                                " FROM SDInvoice D WHERE D.DocDate=" & SQLDate(l_cdbData2.Field("DocDate"), False, True) & " AND D.IDPartner=" & l_cdbData.Field("IDGRCompany") & " AND D.DocState<>'F'", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
                             ElseIf CreateCashPayments Then
                                 ' Cash payments never allocate to invoices; the empty set
                                 ' sends the whole amount to the prepayment row.
-                                l_cdbInvoices = mSAFConnect.Parent.InitObject("SELECT * FROM SDInvoice WHERE 1=0", "", "", "", 1)
+                                l_cdbInvoices = mSAFConnect.Parent.InitObject("SELECT * FROM SDInvoice WHERE 1=0", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
                             Else
                                 If mImportToRegularInvoices Then
                                     l_cdbInvoices = mSAFConnect.Parent.InitObject("SELECT D.ID, D.TotalAmount, D.IDGRCurrency" &
                                     ", (SELECT SUM(X.DocAmount) FROM VDVoucherRow X WHERE D.ID=X.IDSourceDoc) AS PaidAmount" &
                                     " FROM SDInvoice D WHERE D.ReferenceNo='" & SQLReplace(Trim(l_cdbData.Field("ReferenceNo"))) & "' AND D.DocState<>'F'" &
-                                    " AND NOT exists(SELECT * FROM " & mPaymentTable & " X WHERE D.ID=X.IDSDInvoice) ORDER BY D.APInvoice", "", "", "", 1)
+                                    " AND NOT exists(SELECT * FROM " & mPaymentTable & " X WHERE D.ID=X.IDSDInvoice) ORDER BY D.APInvoice", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
                                 Else
                                     If l_strOrderOnImport <> "" Then
                                         ' The table is emptied and refilled each time the
@@ -1306,14 +1306,14 @@ catch_err:
                                     vbNewLine & "FROM SDInvoice D" &
                                     vbNewLine & "WHERE D.ReferenceNo='" & SQLReplace(Trim(l_cdbData.Field("ReferenceNo"))) & "' AND D.DocState<>'F'" &
                                     vbNewLine & "   AND NOT exists(SELECT * FROM " & mPaymentTable & " X WHERE D.ID=X.IDSDInvoice)" &
-                                    vbNewLine & "   AND ((D.IDGRCurrency=" & l_intBaseCurrencyID & If(l_intReferenceCurrencyID = 0, "", " OR D.IDGRCurrency=" & l_intReferenceCurrencyID) & ") OR D.IDGRCurrency=" & l_cdbData.Field("IDGRCurrency") & ")", 4)
-                                        l_cdbInvoices = mSAFConnect.Parent.InitObject("SELECT ID, TotalAmount, PaidAmount, IDGRCurrency FROM " & l_strTempTable & l_strDocOrder, "", "", "", 1)
+                                    vbNewLine & "   AND ((D.IDGRCurrency=" & l_intBaseCurrencyID & If(l_intReferenceCurrencyID = 0, "", " OR D.IDGRCurrency=" & l_intReferenceCurrencyID) & ") OR D.IDGRCurrency=" & l_cdbData.Field("IDGRCurrency") & ")", SQLExecuteEnum.seExecuteNoRecords)
+                                        l_cdbInvoices = mSAFConnect.Parent.InitObject("SELECT ID, TotalAmount, PaidAmount, IDGRCurrency FROM " & l_strTempTable & l_strDocOrder, "", "", "", SAFRecordSetType.saRecordsetReadOnly)
                                     Else
                                         l_cdbInvoices = mSAFConnect.Parent.InitObject("SELECT D.ID, D.TotalAmount, D.IDGRCurrency" &
                                             ", (SELECT SUM(X.DocAmount) FROM VDVoucherRow X WHERE D.ID=X.IDSourceDoc) AS PaidAmount" &
                                             " FROM SDInvoice D WHERE D.ReferenceNo='" & SQLReplace(Trim(l_cdbData.Field("ReferenceNo"))) & "' AND D.DocState<>'F'" &
                                             " AND ((D.IDGRCurrency=" & l_intBaseCurrencyID & If(l_intReferenceCurrencyID = 0, "", " OR D.IDGRCurrency=" & l_intReferenceCurrencyID) & ") OR D.IDGRCurrency=" & l_cdbData.Field("IDGRCurrency") & ")" &
-                                            " AND NOT exists(SELECT * FROM " & mPaymentTable & " X WHERE D.ID=X.IDSDInvoice)" & l_strDocOrder, "", "", "", 1)
+                                            " AND NOT exists(SELECT * FROM " & mPaymentTable & " X WHERE D.ID=X.IDSDInvoice)" & l_strDocOrder, "", "", "", SAFRecordSetType.saRecordsetReadOnly)
                                     End If
                                 End If
                             End If
@@ -1456,10 +1456,10 @@ label_1:
                         ' voucher rate 1.10 and document rate 1.00 gives 110.00. If the
                         ' document total is 110.05, the gap 0.05 is under 0.08 and the voucher
                         ' rate is higher, so 110.05 is used.
-                        l_cdbError = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM VDVoucherRow R INNER JOIN GDocument D ON D.ID=R.IDSourceDoc WHERE R.IDVDVoucher=" & l_intVoucherID & " AND D.IDGRCurrency<>" & l_cdbData.Field("IDGRCurrency") & " AND R.DocAmount=0", "", "", "", 1)
+                        l_cdbError = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM VDVoucherRow R INNER JOIN GDocument D ON D.ID=R.IDSourceDoc WHERE R.IDVDVoucher=" & l_intVoucherID & " AND D.IDGRCurrency<>" & l_cdbData.Field("IDGRCurrency") & " AND R.DocAmount=0", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
                         If CInt(l_cdbError.Field("C")) > 0 Then
                             l_cdbError = Nothing
-                            l_cdbError = mSAFConnect.Parent.InitObject("SELECT R.ID, R.Amount, R.ApproxDifference, R.PAmount, D.ExchangeRate, D.DealDate, V.IsOutgo, D.TotalAmount FROM (VDVoucherRow R INNER JOIN GDocument D ON D.ID=R.IDSourceDoc) INNER JOIN VDVoucher V ON V.ID=R.IDVDVoucher WHERE R.IDVDVoucher=" & l_intVoucherID & " AND D.IDGRCurrency<>" & l_cdbData.Field("IDGRCurrency") & " AND R.DocAmount=0", "", "", "", 1)
+                            l_cdbError = mSAFConnect.Parent.InitObject("SELECT R.ID, R.Amount, R.ApproxDifference, R.PAmount, D.ExchangeRate, D.DealDate, V.IsOutgo, D.TotalAmount FROM (VDVoucherRow R INNER JOIN GDocument D ON D.ID=R.IDSourceDoc) INNER JOIN VDVoucher V ON V.ID=R.IDVDVoucher WHERE R.IDVDVoucher=" & l_intVoucherID & " AND D.IDGRCurrency<>" & l_cdbData.Field("IDGRCurrency") & " AND R.DocAmount=0", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
                             While Not l_cdbError.EOF
                                 l_decDocAmount = CDec(SAFServFunctions.Round((CDec(l_cdbError.Field("Amount")) + CDec(l_cdbError.Field("ApproxDifference")) - CDec(l_cdbError.Field("pAmount"))) * l_dblExchangeRate / CDec(l_cdbError.Field("ExchangeRate")), 2))
                                 If l_dblExchangeRate > CDec(l_cdbError.Field("ExchangeRate")) And Math.Abs(l_decDocAmount - CDec(l_cdbError.Field("TotalAmount"))) < 0.08 Then
@@ -1487,7 +1487,7 @@ label_row_no_insert:
                     Call mSAFConnect.ExecuteSQL("update L" & vbNewLine &
                             "set PartnerName=C.Name, PartnerAddr=C.LocationAddr" & vbNewLine &
                             "from L_VDVoucher L, GDocument D, GRCompany C" & vbNewLine &
-                            "where D.ID=L.IDRef AND C.ID=D.IDPartner AND D.ID=" & l_intVoucherID, 4)
+                            "where D.ID=L.IDRef AND C.ID=D.IDPartner AND D.ID=" & l_intVoucherID, SQLExecuteEnum.seExecuteNoRecords)
 
                     'enable logging
                     Call .Execute("EnableLogging", Nothing, 0)
@@ -1501,7 +1501,7 @@ label_0:
                 Exit While
             End If
         End While
-        If Not l_strOrderOnImport = "" Then Call mSAFConnect.ExecuteSQL("DROP TABLE " & l_strTempTable, 4)
+        If Not l_strOrderOnImport = "" Then Call mSAFConnect.ExecuteSQL("DROP TABLE " & l_strTempTable, SQLExecuteEnum.seExecuteNoRecords)
         CreatePayments = "OK!"
 catch_err:
         If Err.Number <> 0 Then CreatePayments = Err.Description
@@ -1518,9 +1518,9 @@ catch_err:
         Dim l_cdbBankAccount As ISAFObject
         Dim l_cdbBank As ISAFObject
 
-        l_cdbBank = mSAFConnect.Parent.InitObject("GRBank", "", "Code='" & SQLReplace(BankCode) & "'", "", 4)
+        l_cdbBank = mSAFConnect.Parent.InitObject("GRBank", "", "Code='" & SQLReplace(BankCode) & "'", "", SAFRecordSetType.ADODB)
         If l_cdbBank.EOF Then
-            l_cdbBank = mSAFConnect.Parent.InitObject("GRBank", "", "0=1", "", 4)
+            l_cdbBank = mSAFConnect.Parent.InitObject("GRBank", "", "0=1", "", SAFRecordSetType.ADODB)
             With l_cdbBank
                 Call .AddNew()
                 .Field("Code") = BankCode
@@ -1532,7 +1532,7 @@ catch_err:
             End With
         End If
 
-        l_cdbBankAccount = mSAFConnect.Parent.InitObject("GRBankAccount", "", "", "", 4)
+        l_cdbBankAccount = mSAFConnect.Parent.InitObject("GRBankAccount", "", "", "", SAFRecordSetType.ADODB)
         With l_cdbBankAccount
             Call .AddNew()
             .Field("Code") = BankAccNo

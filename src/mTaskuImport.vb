@@ -271,7 +271,7 @@ label_exit:
 
          ' The batch header is deleted after ImportTransaction whatever it returned; its
          ' vptelebankrow rows are not touched here.
-         mSAFConnect.ExecuteSQL("delete from vptelebank where id=" & VPID, CType(4, SQLExecuteEnum))
+         mSAFConnect.ExecuteSQL("delete from vptelebank where id=" & VPID, SQLExecuteEnum.seExecuteNoRecords)
          o = Nothing
       Else
          bExit = True
@@ -300,11 +300,11 @@ label_exit:
 
       ' Reuses the GRBank row with this code or creates one named after the code. Returns 0 if
       ' either save fails, otherwise the new GRBankAccount ID.
-      Dim rs As ISAFObject = mSAFConnect.Parent.InitObject("GRBank", "", "Code='" & SQLReplace(BankCode) & "'", "", CType(4, SAFRecordSetType))
+      Dim rs As ISAFObject = mSAFConnect.Parent.InitObject("GRBank", "", "Code='" & SQLReplace(BankCode) & "'", "", SAFRecordSetType.ADODB)
 
       If rs.EOF Then
          ' The false condition opens an empty recordset used only for AddNew.
-         rs = mSAFConnect.Parent.InitObject("GRBank", "", "0=1", "", CType(4, SAFRecordSetType))
+         rs = mSAFConnect.Parent.InitObject("GRBank", "", "0=1", "", SAFRecordSetType.ADODB)
          With rs
             .AddNew()
             .Field("Code") = BankCode
@@ -314,7 +314,7 @@ label_exit:
          End With
       End If
 
-      Dim SetupRS As ISAFObject = mSAFConnect.Parent.InitObject("GRBankAccount", "", "", "", CType(4, SAFRecordSetType))
+      Dim SetupRS As ISAFObject = mSAFConnect.Parent.InitObject("GRBankAccount", "", "", "", SAFRecordSetType.ADODB)
       With SetupRS
          .AddNew()
          .Field("Code") = BankAccNo
@@ -423,7 +423,7 @@ label_exit:
       If mProperties.Exists("VPTelebankID") Then
          TS = ParamsValue(mProperties, "VPTelebankID")
       Else
-         Dim rsSetup As ISAFObject = mSAFConnect.Parent.InitObject("VPTelebank", "", "1=0", "", CType(4, SAFRecordSetType))
+         Dim rsSetup As ISAFObject = mSAFConnect.Parent.InitObject("VPTelebank", "", "1=0", "", SAFRecordSetType.ADODB)
          With rsSetup
             .AddNew()
             .Field("IDSAFUser") = mSAFConnect.UserID
@@ -638,7 +638,7 @@ label_exit:
                 " from vptelebankrow v" & vbNewLine & _
                 " left join Q_SAFBTransaction q on q.id=v.idsafbtransaction" & vbNewLine & _
                 " where v.idvptelebank=" & TS
-         mSAFConnect.ExecuteSQL(sSql, CType(4, SQLExecuteEnum))
+         mSAFConnect.ExecuteSQL(sSql, SQLExecuteEnum.seExecuteNoRecords)
       End If
 
       Err.Clear()
@@ -729,7 +729,7 @@ label_exit:
       "       from " & mTableName & vbNewLine & _
       "       where isnull(entryreference,'')=N'" & SQLReplace(EntryReference) & "' and isnull(accservicerreference,'')=N'" & SQLReplace(AccountServicerReference) & "' and IDGDocument is null and N'" & SQLReplace(EntryReference & AccountServicerReference) & "'<>'')"
 
-      mSAFConnect.ExecuteSQL(sSql, CType(4, SQLExecuteEnum))
+      mSAFConnect.ExecuteSQL(sSql, SQLExecuteEnum.seExecuteNoRecords)
 
       If Not VPId = 0 Then
 
@@ -744,7 +744,7 @@ label_exit:
              "       from safbtransaction" & vbNewLine & _
              "       where isnull(entryreference,'')='" & SQLReplace(EntryReference) & "' and isnull(accservicerreference,'')='" & SQLReplace(AccountServicerReference) & "' and IDGDocument is null)" & vbNewLine & _
              "   and not exists (select * from vptelebankrow where idvptelebank=" & VPId & " and idsafbtransaction=b.id)"
-            mSAFConnect.ExecuteSQL(sSql, CType(4, SQLExecuteEnum))
+            mSAFConnect.ExecuteSQL(sSql, SQLExecuteEnum.seExecuteNoRecords)
          End If
 
       End If
