@@ -176,8 +176,8 @@ Public Class SEBImport
         If CStr(ParamsValue(mProperties, "General", "Explanation")) <> "" Then sExplanation = CStr(ParamsValue(mProperties, "General", "Explanation"))
 
         If Not mCallback Is Nothing Then
-            mCallback.Notify(124, 2, "", 10)
-            mCallback.Notify(124, 3)
+            mCallback.Notify(124, enuSAFNotifies.SAFNotifyCancelByUser, "", 10)
+            mCallback.Notify(124, enuSAFNotifies.SAFNotifyDisableCancel)
         End If
 
         mSAFConnect = SAFConnect
@@ -236,7 +236,7 @@ Public Class SEBImport
                                       " ORDER BY ABS(IsDefault) DESC", , , , SAFRecordSetType.saRecordsetReadOnly)
             If L.EOF Then
                 If Not mCallback Is Nothing Then
-                    mCallback.MsgBox(1001, mSAFConnect.Parent.Translate("Err_BankMissing"), 0)
+                    mCallback.MsgBox(1001, mSAFConnect.Parent.Translate("Err_BankMissing"), SAFMsgBoxStyle.vbOKOnly)
                 End If
                 GoTo Done
             End If
@@ -257,7 +257,7 @@ Public Class SEBImport
                 ParamsValue(CAcc, "GRBankAccount", "DefaultValue") = s
                 ParamsValue(CAcc, "GRBankAccount", "MinValue") = s
                 ' Cancelling the dialog ends the import with nothing staged.
-                If mCallback.InputBox(1001, CAcc, 1, "") Then
+                If mCallback.InputBox(1001, CAcc, SAFMsgBoxStyle.vbOKCancel, "") Then
                     s = CStr(ParamsValue(CAcc, "GRBankAccount"))
                     For i = 0 To UBound(BankCodes)
                         If BankCodes(i) = s Then
@@ -273,7 +273,7 @@ Public Class SEBImport
         End If
         If iAccId = 0 Then
             If Not mCallback Is Nothing Then
-                mCallback.MsgBox(1001, mSAFConnect.Parent.Translate("GRBankAccount") & mSAFConnect.Parent.Translate("Err_MustBeAssign"), 0)
+                mCallback.MsgBox(1001, mSAFConnect.Parent.Translate("GRBankAccount") & mSAFConnect.Parent.Translate("Err_MustBeAssign"), SAFMsgBoxStyle.vbOKOnly)
             End If
             GoTo Done
         Else
@@ -296,7 +296,7 @@ Public Class SEBImport
         If Not bImportViaDB Then CreateLogFile(FileName, ".errors.txt", True)
 
         LoadTHFileFormat()
-        If Not mCallback Is Nothing Then mCallback.Notify(124, 3)
+        If Not mCallback Is Nothing Then mCallback.Notify(124, enuSAFNotifies.SAFNotifyDisableCancel)
 
         ' Check if current company needs terminal payments
         L = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM GRCommentType WHERE Code='Makseterminal'", , , , SAFRecordSetType.saRecordsetReadOnly)
@@ -325,7 +325,7 @@ Public Class SEBImport
         If CInt(L("C")) > 0 Then mNoPrepaymentsInAccount = True
         L = Nothing
 
-        If Not mCallback Is Nothing Then mCallback.Notify(124, 3)
+        If Not mCallback Is Nothing Then mCallback.Notify(124, enuSAFNotifies.SAFNotifyDisableCancel)
 
         sDescription = ""
         sPartnerRegNo = ""
@@ -493,7 +493,7 @@ Public Class SEBImport
 
 NextRow:
         Next
-        If Not mCallback Is Nothing Then mCallback.Notify(124, 3)
+        If Not mCallback Is Nothing Then mCallback.Notify(124, enuSAFNotifies.SAFNotifyDisableCancel)
 
         ' Create terminal payments
         '--------------------------------------------------------------
@@ -503,7 +503,7 @@ NextRow:
         End If
 
         If mProcessTerminalPayments Then
-            If bTerminalRowError And Not mCallback Is Nothing Then mCallback.MsgBox(124, UIStrings.SStr(UIStrings.safStrings.str_ErrTerminalRowFormat), 48) 'vbExclamation + vbOKOnly
+            If bTerminalRowError And Not mCallback Is Nothing Then mCallback.MsgBox(124, UIStrings.SStr(UIStrings.safStrings.str_ErrTerminalRowFormat), SAFMsgBoxStyle.vbExclamation)
             L = mSAFConnect.Parent.InitObject("SELECT CD, VDocNo, TerminalNo, Sisu, DocDate, Valuuta, VDate, VAmount, TerminalAmount FROM " & _
                 mPaymentTable & " WHERE IDGRCompany IS NULL AND RowMark='K'", , , , SAFRecordSetType.saRecordsetReadOnly)
             While Not L.EOF
@@ -519,12 +519,12 @@ NextRow:
                 End While
                 L = Nothing
             Else
-                ' Terminal rows without a company are listed by terminal number. A dialog answer
-                ' of 1 stops the import with FileErrors cleared, so no error file is written. Any
-                ' other answer logs those rows and continues.
+                ' Terminal rows without a company are listed by terminal number. An OK answer
+                ' stops the import with FileErrors cleared, so no error file is written. Any other
+                ' answer logs those rows and continues.
                 If sErrText <> "" Then
                     FileErrors = UIStrings.SStr(UIStrings.safStrings.str_ErrTerminalMissing) & vbCrLf & vbCrLf & sErrText
-                    If Not mCallback Is Nothing AndAlso mCallback.MsgBox(1, FileErrors, 49) = 1 Then
+                    If Not mCallback Is Nothing AndAlso mCallback.MsgBox(1, FileErrors, SAFMsgBoxStyle.vbOKCancel Or SAFMsgBoxStyle.vbExclamation) = SAFMsgBoxResult.vbOK Then
                         sErrText = ""
                         FileErrors = ""
                         L = Nothing
@@ -543,7 +543,7 @@ NextRow:
             End If
         End If
 
-        If Not mCallback Is Nothing Then mCallback.Notify(124, 3)
+        If Not mCallback Is Nothing Then mCallback.Notify(124, enuSAFNotifies.SAFNotifyDisableCancel)
         If mProcessCashPayments Then
             sErrText = sErrText & If(sErrText = "", "", vbCrLf) & CreatePayments(False, True, sSourceDocNo, sExplanation)
         End If
@@ -554,7 +554,7 @@ NextRow:
             sErrText = sErrText & If(sErrText = "", "", vbCrLf) & CreatePayments(False, False, sSourceDocNo, sExplanation)
         End If
 
-        If Not mCallback Is Nothing Then mCallback.Notify(124, 3)
+        If Not mCallback Is Nothing Then mCallback.Notify(124, enuSAFNotifies.SAFNotifyDisableCancel)
 
         ' Process other payments
         '--------------------------------------------------------------
@@ -597,15 +597,15 @@ NextRow:
         End With
         L = Nothing
         If Not mCallback Is Nothing Then
-            mCallback.Notify(124, 3)
-            mCallback.Notify(124, 3)
+            mCallback.Notify(124, enuSAFNotifies.SAFNotifyDisableCancel)
+            mCallback.Notify(124, enuSAFNotifies.SAFNotifyDisableCancel)
         End If
 
         FileErrors = sErrText
         If Trim(sErrText) = "" Then
             If Not mCallback Is Nothing Then
-                mCallback.Notify(124, 1, " ")
-                mCallback.MsgBox(124, UIStrings.SStr(UIStrings.safStrings.str_ErrNoCorrectRows), 0)
+                mCallback.Notify(124, enuSAFNotifies.SAFNotifyEnableCancel, " ")
+                mCallback.MsgBox(124, UIStrings.SStr(UIStrings.safStrings.str_ErrNoCorrectRows), SAFMsgBoxStyle.vbOKOnly)
             End If
         Else
             ' A positive m_LogCount means lines reached the log file. Otherwise the summary and
@@ -623,8 +623,8 @@ NextRow:
                 f.Close()
             End If
             If Not mCallback Is Nothing AndAlso Not bImportViaDB AndAlso Not bNoUI Then
-                mCallback.Notify(124, 1, " ")
-                mCallback.Notify(124, 0)
+                mCallback.Notify(124, enuSAFNotifies.SAFNotifyEnableCancel, " ")
+                mCallback.Notify(124, enuSAFNotifies.SAFNotifynone)
                 fErr = New frmImpMessagesBase
                 fErr.Messages = FileErrors
                 fErr.ShowDialog()
@@ -688,8 +688,8 @@ Done:
             f.WriteLine("****** Errors " & Today & " " & TimeOfDay & " ******" & vbCrLf & FileErrors & vbCrLf & mErrDescr)
             f.Close()
             If Not mCallback Is Nothing Then
-                mCallback.Notify(124, 1, " ")
-                mCallback.MsgBox(124, FileErrors & vbCrLf & mErrDescr, 48)
+                mCallback.Notify(124, enuSAFNotifies.SAFNotifyEnableCancel, " ")
+                mCallback.MsgBox(124, FileErrors & vbCrLf & mErrDescr, SAFMsgBoxStyle.vbExclamation)
             End If
         End If
 

@@ -222,7 +222,7 @@ Public Class TelehansaImport
         l_cdbData = mSAFConnect.Parent.InitObject("SELECT ID, Name AS Code, ReferenceNo, IsDefault FROM GRBankAccount WHERE IDGRCompany=" &
             CLng(mSAFConnect.GetOption(0, "Owner", "GRCompany", 0, False)) & l_strIncludeArchive & " ORDER BY ABS(IsDefault) DESC", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
         If l_cdbData.EOF Then
-            If Not mCallback Is Nothing Then Call mCallback.MsgBox(1001, mSAFConnect.Parent.Translate("Err_BankMissing", SAFLanguageEnum.SAFLanguageID, 1), 0, "", "", 0)
+            If Not mCallback Is Nothing Then Call mCallback.MsgBox(1001, mSAFConnect.Parent.Translate("Err_BankMissing", SAFLanguageEnum.SAFLanguageID, 1), SAFMsgBoxStyle.vbOKOnly, "", "", 0)
             GoTo catch_err
         End If
         ReDim varIOData(l_cdbData.Count - 1)
@@ -245,7 +245,7 @@ Public Class TelehansaImport
             ' Cancelling the choice ends the import with no message. The chosen name maps back
             ' to the first account with that name. Without a callback the saved option is used
             ' as it is.
-            If mCallback.InputBox(1001, l_objBankParams, 1, "") Then
+            If mCallback.InputBox(1001, l_objBankParams, SAFMsgBoxStyle.vbOKCancel, "") Then
                 l_strDefault = SAFServFunctions.ParamsValue(l_objBankParams, "GRBankAccount")
                 For l_intCount = 0 To UBound(varIOData)
                     If varIOData(l_intCount) = l_strDefault Then
@@ -263,7 +263,7 @@ Public Class TelehansaImport
         If l_intDefaultID = 0 Then
             If Not mCallback Is Nothing Then Call mCallback.MsgBox(1001,
                 mSAFConnect.Parent.Translate("GRBankAccount", SAFLanguageEnum.SAFLanguageID, 1) &
-                mSAFConnect.Parent.Translate("Err_MustBeAssign", SAFLanguageEnum.SAFLanguageID, 1), 0, "", "", 0)
+                mSAFConnect.Parent.Translate("Err_MustBeAssign", SAFLanguageEnum.SAFLanguageID, 1), SAFMsgBoxStyle.vbOKOnly, "", "", 0)
             GoTo catch_err
         Else
             mOwnerBAccID = l_intDefaultID
@@ -575,7 +575,7 @@ label_0:
         ' before anything is booked; any other answer logs those rows and books the rest.
         If mProcessTerminalPayments Then
             If l_bolTerminalError And Not mCallback Is Nothing Then
-                Call mCallback.MsgBox(124, UIStrings.SStr(UIStrings.safStrings.str_ErrTerminalRowFormat), 48, "", "", 0)
+                Call mCallback.MsgBox(124, UIStrings.SStr(UIStrings.safStrings.str_ErrTerminalRowFormat), SAFMsgBoxStyle.vbExclamation, "", "", 0)
             End If
             l_cdbInsert = mSAFConnect.Parent.InitObject("SELECT CD, VDocNo, TerminalNo, Sisu, DocDate, Valuuta, VDate, VAmount, TerminalAmount FROM " & mPaymentTable & " WHERE IDGRCompany IS NULL AND RowMark='K'", "", "", "", SAFRecordSetType.saRecordsetReadOnly)
             While Not l_cdbInsert.EOF
@@ -593,7 +593,7 @@ label_0:
             Else
                 If Not strErrText = "" Then
                     strMessage = UIStrings.SStr(UIStrings.safStrings.str_ErrTerminalMissing) & vbNewLine & vbNewLine & strErrText
-                    If Not mCallback Is Nothing AndAlso mCallback.MsgBox(1, strMessage, 49, "", "", 0) = 1 Then
+                    If Not mCallback Is Nothing AndAlso mCallback.MsgBox(1, strMessage, SAFMsgBoxStyle.vbOKCancel Or SAFMsgBoxStyle.vbExclamation, "", "", 0) = SAFMsgBoxResult.vbOK Then
                         strErrText = ""
                         strMessage = ""
                         l_cdbInsert = Nothing
@@ -660,7 +660,7 @@ label_0:
         If Trim(strErrText) = "" Then
             If Not mCallback Is Nothing Then
                 Call mCallback.Notify(124, enuSAFNotifies.SAFNotifyEnableCancel, " ", Nothing)
-                Call mCallback.MsgBox(124, UIStrings.SStr(UIStrings.safStrings.str_ErrNoCorrectRows), 0, "", "", 0)
+                Call mCallback.MsgBox(124, UIStrings.SStr(UIStrings.safStrings.str_ErrNoCorrectRows), SAFMsgBoxStyle.vbOKOnly, "", "", 0)
             End If
         Else
             ' m_LogCount counts entries written to the log file. When there are any, the
@@ -729,7 +729,7 @@ catch_err:
             Call l_objFile.Close()
             If Not mCallback Is Nothing Then
                 Call mCallback.Notify(124, enuSAFNotifies.SAFNotifyEnableCancel, " ", Nothing)
-                Call mCallback.MsgBox(124, strMessage & vbNewLine & mErrDescr, 48, "", "", 0)
+                Call mCallback.MsgBox(124, strMessage & vbNewLine & mErrDescr, SAFMsgBoxStyle.vbExclamation, "", "", 0)
             End If
         End If
         Err.Clear()
