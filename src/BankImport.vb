@@ -141,13 +141,13 @@ Public Class BankImport
                 ' Text comparison swaps the prefix regardless of case; e.g. "c:\in\a.xml" with
                 ' FilePath "C:\In\" and OutPath "C:\Out\" gives "C:\Out\a.xml".
                 MoveFileName = Replace(f, mFilePath, mOutPath, , , CompareMethod.Text)
-                Dim VPID As Integer = 0, ErrMsg As String
-                ErrMsg = ""
-                If Not ImportOneFile(FileName, False, MoveFileName, VPID, ErrMsg) Then
+                Dim VPID As Integer = 0, sAction As String
+                sAction = ""
+                If Not ImportOneFile(FileName, False, MoveFileName, VPID, sAction) Then
                     ' ImportOneFile returns False both for unrecognised files (Action "Skip" or
                     ' "skip", equal here under Option Compare Text) and for branches that jump to
                     ' loppu. Only the latter end the folder run, and later files stay unread.
-                    If ErrMsg <> "Skip" Then Exit For
+                    If sAction <> "Skip" Then Exit For
                 End If
             End If
         Next

@@ -75,12 +75,10 @@ Public Class mTaskuImport : Implements Mellaria.SAF.SAFPluginNET.ISAFImportExpor
       ' and reports through MsgId.
       On Error GoTo label_exit
 
-      Dim sOutFn As String
-      Dim RetCode As Integer
-      Dim MoveFileName As String
+      Dim sAction As String
+      Dim VPIDout As Integer
       Dim FileNames() As String
       Dim OneFileName As String
-      Dim bRes As Boolean
 
       If Not mCallback Is Nothing Then
          mCallback.Notify(124, enuSAFNotifies.safNotifyProgressShow, "", 12)
@@ -127,8 +125,8 @@ Public Class mTaskuImport : Implements Mellaria.SAF.SAFPluginNET.ISAFImportExpor
          ' Single-file mode is used only when no FilePath is configured.
          If FileName = "" Then GoTo label_exit
 
-         ImportOneFile(FileName, True, FileName, RetCode, "")
-         ParamsValue(mProperties, "MsgId") = RetCode
+         ImportOneFile(FileName, True, FileName, VPIDout, "")
+         ParamsValue(mProperties, "MsgId") = VPIDout
          GoTo label_exit
       Else
 
@@ -163,14 +161,14 @@ Public Class mTaskuImport : Implements Mellaria.SAF.SAFPluginNET.ISAFImportExpor
          If Right(OneFileName, 3) = "sig" Then GoTo skipit
 
          FileName = OneFileName
-         sOutFn = ""
+         sAction = ""
 
          ' The output name swaps the input folder for OutPath in the full path,
          ' case-insensitively and at every occurrence, e.g. C:\in\a.xml with C:\in\ and C:\out\
          ' becomes C:\out\a.xml. A file that is not camt sets Action to Skip and stays where it
          ' is; any other failure ends the loop, and later files wait for the next run.
-         If Not ImportOneFile(FileName, False, Replace(OneFileName, mFilePath, mOutPath, 1, -1, CompareMethod.Text), , sOutFn) Then
-            If sOutFn <> "Skip" Then
+         If Not ImportOneFile(FileName, False, Replace(OneFileName, mFilePath, mOutPath, 1, -1, CompareMethod.Text), , sAction) Then
+            If sAction <> "Skip" Then
                Exit For
             End If
          End If
@@ -189,18 +187,13 @@ label_exit:
    ''' </summary>
    Private Function ImportOneFile(ByVal FileName As String, ByVal OneFile As Boolean, ByVal MoveFileName As String, Optional ByRef outVPID As Integer = 0, Optional ByRef Action As String = "") As Boolean
 
-      Dim bExit As Boolean
+      Dim bFileImportError As Boolean
       Dim bret As Boolean
-      Dim tPath As String
-      Dim tName As String
       Dim InFile As StreamReader
       Dim VPID As String = ""
       Dim oXML As XmlDocument
       Dim tRoot As XmlElement
       Dim o As ISAFObject
-
-      tPath = Left(FileName, InStrRev(FileName, "\", , CompareMethod.Text))
-      tName = Right(FileName, Len(FileName) - Len(tPath))
 
       InFile = New StreamReader(FileName, System.Text.Encoding.Default, True)
       tBuffer = InFile.ReadToEnd
@@ -253,7 +246,7 @@ label_exit:
       ' moved. In folder mode it stays in the input folder and is read again next run, where
       ' the duplicate check in InsertTransaction skips rows already stored.
       If bret AndAlso Not bDisableImportTransactions Then
-         bExit = False
+         bFileImportError = False
 
          o = mSAFConnect.Parent.NewObject("SAFBTransaction")
          Dim p As ISAFParams = mSAFConnect.Parent.newISAFParams
@@ -274,7 +267,7 @@ label_exit:
          mSAFConnect.ExecuteSQL("delete from vptelebank where id=" & VPID, SQLExecuteEnum.seExecuteNoRecords)
          o = Nothing
       Else
-         bExit = True
+         bFileImportError = True
 
          If OneFile Then
             GoTo label_exit
@@ -285,7 +278,7 @@ label_exit:
 
       If OneFile Then GoTo label_exit
 
-      If Not bExit Then
+      If Not bFileImportError Then
          ' An existing file of the same name in OutPath is replaced.
          If File.Exists(MoveFileName) Then File.Delete(MoveFileName)
          File.Move(FileName, MoveFileName)
@@ -356,7 +349,6 @@ label_exit:
 
    Private Function ImportSEPAPayments(ByRef FileName As String, ByRef VPID_out As String) As Boolean
 
-      Dim sOwnAcc As String
       Dim xOwnerAccount As String
       Dim xDocument As XmlNode
       Dim Entries As XmlNodeList
@@ -364,16 +356,13 @@ label_exit:
       Dim xBookingDate As Date
       Dim xCD As String
       Dim xReversal As Boolean
-      Dim xCompany As String
-      Dim xDocRow As XmlElement
+      Dim xOwnerCurrency As String
       Dim xml As XmlDocument
       Dim xRoot As XmlElement
       Dim xEntryReference As String
-      Dim xDomainCode As String
       Dim xDomainFamilyCode As String
       Dim xDomainSubFamilyCode As String
       Dim xAccServicerReference As String
-      Dim xProprietaryCode As String
       Dim xIssuer As String
       Dim xInstructionId As String
       Dim xProprietaryReference As String
@@ -399,16 +388,13 @@ label_exit:
       Dim xAmt As Decimal
       Dim xAcy As String
       Dim xValueDate As DateTime
-      Dim TS As Integer
+      Dim VPTelebankID As Integer
       Dim Entity As String
       Dim DomainCode As String
       Dim DomainFamilyCode As String
       Dim DomainSubFamilyCode As String
       Dim PropCode As String
       Dim CurrencyNode As XmlNode
-      Dim ChargeBearer As String
-      Dim TransactionOK As Boolean
-      Dim xAddressLine As String
       Dim xStmtEntry As XmlNode
       Dim xStmtId As String = ""
 
@@ -421,14 +407,14 @@ label_exit:
       ' A caller-supplied VPTelebankID puts the rows into an existing batch. Otherwise one new
       ' VPTelebank row is created for this file under the current user.
       If mProperties.Exists("VPTelebankID") Then
-         TS = ParamsValue(mProperties, "VPTelebankID")
+         VPTelebankID = ParamsValue(mProperties, "VPTelebankID")
       Else
          Dim rsSetup As ISAFObject = mSAFConnect.Parent.InitObject("VPTelebank", "", "1=0", "", SAFRecordSetType.ADODB)
          With rsSetup
             .AddNew()
             .Field("IDSAFUser") = mSAFConnect.UserID
             .Update()
-            TS = .Field("ID")
+            VPTelebankID = .Field("ID")
          End With
          rsSetup = Nothing
       End If
@@ -466,7 +452,7 @@ label_exit:
                ' skipped and the next one runs, for the rest of this function.
                On Error Resume Next
                xOwnerAccount = ""
-               xCompany = ""
+               xOwnerCurrency = ""
 
                xStmtEntry = xDocument
                xStmtId = GetNodeValue(xStmtEntry, "x:Id", xNSMan).InnerText
@@ -474,12 +460,11 @@ label_exit:
                If xOwnerAccount = "" Then
                   xOwnerAccount = GetNodeValue(xStmtEntry, "x:Acct/x:Id/x:Othr/x:Id", xNSMan).InnerText
                End If
-               xCompany = GetNodeValue(xStmtEntry, "x:Acct/x:Ccy", xNSMan).InnerText
+               xOwnerCurrency = GetNodeValue(xStmtEntry, "x:Acct/x:Ccy", xNSMan).InnerText
                ' CDbl parses with the current culture, so the XML dot is first replaced with
                ' Vb6Format(0, "."). xAmount is the statement's total of credit entries.
                xAmount = Vb6Format(CDbl(Replace(Trim(GetNodeValue(xStmtEntry, "x:TxsSummry/x:TtlCdtNtries/x:Sum", xNSMan).InnerText), ".", Vb6Format(0, "."))), "0.00")
-               ' xCompany holds the account currency from Acct/Ccy.
-               xTransactionCurrency = xCompany
+               xTransactionCurrency = xOwnerCurrency
 
                Entries = xStmtEntry.SelectNodes("x:Ntry", xNSMan)
                If Not Entries Is Nothing Then
@@ -615,9 +600,9 @@ label_exit:
                                  ' PartnerIdentity and xValueDate to InvoiceDate. A
                                  ' False result abandons the rest of the file, and rows already
                                  ' inserted stay.
-                                 If Not InsertTransaction(xMsgID, xStmtId, FileName, xOwnerAccount, xCompany, xEntryReference, xAcy, xAmt, xCD, xReversal, xStatus, xBookingDate, xAccServicerReference, DomainCode, DomainFamilyCode, DomainSubFamilyCode, PropCode, Entity, xInstructionId, xProprietaryReference, xProprietaryRefType _
+                                 If Not InsertTransaction(xMsgID, xStmtId, FileName, xOwnerAccount, xOwnerCurrency, xEntryReference, xAcy, xAmt, xCD, xReversal, xStatus, xBookingDate, xAccServicerReference, DomainCode, DomainFamilyCode, DomainSubFamilyCode, PropCode, Entity, xInstructionId, xProprietaryReference, xProprietaryRefType _
                                      , xInstructedAmount, xInstructedAcy, xAmt, xInstructedAcy, xPartnerAccount, xPartnerName, xPartnerAddress, xPartnerBIC, xIssuer _
-                                     , xExplanation, xReference, TS, xValueDate) Then GoTo label_exit
+                                     , xExplanation, xReference, VPTelebankID, xValueDate) Then GoTo label_exit
                               Next
                            End If
                         Next
@@ -637,13 +622,13 @@ label_exit:
                 " set idgrcurrency=q.idgrcurrency, idgrbankaccount=q.idgrbankaccount" & vbNewLine & _
                 " from vptelebankrow v" & vbNewLine & _
                 " left join Q_SAFBTransaction q on q.id=v.idsafbtransaction" & vbNewLine & _
-                " where v.idvptelebank=" & TS
+                " where v.idvptelebank=" & VPTelebankID
          mSAFConnect.ExecuteSQL(sSql, SQLExecuteEnum.seExecuteNoRecords)
       End If
 
       Err.Clear()
       ImportSEPAPayments = True
-      VPID_out = TS
+      VPID_out = VPTelebankID
 
 label_exit:
       If Err.Number <> 0 Then
