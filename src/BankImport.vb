@@ -664,9 +664,9 @@ Cleanup:
         Dim bankTxCdDomnCd As String, ownerAcct As String, ccy As String, ntryRef As String
         Dim bankTxCdDomnFmlyCd As String, instdCcy As String, instdAmt As Decimal
         Dim bankTxCdDomnFmlySubFmlyCd As String, txId As String
-        Dim cdtrID As String, cdtrNm As String, txAmt As Decimal, txCcy As String
-        Dim cdtrBIC As String, cdtrAdr As String, rmtInfUstrd As String
-        Dim rltPtiesDbtrAcctID As String, rmtInfStrdCditRefInfRef As String
+        Dim partyID As String, partyNm As String, txAmt As Decimal, txCcy As String
+        Dim partyBIC As String, partyAdr As String, rmtInfUstrd As String
+        Dim partyAcctID As String, rmtInfStrdCditRefInfRef As String
         Dim bankTxCdPrtryCd As String
         Dim bankTxCdPrtryIssr As String, entryDtlsTxDtlsRefsPrtryTp As String
         Dim entryDtlsTxDtlsRefsPrtryRef As String, sts As String
@@ -793,11 +793,11 @@ Cleanup:
                                         instdCcy = ""
                                         txAmt = 0
                                         txCcy = ""
-                                        rltPtiesDbtrAcctID = ""
-                                        cdtrNm = ""
-                                        cdtrAdr = ""
-                                        cdtrBIC = ""
-                                        cdtrID = ""
+                                        partyAcctID = ""
+                                        partyNm = ""
+                                        partyAdr = ""
+                                        partyBIC = ""
+                                        partyID = ""
                                         rmtInfUstrd = ""
                                         rmtInfStrdCditRefInfRef = ""
                                         partyAddress = Nothing
@@ -836,51 +836,51 @@ Cleanup:
                                             txAmt = tempAmount
                                             txCcy = tempCurr
                                         End If
-                                        ' The cdtr* variables hold the counterparty: the debtor
+                                        ' The party* variables hold the counterparty: the debtor
                                         ' for a CRDT entry, the creditor otherwise.
                                         If cd = "CRDT" Then
-                                            cdtrNm = GetNodeValue(XMLNodeTxDtls, "x:RltdPties/x:Dbtr/x:Nm", nsmgr).InnerText
+                                            partyNm = GetNodeValue(XMLNodeTxDtls, "x:RltdPties/x:Dbtr/x:Nm", nsmgr).InnerText
                                             partyAddress = XMLNodeTxDtls.SelectNodes("x:RltdPties/x:Dbtr/x:PstlAdr/x:AdrLine", nsmgr)
                                             If Not partyAddress Is Nothing Then
                                                 For Each adrLine In partyAddress
                                                     ' Each line is joined with a leading space; the
                                                     ' insert keeps the first 127 characters.
-                                                    cdtrAdr = cdtrAdr & " " & adrLine.InnerText
+                                                    partyAdr = partyAdr & " " & adrLine.InnerText
                                                 Next
                                             End If
-                                            cdtrID = GetNodeValue(XMLNodeTxDtls, "x:RltdPties/x:Dbtr/x:Id/x:OrgId/x:Othr/x:Id", nsmgr).InnerText
-                                            If cdtrID = "" Then
-                                                cdtrID = GetNodeValue(XMLNodeTxDtls, "x:RltdPties/x:Dbtr/x:Id/x:PrvtId/x:Othr/x:Id", nsmgr).InnerText
+                                            partyID = GetNodeValue(XMLNodeTxDtls, "x:RltdPties/x:Dbtr/x:Id/x:OrgId/x:Othr/x:Id", nsmgr).InnerText
+                                            If partyID = "" Then
+                                                partyID = GetNodeValue(XMLNodeTxDtls, "x:RltdPties/x:Dbtr/x:Id/x:PrvtId/x:Othr/x:Id", nsmgr).InnerText
                                             End If
-                                            rltPtiesDbtrAcctID = GetNodeValue(XMLNodeTxDtls, "x:RltdPties/x:DbtrAcct/x:Id/x:IBAN", nsmgr).InnerText
-                                            If rltPtiesDbtrAcctID = "" Then
-                                                rltPtiesDbtrAcctID = GetNodeValue(XMLNodeTxDtls, "x:RltdPties/x:DbtrAcct/x:Id/x:Othr/x:Id", nsmgr).InnerText
+                                            partyAcctID = GetNodeValue(XMLNodeTxDtls, "x:RltdPties/x:DbtrAcct/x:Id/x:IBAN", nsmgr).InnerText
+                                            If partyAcctID = "" Then
+                                                partyAcctID = GetNodeValue(XMLNodeTxDtls, "x:RltdPties/x:DbtrAcct/x:Id/x:Othr/x:Id", nsmgr).InnerText
                                             End If
-                                            cdtrBIC = GetNodeValue(XMLNodeTxDtls, "x:RltdAgts/x:DbtrAgt/x:FinInstnId/x:BIC", nsmgr).InnerText
+                                            partyBIC = GetNodeValue(XMLNodeTxDtls, "x:RltdAgts/x:DbtrAgt/x:FinInstnId/x:BIC", nsmgr).InnerText
                                         Else
-                                            cdtrNm = GetNodeValue(XMLNodeTxDtls, "x:RltdPties/x:Cdtr/x:Nm", nsmgr).InnerText
+                                            partyNm = GetNodeValue(XMLNodeTxDtls, "x:RltdPties/x:Cdtr/x:Nm", nsmgr).InnerText
                                             partyAddress = XMLNodeTxDtls.SelectNodes("x:RltdPties/x:Cdtr/x:PstlAdr/x:AdrLine", nsmgr)
                                             If Not partyAddress Is Nothing Then
                                                 For Each adrLine In partyAddress
-                                                    cdtrAdr = cdtrAdr & " " & adrLine.InnerText
+                                                    partyAdr = partyAdr & " " & adrLine.InnerText
                                                 Next
                                             End If
 
-                                            cdtrID = GetNodeValue(XMLNodeTxDtls, "x:RltdPties/x:Cdtr/x:Id/x:OrgId/x:Othr/x:Id", nsmgr).InnerText
-                                            If cdtrID = "" Then
-                                                cdtrID = GetNodeValue(XMLNodeTxDtls, "x:RltdPties/x:Cdtr/x:Id/x:PrvtId/x:Othr/x:Id", nsmgr).InnerText
+                                            partyID = GetNodeValue(XMLNodeTxDtls, "x:RltdPties/x:Cdtr/x:Id/x:OrgId/x:Othr/x:Id", nsmgr).InnerText
+                                            If partyID = "" Then
+                                                partyID = GetNodeValue(XMLNodeTxDtls, "x:RltdPties/x:Cdtr/x:Id/x:PrvtId/x:Othr/x:Id", nsmgr).InnerText
                                             End If
-                                            rltPtiesDbtrAcctID = GetNodeValue(XMLNodeTxDtls, "x:RltdPties/x:CdtrAcct/x:Id/x:IBAN", nsmgr).InnerText
-                                            If rltPtiesDbtrAcctID = "" Then
-                                                rltPtiesDbtrAcctID = GetNodeValue(XMLNodeTxDtls, "x:RltdPties/x:CdtrAcct/x:Id/x:Othr/x:Id", nsmgr).InnerText
+                                            partyAcctID = GetNodeValue(XMLNodeTxDtls, "x:RltdPties/x:CdtrAcct/x:Id/x:IBAN", nsmgr).InnerText
+                                            If partyAcctID = "" Then
+                                                partyAcctID = GetNodeValue(XMLNodeTxDtls, "x:RltdPties/x:CdtrAcct/x:Id/x:Othr/x:Id", nsmgr).InnerText
                                             End If
-                                            cdtrBIC = GetNodeValue(XMLNodeTxDtls, "x:RltdAgts/x:CdtrAgt/x:FinInstnId/x:BIC", nsmgr).InnerText
+                                            partyBIC = GetNodeValue(XMLNodeTxDtls, "x:RltdAgts/x:CdtrAgt/x:FinInstnId/x:BIC", nsmgr).InnerText
                                         End If
                                         rmtInfUstrd = GetNodeValue(XMLNodeTxDtls, "x:RmtInf/x:Ustrd", nsmgr).InnerText
                                         rmtInfStrdCditRefInfRef = GetNodeValue(XMLNodeTxDtls, "x:RmtInf/x:Strd/x:CdtrRefInf/x:Ref", nsmgr).InnerText
 
                                         ' A failed insert ends the whole file with False.
-                                        If Not InsertTransaction(msgId, stmtID, FileName, ownerAcct, ccy, ntryRef, tempCurr, tempAmount, cd, bIsReversal, sts, bdt, acctSvcrRef, bankTxCdDomnCd, bankTxCdDomnFmlyCd, bankTxCdDomnFmlySubFmlyCd, bankTxCdPrtryCd, bankTxCdPrtryIssr, txId, entryDtlsTxDtlsRefsPrtryRef, entryDtlsTxDtlsRefsPrtryTp, instdAmt, instdCcy, txAmt, txCcy, rltPtiesDbtrAcctID, cdtrNm, cdtrAdr, cdtrBIC, cdtrID, rmtInfUstrd, rmtInfStrdCditRefInfRef, paramVPtelebankID) Then
+                                        If Not InsertTransaction(msgId, stmtID, FileName, ownerAcct, ccy, ntryRef, tempCurr, tempAmount, cd, bIsReversal, sts, bdt, acctSvcrRef, bankTxCdDomnCd, bankTxCdDomnFmlyCd, bankTxCdDomnFmlySubFmlyCd, bankTxCdPrtryCd, bankTxCdPrtryIssr, txId, entryDtlsTxDtlsRefsPrtryRef, entryDtlsTxDtlsRefsPrtryTp, instdAmt, instdCcy, txAmt, txCcy, partyAcctID, partyNm, partyAdr, partyBIC, partyID, rmtInfUstrd, rmtInfStrdCditRefInfRef, paramVPtelebankID) Then
                                             GoTo Cleanup
                                         End If
 

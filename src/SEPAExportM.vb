@@ -87,7 +87,7 @@ Public Class SEPAExportM
         Dim domNode As System.Xml.XmlNode
         Dim objBookSet As SAFTypeLibNET.ISAFObject
         Dim domData As System.Xml.XmlElement
-        Dim domCt As System.Xml.XmlElement
+        Dim domCstmrCdtTrfInitn As System.Xml.XmlElement
         Dim streamOB As StreamWriter
         Dim tBAcc() As String
         Dim strBankAC As String
@@ -99,7 +99,7 @@ Public Class SEPAExportM
         Dim domDbtr As System.Xml.XmlElement
         Dim domDbtrAgt As System.Xml.XmlElement
         Dim domPmtTpInf As System.Xml.XmlElement
-        Dim domLevel As System.Xml.XmlElement
+        Dim domSvcLvl As System.Xml.XmlElement
         Dim domLclInstrm As System.Xml.XmlElement
         Dim domCtgyPurp As System.Xml.XmlElement
         Dim domPmtInf As System.Xml.XmlElement
@@ -148,7 +148,7 @@ Public Class SEPAExportM
         strPartnerBankAddress = ""
         domDbtr = Nothing
         domGrpHdr = Nothing
-        domCt = Nothing
+        domCstmrCdtTrfInitn = Nothing
         domInitgPty = Nothing
         domSchmeNm = Nothing
         domOthr = Nothing
@@ -157,7 +157,7 @@ Public Class SEPAExportM
         domDbtrAcct = Nothing
         domDbtrAgt = Nothing
         domPmtTpInf = Nothing
-        domLevel = Nothing
+        domSvcLvl = Nothing
         domLclInstrm = Nothing
         domCtgyPurp = Nothing
         domCdtTrfTxInf = Nothing
@@ -180,7 +180,7 @@ Public Class SEPAExportM
 
         Dim strIDs As String
         Dim strFilter As String
-        Dim i2 As Integer
+        Dim intTxNo As Integer
         Dim p() As String
         Dim strSourceDocNo As String
         Dim InstrID As Integer
@@ -231,8 +231,8 @@ Public Class SEPAExportM
         ' pay.txt.xml.
         If Trim(FileName) <> "" Then
             If InStr(FileName, "\") > 0 Then
-                Dim p3() As String = Split(FileName, "\")
-                If InStr(1, p3(UBound(p3)), ".") = 0 Then FileName = FileName & ".xml"
+                Dim aFileName() As String = Split(FileName, "\")
+                If InStr(1, aFileName(UBound(aFileName)), ".") = 0 Then FileName = FileName & ".xml"
             End If
         End If
         ' This runs for every name, including one without a folder part.
@@ -547,13 +547,13 @@ Public Class SEPAExportM
         AddDOMAttribute(domData, "xmlns", "urn:iso:std:iso:20022:tech:xsd:pain.001.001.03")
         AddDOMAttribute(domData, "xmlns:xsi", "http://www.w3.org/2001/XMLSchema-instance")
 
-        StartDomElement(domCt, domData, "CstmrCdtTrfInitn")
+        StartDomElement(domCstmrCdtTrfInitn, domData, "CstmrCdtTrfInitn")
 
         ' GrpHdr is created before PmtInf so it comes first in the file. Its children are added
         ' only after the loop, once the count and total are known.
-        StartDomElement(domGrpHdr, domCt, "GrpHdr")
+        StartDomElement(domGrpHdr, domCstmrCdtTrfInitn, "GrpHdr")
 
-        StartDomElement(domPmtInf, domCt, "PmtInf")
+        StartDomElement(domPmtInf, domCstmrCdtTrfInitn, "PmtInf")
 
         AddDOMElement(domPmtInf, "PmtInfId", strSourceDocNo)
 
@@ -561,15 +561,15 @@ Public Class SEPAExportM
         ' All transactions are requested as one batch booking, as salary payments with SEPA
         ' service level and SLEV charges.
         AddDOMElement(domPmtInf, "BtchBookg", "true")
-        ' NbOfTxs and CtrlSum are empty placeholders here. They are filled after the loop from i2
-        ' and dTot.
+        ' NbOfTxs and CtrlSum are empty placeholders here. They are filled after the loop from
+        ' intTxNo and dTot.
         StartDomElement(domNbOfTxs, domPmtInf, "NbOfTxs")
         StartDomElement(domCtrlSum, domPmtInf, "CtrlSum")
 
         StartDomElement(domPmtTpInf, domPmtInf, "PmtTpInf")
-        StartDomElement(domLevel, domPmtTpInf, "SvcLvl")
-        AddDOMElement(domLevel, "Cd", "SEPA")
-        EndDOMElement(domLevel)
+        StartDomElement(domSvcLvl, domPmtTpInf, "SvcLvl")
+        AddDOMElement(domSvcLvl, "Cd", "SEPA")
+        EndDOMElement(domSvcLvl)
         StartDomElement(domLclInstrm, domPmtTpInf, "LclInstrm")
         AddDOMElement(domLclInstrm, "Prtry", "NORM")
         EndDOMElement(domLclInstrm)
@@ -620,10 +620,10 @@ Public Class SEPAExportM
         ' saved even if the export is cancelled later.
         mSAFConnect.SetUserOption(mSAFConnect.UserID, "MassPayments", "Explanation", strRemark, True)
         With objBookSet
-            ' i2 starts at 1 and increases only when a transaction is written. Rows skipped
-            ' through Next_NoSave do not count, so i2 - 1 is the number of transactions in the
+            ' intTxNo starts at 1 and increases only when a transaction is written. Rows skipped
+            ' through Next_NoSave do not count, so intTxNo - 1 is the number of transactions in the
             ' file.
-            i2 = 1
+            intTxNo = 1
             Do While Not .EOF
                 If blnIsPayroll = True Then
                     ' Rebuilt for each grouped row. It selects the report rows that were merged
@@ -845,7 +845,7 @@ Public Class SEPAExportM
                 AddDOMElement(domRmtInf, "Ustrd", FieldToFile(strRemark, 140, ""), , , blnForeignFormat)
                 EndDOMElement(domRmtInf)
                 EndDOMElement(domCdtTrfTxInf)
-                i2 += 1
+                intTxNo += 1
                 ' Collects the document row IDs for this group so they can be marked as sent after
                 ' the file is saved.
                 If blnIsPayroll Then
@@ -860,7 +860,7 @@ Public Class SEPAExportM
 Next_NoSave:
                 ' Notify returns False when the user cancels. The export then stops without saving
                 ' the file.
-                If Not mCallback.Notify(123, SAFTypeLibNET.enuSAFNotifies.notProgress, SStr(UIStrings.safStrings.str_Exporting) & " (" & i2 & "/" & objBookSet.Count & ")") Then
+                If Not mCallback.Notify(123, SAFTypeLibNET.enuSAFNotifies.notProgress, SStr(UIStrings.safStrings.str_Exporting) & " (" & intTxNo & "/" & objBookSet.Count & ")") Then
                     strErrAll = ""
                     GoTo Export_Exit
                 End If
@@ -873,7 +873,7 @@ Next_NoSave:
         EndDOMElement(domCtrlSum)
 
         'Counts
-        domNbOfTxs.InnerText = CStr(i2 - 1)
+        domNbOfTxs.InnerText = CStr(intTxNo - 1)
         EndDOMElement(domNbOfTxs)
         EndDOMElement(domPmtInf)
 
@@ -885,7 +885,7 @@ Next_NoSave:
 
         AddDOMElement(domGrpHdr, "MsgId", CStr(lngMsgId))
         AddDOMElement(domGrpHdr, "CreDtTm", VB6Helper.VB6Helper.Vb6Format(Now, "YYYY-MM-DDTHH:NN:SS"))
-        AddDOMElement(domGrpHdr, "NbOfTxs", i2 - 1)
+        AddDOMElement(domGrpHdr, "NbOfTxs", intTxNo - 1)
         AddDOMElement(domGrpHdr, "CtrlSum", Replace(VB6Helper.VB6Helper.Vb6Format(dTot, "0.00"), ",", "."))
 
         StartDomElement(domInitgPty, domGrpHdr, "InitgPty")
@@ -914,12 +914,12 @@ Next_NoSave:
 
         EndDOMElement(domGrpHdr)
 
-        EndDOMElement(domCt)
+        EndDOMElement(domCstmrCdtTrfInitn)
 
         mSAFConnect.SetUserOption(0, "SEPA", "ExportMsgId", lngMsgId, False)
 
         ' The file is written only when at least one transaction passed validation.
-        If i2 - 1 > 0 Then
+        If intTxNo - 1 > 0 Then
             domOB.Save(FileName)
             ' A file that can't be saved is reported through Err_Handler; no row is marked sent.
             If Err.Number <> 0 Then GoTo Err_Handler
@@ -963,8 +963,8 @@ Next_NoSave:
         ' The plain success or no-data message appears only when there are no warnings. Otherwise
         ' the messages dialog below reports the result.
         If dicErr.Count = 0 Then
-            If i2 - 1 > 0 Then
-                mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_ExportOK) & vbCrLf & SStr(UIStrings.safStrings.str_Exported, CStr(i2 - 1)), SAFMsgBoxStyle.vbInformation)
+            If intTxNo - 1 > 0 Then
+                mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_ExportOK) & vbCrLf & SStr(UIStrings.safStrings.str_Exported, CStr(intTxNo - 1)), SAFMsgBoxStyle.vbInformation)
             Else
                 mCallback.MsgBox(msgDisplay:=1, prompt:=SStr(UIStrings.safStrings.msg_DontExist) & vbNewLine, msgButton:=SAFMsgBoxStyle.vbExclamation)
             End If
@@ -985,9 +985,9 @@ Export_Exit:
         If Trim(strErrAll) <> "" Then
             ' The .err file sits next to the export file and is appended to, never overwritten.
             streamOB = New StreamWriter(FileName & ".err", True)
-            streamOB.WriteLine("****** Errors " & Today() & " " & TimeOfDay() & " ******" & vbNewLine & SStr(UIStrings.safStrings.str_Exported, CStr(i2 - 1)) & vbNewLine & strErrAll)
+            streamOB.WriteLine("****** Errors " & Today() & " " & TimeOfDay() & " ******" & vbNewLine & SStr(UIStrings.safStrings.str_Exported, CStr(intTxNo - 1)) & vbNewLine & strErrAll)
             streamOB.Close()
-            strErrAll = SStr(UIStrings.safStrings.str_Exported, CStr(i2 - 1)) & vbNewLine & _
+            strErrAll = SStr(UIStrings.safStrings.str_Exported, CStr(intTxNo - 1)) & vbNewLine & _
                 SStr(UIStrings.safStrings.str_ErrorsWritten, FileName & ".err") & vbNewLine & vbNewLine & _
                 strErrAll
             If Not mCallback Is Nothing Then
