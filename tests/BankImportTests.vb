@@ -28,15 +28,16 @@ Public Class BankImportTests
         Using host As New TestHost
             Directory.CreateDirectory(host.Folder & "/done")
             Dim file = host.Sample(Sample)
+            Dim outPath = "General/OutPath=" & host.Win & "done\"
             host.Run("UPDATE SAFUserOption SET OptValue='0' WHERE Name='GRDocType'")
-            host.Import("BankImport", file, "General/OutPath=" & host.Win & "done\")
+            host.Import("BankImport", file, outPath)
             Assert.Equal(0L, host.Scalar("SELECT COUNT(*) FROM VDVoucherRow"))
             host.Run("UPDATE SAFUserOption SET OptValue='1' WHERE Name='GRDocType'")
-            host.Import("BankImport", file, "General/OutPath=" & host.Win & "done\")
+            host.Import("BankImport", file, outPath)
             Assert.Equal(1L, host.Scalar("SELECT COUNT(*) FROM VDVoucherRow WHERE IDSourceDoc=" & Invoice))
             Dim imp = Directory.GetFiles(host.Folder & "/done", "*.imp").Single()
             Assert.StartsWith("#7", IO.File.ReadAllText(imp))
-            host.Import("BankImport", file, "General/OutPath=" & host.Win & "done\")
+            host.Import("BankImport", file, outPath)
             Assert.Equal(1L, host.Scalar("SELECT COUNT(*) FROM VDVoucherRow WHERE IDSourceDoc=" & Invoice))
             Assert.Single(Directory.GetFiles(host.Folder & "/done", "*.imp"))
         End Using
@@ -81,14 +82,12 @@ Public Class BankImportTests
     <Fact>
     Public Sub FolderModeImportsKnownFilesAndMovesThem()
         Using host As New TestHost
-            For Each d In {"in", "done", "err"}
-                Directory.CreateDirectory(host.Folder & "/" & d)
-            Next
+            Dim folders = host.FolderMode()
             For Each f In {"camt053.xml", "telehansa.txt", "mtasku-camt054.xml"}
                 IO.File.Copy(host.Sample(f).Replace("\", "/"), host.Folder & "/in/" & f)
             Next
             IO.File.WriteAllText(host.Folder & "/in/camt053.xml.sig", "")
-            host.Import("BankImport", "", "General/FilePath=" & host.Win & "in", "General/OutPath=" & host.Win & "done", "General/ErrorsPath=" & host.Win & "err")
+            host.Import("BankImport", "", folders)
             Assert.Equal({"camt053.xml.sig", "telehansa.txt"}, Directory.GetFiles(host.Folder & "/in").Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
             Assert.Equal({"camt053.xml", "mtasku-camt054.xml"}, Directory.GetFiles(host.Folder & "/done").Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
             Assert.Equal(4L, host.Scalar("SELECT COUNT(*) FROM SAFBTransaction"))
@@ -101,14 +100,12 @@ Public Class BankImportTests
     <InlineData("mTaskuImport")>
     Public Sub CamtFileThatFailsDoesNotStopTheFolder(Plugin As String)
         Using host As New TestHost
-            For Each d In {"in", "done", "err"}
-                Directory.CreateDirectory(host.Folder & "/" & d)
-            Next
+            Dim folders = host.FolderMode()
             Dim camt = host.Sample("camt053.xml").Replace("\", "/")
             For Each f In {"a.xml", "b.xml"}
                 IO.File.Copy(camt, host.Folder & "/in/" & f)
             Next
-            host.Import(Plugin, "", "General/FilePath=" & host.Win & "in", "General/OutPath=" & host.Win & "done", "General/ErrorsPath=" & host.Win & "err", "TableName=NoSuchTable")
+            host.Import(Plugin, "", folders.Concat({"TableName=NoSuchTable"}).ToArray())
             Assert.Equal(2, host.Callback.Messages.Where(Function(m) m.Contains("no such table")).Count())
             Assert.Equal(2, Directory.GetFiles(host.Folder & "/in").Length)
         End Using

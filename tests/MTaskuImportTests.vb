@@ -31,11 +31,8 @@ Public Class MTaskuImportTests
     <Fact>
     Public Sub FolderModeMovesImportedFilesUnlessTransactionsAreDisabled()
         Using host As New TestHost
-            For Each d In {"in", "done", "err"}
-                Directory.CreateDirectory(host.Folder & "/" & d)
-            Next
+            Dim folders = host.FolderMode()
             IO.File.Copy(host.Sample("mtasku-camt054.xml").Replace("\", "/"), host.Folder & "/in/a.xml")
-            Dim folders = {"General/FilePath=" & host.Win & "in", "General/OutPath=" & host.Win & "done", "General/ErrorsPath=" & host.Win & "err"}
             host.Import("mTaskuImport", "", folders.Concat({"DisableImportTransactions=1"}).ToArray())
             Assert.True(IO.File.Exists(host.Folder & "/in/a.xml"))
             host.Import("mTaskuImport", "", folders)
@@ -48,9 +45,7 @@ Public Class MTaskuImportTests
     <Fact>
     Public Sub FolderGoesOnPastAFileThatIsNotCamt()
         Using host As New TestHost
-            For Each d In {"in", "done", "err"}
-                Directory.CreateDirectory(host.Folder & "/" & d)
-            Next
+            Dim folders = host.FolderMode()
             Dim camt = host.Sample("mtasku-camt054.xml").Replace("\", "/")
             IO.File.WriteAllText(host.Folder & "/in/notes.txt", "not a statement")
             Dim n = 0
@@ -58,7 +53,7 @@ Public Class MTaskuImportTests
                 n += 1
                 IO.File.Copy(camt, host.Folder & "/in/c" & n & ".xml")
             Loop Until Path.GetFileName(Directory.GetFiles(host.Folder & "/in").Last()) <> "notes.txt"
-            host.Import("mTaskuImport", "", "General/FilePath=" & host.Win & "in", "General/OutPath=" & host.Win & "done", "General/ErrorsPath=" & host.Win & "err")
+            host.Import("mTaskuImport", "", folders)
             Assert.Equal({"notes.txt"}, Directory.GetFiles(host.Folder & "/in").Select(Function(f) Path.GetFileName(f)))
             Assert.Equal(n, Directory.GetFiles(host.Folder & "/done").Length)
         End Using

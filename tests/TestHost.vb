@@ -73,6 +73,14 @@ Public Class TestHost
         End Get
     End Property
 
+    ''' <summary>Makes the folders in/, done/ and err/ and gives the Properties of a folder-mode import from in/.</summary>
+    Public Function FolderMode() As String()
+        For Each d In {"in", "done", "err"}
+            Directory.CreateDirectory(Path.Combine(Folder, d))
+        Next
+        Return {"General/FilePath=" & Win & "in", "General/OutPath=" & Win & "done", "General/ErrorsPath=" & Win & "err"}
+    End Function
+
     ''' <summary>A pain.001 file read back: the text at an XPath, with prefix p for its namespace.</summary>
     Public Shared Function Pain(FileName As String) As Func(Of String, String)
         Dim doc As New Xml.XmlDocument
